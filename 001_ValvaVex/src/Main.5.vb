@@ -594,7 +594,7 @@ Partial Public Class Main
                     ' CDate(DataEora.ToString()) round-trips through a culture-formatted string,
                     ' which drops the fraction of a second, so the milliseconds go separately as
                     ' milliSecond. ScriviSuXML is always True here, so CByte(-ScriviSuXML) is 1.
-                    ScriviXml(IDevento, categ, desclog, origine, pc, utente, CDate(DataEora.ToString()), messaggio, descEvento, CByte(-ScriviSuXML), 0, "", "", milliSecond, "", -1, currentFilename)
+                    ScriviXml(IDevento, categ, desclog, origine, pc, utente, CDate(DataEora.ToString()), messaggio, descEvento, CByte(-CInt(ScriviSuXML)), 0, "", "", milliSecond, "", -1, currentFilename)
 
                     'sposta il File in out
                     Dim StringFileout = xmlPath & NomeFile

@@ -12,7 +12,6 @@ Imports TcpComm
 Partial Public Class Main
 
 
-    Private Shared Property EventTimer As Timers.Timer
 
     ''' <summary>
     ''' Turns one event record into a LogEventData and buffers it if it passes the filters below.

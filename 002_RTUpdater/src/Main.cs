@@ -67,6 +67,7 @@ namespace RTUpdater
                     if (((AsyncCompletedEventArgs)e).Error != null)
                     {
                         Main.ScriviTxt("Errore durante il controllo aggiornamenti: " + ((AsyncCompletedEventArgs)e).Error.Message, "RegAppLife");
+                        resetEvent.Set();
                     }
                     else if (e.Result)
                     {
