@@ -79,7 +79,7 @@ Partial Public Class Main
             If Not String.IsNullOrEmpty(tipoMess) Then
                 Dim idEv As Integer = eventoLog.Id
                 Dim idEvento = CStr(IfNull(idEv.ToString, ""))
-                Dim userLog As String = GetUserLogFromEvent(eventInstance)
+                Dim userLog As String = LogEventData.GetUserLogFromEvent(eventInstance)
                 Dim lType As Integer = -1
                 ' Logon type is read only for 4624/4625, from property index 8. It stays -1 for
                 ' other events, when the index is missing, or when the value does not parse.

@@ -1,0 +1,156 @@
+Imports System.Diagnostics.Eventing.Reader
+
+''' <summary>
+''' The event-log jobs, run from the agent's start on events written into the stand-in's log files.
+''' </summary>
+Public Class EventiTests
+
+    Private Const MsgLogon As String = "Account logged on." & vbCrLf & "Logon Type:" & vbTab & "{0}" & vbCrLf & "Account Name:" & vbTab & "{1}" & vbCrLf & "Logon ID:" & vbTab & "0x3E7"
+
+    ' 4624 with TargetUserName at 5 and LogonType at 8, as Windows lays them out.
+    Private Shared Sub Logon(utente As String, tipo As Integer)
+        Scrivi("Security", 4624, 0, "Microsoft-Windows-Security-Auditing", String.Format(MsgLogon, tipo, utente),
+               "S-1-5-18", "PC$", "WORKGROUP", "0x3e7", "S-1-5-21-1", utente, "PC", "0x1234", CStr(tipo), "User32", "Negotiate", "PC")
+    End Sub
+
+    ' 4663 with the object folder at 6, the access at 8 and the process at 11.
+    Private Shared Sub Accesso(oggetto As String, processo As String)
+        Scrivi("Security", 4663, 0, "Microsoft-Windows-Security-Auditing", "An attempt was made to access an object." & vbCrLf & "Account Name:" & vbTab & "mario",
+               "S-1-5-21-1", "mario", "PC", "0x1234", "Security", "File", oggetto, "0x1f0", "%%4417", "0x2", "", processo)
+    End Sub
+
+    Public Shared Sub Prepara()
+        File.WriteAllText(Path.Combine(Cartella, "CartelleExport.xml"), "<NewDataSet><T><CARTELLA>C:\Dati</CARTELLA></T></NewDataSet>")
+        File.WriteAllText(Path.Combine(Cartella, "ProcessExport.xml"), "<NewDataSet><T><PROCESSO>vietato.exe</PROCESSO></T></NewDataSet>")
+        ' Catch-up: already in the Security log when the agent starts.
+        Logon("recupero", 2)
+        Scrivi("Microsoft-Windows-TerminalServices-LocalSessionManager/Operational", 21, 4, "Microsoft-Windows-TerminalServices-LocalSessionManager", "Remote Desktop Services: Session logon succeeded: User: PC\mario")
+        Scrivi("Microsoft-Windows-TaskScheduler/Operational", 200, 4, "Microsoft-Windows-TaskScheduler", "Task Scheduler launched action ""backup.exe"" in instance of task ""\Backup"".")
+        Scrivi("Microsoft-Windows-PowerShell/Operational", 4103, 4, "Microsoft-Windows-PowerShell", "CommandInvocation(Get-Process): ""Get-Process""" & vbLf & "Host Name = ConsoleHost" & vbLf & "User = PC\mario" & vbLf)
+        Scrivi("Microsoft-Windows-PrintService/Operational", 307, 4, "Microsoft-Windows-PrintService", "Document 5, Report owned by anna on \\PC was printed on Laser1 through port USB001.")
+        For Each log As String In {"System", "Application"}
+            File.AppendAllText(FileLog(log), "")
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub Start_AvviaIWatcher()
+        Avvia()
+        Assert.Contains("Start Security con EventLogWatcher", Registro("RegSecurity"))
+        Assert.Contains("Start System con EventLogWatcher", Registro("RegSystem"))
+        Assert.Contains("Start Application con EventLogWatcher", Registro("RegApplication"))
+    End Sub
+
+    <Fact>
+    Public Sub Security_FiltraLogonEAccessi()
+        Avvia()
+        Logon("luigi", 3)
+        Logon("mario", 2)
+        Accesso("C:\Dati\doc.txt", "C:\Windows\explorer2.exe")
+        Accesso("C:\Altro\doc.txt", "C:\Windows\explorer2.exe")
+        Accesso("C:\Dati\segreto.txt", "C:\Tools\vietato.exe")
+        Dim r = Record("RT--", "User", "mario")
+        Assert.NotNull(r)
+        Assert.Equal("4624", r("IDEvent"))
+        Assert.NotNull(Record("RT--", "Source", "C:\Dati\doc.txt", 5))
+        Assert.Null(Record("RT--", "User", "luigi", 1))
+        Assert.Null(Record("RT--", "Source", "C:\Altro\doc.txt", 1))
+        Assert.Null(Record("RT--", "Source", "C:\Dati\segreto.txt", 1))
+    End Sub
+
+    <Fact>
+    Public Sub Security_DuecentoEventiFannoUnLottoSubito()
+        Avvia()
+        For i As Integer = 1 To 200
+            Logon("lotto", 2)
+        Next
+        ' The quiet window is 10 s: a batch that stands before it ends was flushed at 200.
+        Assert.True(Attendi(Function() Records("RT--").Where(Function(r) r("User") = "lotto").Count() = 200, 8))
+    End Sub
+
+    <Fact>
+    Public Sub Security_RecuperoDaDataRiferimento()
+        Avvia()
+        Assert.NotNull(Record("RT--", "User", "recupero"))
+    End Sub
+
+    <Fact>
+    Public Sub System_Bugcheck1001()
+        Avvia()
+        Scrivi("System", 1001, 4, "Microsoft-Windows-WER-SystemErrorReporting", "Informativo", "0x0000000a")
+        Scrivi("System", 1001, 2, "Microsoft-Windows-WER-SystemErrorReporting", "The computer has rebooted from a bugcheck.", "0x0000007e (0xffffffffc0000005)", "C:\Windows\MEMORY.DMP", "abc-123")
+        Dim r = Record("RT--", "IDEvent", "BS1001")
+        Assert.NotNull(r)
+        Assert.Contains("SYSTEM_THREAD_EXCEPTION_NOT_HANDLED", r("Message"))
+        Assert.DoesNotContain(Records("RT--"), Function(x) x("Message").Contains("IRQL_NOT_LESS_OR_EQUAL"))
+    End Sub
+
+    <Fact>
+    Public Sub Application_ChromotingScreenConnectCrash()
+        Avvia()
+        Scrivi("Application", 1, 4, "chromoting", "Client connected: mario@example.com/ABC123")
+        Scrivi("Application", 100, 4, "ScreenConnect", "anna Connected to session")
+        Scrivi("Application", 1001, 2, "Windows Error Reporting", "Fault bucket", "1", "4", "APPCRASH", "Not available", "0", "gestionale.exe", "2.1.0.0", "x", "modulo.dll")
+        Assert.Equal("mario@example.com", Record("RT---", "IDEvent", "CHR1")("User"))
+        Assert.Equal("anna", Record("RT---", "IDEvent", "SCC100")("User"))
+        Assert.Contains("APPCRASH: gestionale.exe 2.1.0.0 - modulo.dll", Record("RT---", "IDEvent", "AC1001")("Message"))
+    End Sub
+
+    <Fact>
+    Public Sub Print_EventoClassicoEScansione()
+        Avvia()
+        If Not EventLog.SourceExists("PrintService") Then EventLog.CreateEventSource("PrintService", "Microsoft-Windows-PrintService/Operational")
+        EventLog.WriteEntry("PrintService", "Document 7, Fattura owned by mario on \\PC was printed on Laser2 through port USB001.", EventLogEntryType.Information, 307)
+        Assert.NotNull(Record("PRT--", "User", "mario", 20))
+        ' LogPrint's scan runs with the routine.
+        Assert.Equal("Laser1", Record("PRT--", "User", "anna")("Source"))
+    End Sub
+
+    <Fact>
+    Public Sub Scansioni_PowerShellRdpSchedulazioni()
+        Avvia()
+        Assert.Equal("PowerShell: ConsoleHost", Record("PWS--", "IDEvent", "4103")("Name"))
+        Assert.Equal("rdp", Record("RT--", "IDEvent", "21")("Category"))
+        Assert.Equal("Schedule", Record("RT--", "IDEvent", "200")("Category"))
+    End Sub
+
+    <Fact>
+    Public Sub Routine_SpostaUltimaRoutineECercaTransfer()
+        Avvia()
+        Assert.True(Attendi(Function() Registro("Reg").Contains("RT Tranfer not found"), 100))
+        Assert.True(Attendi(Function() ValvaVex.ConfigStateManager.UltimaRoutine <> "", 10))
+        Assert.InRange(CDate(ValvaVex.ConfigStateManager.UltimaRoutine), DateTime.Now.AddMinutes(55), DateTime.Now.AddMinutes(61))
+        Assert.Contains("Start Routine", Registro("Reg"))
+    End Sub
+
+    <Fact>
+    Public Sub ScriviTRack_ScriveIlRecordDiTracciamento()
+        Avvia()
+        Dim f As String = Path.Combine(Cartella, "tmp", "track.xml")
+        ValvaVex.Main.ScriviTRack("4688", "Process Creation", "PC", "mario", "PC", "mario", "0x1", "0x10", "cmd.exe", "c:\windows\system32\cmd.exe",
+                                  "0x2", "explorer.exe", "mario", "PC", "mario", "0x1", "%%1936", New DateTime(2026, 3, 5, 14, 5, 9), "msg", "Process: Created", f)
+        Dim r = XDocument.Load(f).Root.Elements().Last().Elements().ToDictionary(Function(c) c.Name.LocalName, Function(c) Decifra(c.Value))
+        Assert.Equal("c:\windows\system32\cmd.exe", r("ProcessExe"))
+        Assert.Equal("2026-03-05 14:05:09", r("Date"))
+        Assert.Equal("10", r("Week"))
+    End Sub
+
+    <Fact>
+    Public Sub PopolaDati_CampiDaEvento()
+        Avvia()
+        Logon("popola", 10)
+        Dim ev As EventRecord = Nothing
+        Dim reader As New EventLogReader(FileLog("Security"), PathType.FilePath)
+        Dim r As EventRecord = reader.ReadEvent()
+        While r IsNot Nothing
+            ev = r
+            r = reader.ReadEvent()
+        End While
+        Dim d As New ValvaVex.LogEventData()
+        d.PopolaDati(ev)
+        Assert.Equal("popola", d.UserLog)
+        Assert.Equal(10, d.LogonType)
+        Assert.Equal("Login: Logon", d.NomeLog)
+    End Sub
+
+End Class

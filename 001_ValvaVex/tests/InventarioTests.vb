@@ -1,0 +1,7 @@
+Public Class InventarioTests
+
+    ' Input laid out before the agent starts.
+    Public Shared Sub Prepara()
+    End Sub
+
+End Class

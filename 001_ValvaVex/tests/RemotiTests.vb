@@ -1,0 +1,7 @@
+Public Class RemotiTests
+
+    ' Input laid out before the agent starts.
+    Public Shared Sub Prepara()
+    End Sub
+
+End Class
