@@ -148,9 +148,8 @@ Partial Public Class Main
                                   ByVal NomeLog As String, _
                                   ByVal fname As String)
 
-        ' Seconds are kept and milliseconds dropped, and colons become dots, so a time of 14:05:09
-        ' is written as 14.05.09.
-        Dim DataMatch As String = Format(d, "yyyy-MM-dd HH:mm:ss").Replace(":", ".")
+        ' Seconds are kept and milliseconds dropped.
+        Dim DataMatch As String = Format(d, "yyyy-MM-dd HH:mm:ss")
         Dim vMese As Integer = d.Month
         Dim vAnno As Integer = d.Year
         ' The division is floating point and CInt rounds to the nearest integer. Day 1 gives 0.14,

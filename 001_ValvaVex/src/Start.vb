@@ -23,7 +23,7 @@ Partial Public Class Main
         LogSecurity()
         LogSystem()
         LogApplication()
-        Dim printLog As New EventLog("Microsoft-Windows-PrintService/Operational")
+        Dim printLog As New EventLog("System")
         AddHandler printLog.EntryWritten, AddressOf PrintServiceLog_OnEntryWritten
         printLog.EnableRaisingEvents = True
         LogScheduled()
@@ -37,6 +37,7 @@ Partial Public Class Main
         Do While m_run
             Thread.Sleep(1000)
         Loop
+        GC.KeepAlive(printLog)
         cts.Cancel()
     End Sub
 

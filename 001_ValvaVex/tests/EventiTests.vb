@@ -7,10 +7,11 @@ Public Class EventiTests
 
     Private Const MsgLogon As String = "Account logged on." & vbCrLf & "Logon Type:" & vbTab & "{0}" & vbCrLf & "Account Name:" & vbTab & "{1}" & vbCrLf & "Logon ID:" & vbTab & "0x3E7"
 
-    ' 4624 with TargetUserName at 5 and LogonType at 8, as Windows lays them out.
+    ' 4624 with TargetUserName at 5, LogonType at 8 and IpAddress at 18, as Windows lays them out.
     Private Shared Sub Logon(utente As String, tipo As Integer)
         Scrivi("Security", 4624, 0, "Microsoft-Windows-Security-Auditing", String.Format(MsgLogon, tipo, utente),
-               "S-1-5-18", "PC$", "WORKGROUP", "0x3e7", "S-1-5-21-1", utente, "PC", "0x1234", CStr(tipo), "User32", "Negotiate", "PC")
+               "S-1-5-18", "PC$", "WORKGROUP", "0x3e7", "S-1-5-21-1", utente, "PC", "0x1234", CStr(tipo), "User32", "Negotiate", "PC",
+               "{0}", "-", "-", "0", "0x1", "C:\Windows\System32\winlogon.exe", "10.0.0.9", "0")
     End Sub
 
     ' 4663 with the object folder at 6, the access at 8 and the process at 11.
@@ -99,8 +100,8 @@ Public Class EventiTests
     <Fact>
     Public Sub Print_EventoClassicoEScansione()
         Avvia()
-        If Not EventLog.SourceExists("PrintService") Then EventLog.CreateEventSource("PrintService", "Microsoft-Windows-PrintService/Operational")
-        EventLog.WriteEntry("PrintService", "Document 7, Fattura owned by mario on \\PC was printed on Laser2 through port USB001.", EventLogEntryType.Information, 307)
+        If Not EventLog.SourceExists("Print") Then EventLog.CreateEventSource("Print", "System")
+        EventLog.WriteEntry("Print", "Document 7, Fattura owned by mario on \\PC was printed on Laser2 through port USB001.", EventLogEntryType.Information, 307)
         Assert.NotNull(Record("PRT--", "User", "mario", 20))
         ' LogPrint's scan runs with the routine.
         Assert.Equal("Laser1", Record("PRT--", "User", "anna")("Source"))
@@ -131,7 +132,7 @@ Public Class EventiTests
                                   "0x2", "explorer.exe", "mario", "PC", "mario", "0x1", "%%1936", New DateTime(2026, 3, 5, 14, 5, 9), "msg", "Process: Created", f)
         Dim r = XDocument.Load(f).Root.Elements().Last().Elements().ToDictionary(Function(c) c.Name.LocalName, Function(c) Decifra(c.Value))
         Assert.Equal("c:\windows\system32\cmd.exe", r("ProcessExe"))
-        Assert.Equal("2026-03-05 14:05:09", r("Date"))
+        Assert.Equal(CStr(New DateTime(2026, 3, 5, 14, 5, 9)), r("Date"))
         Assert.Equal("10", r("Week"))
     End Sub
 

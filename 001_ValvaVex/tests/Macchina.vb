@@ -27,7 +27,7 @@ Public Module Macchina
             For Each f As String In Directory.GetFiles(Cartella, "*.log").Concat({Path.Combine(Cartella, "ConfigState.txt")})
                 File.Delete(f)
             Next
-            Copia(Path.Combine(Cartella, "machine", "Windows"), SystemRoot)
+            If Directory.Exists(Path.Combine(Cartella, "machine")) Then Copia(Path.Combine(Cartella, "machine", "Windows"), SystemRoot)
             Environment.SetEnvironmentVariable("SystemRoot", SystemRoot)
             Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & Path.Combine(SystemRoot, "eventlog"))
             EventiTests.Prepara()
