@@ -263,7 +263,7 @@ Partial Public Class Main
             IO.Directory.CreateDirectory(PathOUT)
         End If
 
-        Dim NomeFileLOG1 As String = "RT--" & PathLavoro & DateTime.Now.Hour & DateTime.Now.Minute & DateTime.Now.Second & DateTime.Now.Millisecond & ".xml"
+        Dim NomeFileLOG1 As String = PathLavoro & "RT--" & DateTime.Now.Hour & DateTime.Now.Minute & DateTime.Now.Second & DateTime.Now.Millisecond & ".xml"
         Dim Pathfout As String = String.Empty
 
         Try
@@ -307,7 +307,7 @@ Partial Public Class Main
                         End Try
                     Loop
                     If System.IO.File.Exists(NomeFileLOG1) Then
-                        System.IO.File.Move(NomeFileLOG1, PathOUT + Pathfout)
+                        System.IO.File.Move(NomeFileLOG1, PathOUT & IO.Path.GetFileName(NomeFileLOG1))
                     End If
                 End Using
                 ScriviTxt(Traduci("tasktv.finetv", m_LinguaAttiva) & macchina, "RegRemote")
@@ -372,7 +372,7 @@ Partial Public Class Main
         End If
 
         ' All rows of this pass go to this one name, given to ScriviXml as the output target.
-        Dim NomeFileLOG1 As String = "RT--" & PathLavoro & DateTime.Now.Hour & DateTime.Now.Minute & DateTime.Now.Second & DateTime.Now.Millisecond & ".xml"
+        Dim NomeFileLOG1 As String = PathLavoro & "RT--" & DateTime.Now.Hour & DateTime.Now.Minute & DateTime.Now.Second & DateTime.Now.Millisecond & ".xml"
 
 
         Dim Pathfout As String = String.Empty
@@ -431,10 +431,10 @@ Partial Public Class Main
                     ' File.Move throws if the target exists, hence the copy-overwrite-delete
                     ' branch.
                     If System.IO.File.Exists(NomeFileLOG1) Then
-                        If Not System.IO.File.Exists(PathOUT & Pathfout) Then
-                            System.IO.File.Move(NomeFileLOG1, PathOUT & Pathfout)
+                        If Not System.IO.File.Exists(PathOUT & IO.Path.GetFileName(NomeFileLOG1)) Then
+                            System.IO.File.Move(NomeFileLOG1, PathOUT & IO.Path.GetFileName(NomeFileLOG1))
                         Else
-                            System.IO.File.Copy(NomeFileLOG1, PathOUT & Pathfout, True)
+                            System.IO.File.Copy(NomeFileLOG1, PathOUT & IO.Path.GetFileName(NomeFileLOG1), True)
                             System.IO.File.Delete(NomeFileLOG1)
                         End If
                     End If

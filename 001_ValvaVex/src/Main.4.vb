@@ -485,9 +485,7 @@ Partial Public Class Main
 
             Dim globalArguments As Args = CType(Arguments, Args)
 
-            ' Inventory calls this before PrendiHardware, which is the step that sets
-            ' MacchinaSelezionata to this machine's name. Here it holds whatever was assigned
-            ' earlier.
+            MacchinaSelezionata = globalArguments.ComputerName
             Dim listaprogrammiInst = InstalledProgram.GetInstalledPrograms(MacchinaSelezionata, globalArguments.IncludeUpdates)
 
             CaricaProgrammi(listaprogrammiInst)

@@ -12,7 +12,7 @@ Imports System.Xml.Linq
 Public Module Macchina
 
     Public ReadOnly Cartella As String = AppDomain.CurrentDomain.BaseDirectory
-    Public ReadOnly SystemRoot As String = Path.Combine(Path.GetTempPath(), "valvavex-tests", "Windows")
+    Public ReadOnly SystemRoot As String = Path.Combine(Path.GetTempPath(), "valvavex-tests-" & Process.GetCurrentProcess().Id, "Windows")
     Private avviato As Boolean
     Private prossimoId As Long = 1000
 
