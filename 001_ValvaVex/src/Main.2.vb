@@ -118,7 +118,7 @@ Partial Public Class Main
 
 
             Dim path As String = "C:\users\"
-            ' The parts are not zero-padded: 9:05:03.007 gives "9537-RT.xml", so different times
+            ' The parts are not zero-padded: 9:05:03.007 gives "RT--9537.xml", so different times
             ' can give the same name. The move below then overwrites the file already in out.
             Dim fileOutput As String = "RT--" & Date.Now.Hour & Date.Now.Minute & Date.Now.Second & Date.Now.Millisecond & ".xml"
             Dim pathCartella As String = AppDomain.CurrentDomain.BaseDirectory & "\tmp\"
