@@ -32,6 +32,7 @@ Public Class InventarioTests
         Assert.Equal("Intel(R) Core(TM) i5-8500 CPU @ 3.00GHz", r("Cpu"))
         Assert.Equal("00:11:22:33:44:55", r("MacAddress"))
         Assert.Equal("SN-4242", r("Seriale"))
+        Assert.Equal("Workstation: Domain", r("Tipo"))
         Assert.Equal("50", r("Spazio"))
         Assert.NotEqual("", r("VersioneClient"))
     End Sub
@@ -110,12 +111,6 @@ Public Class InventarioTests
     Public Sub Regola_FormattaData(testo As String, atteso As String)
         Dim m = GetType(ValvaVex.Main).GetMethod("FormattaData", BindingFlags.NonPublic Or BindingFlags.Static)
         Assert.Equal(atteso, m.Invoke(Nothing, {testo}))
-    End Sub
-
-    <Fact>
-    Public Sub Regola_DomainRoleDaIlTipo()
-        Avvia()
-        Assert.Equal("Workstation: Domain", Record("INF--", "Nome", Environment.MachineName)("Tipo"))
     End Sub
 
     <Fact>
