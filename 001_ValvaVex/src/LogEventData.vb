@@ -59,11 +59,10 @@ Public Class LogEventData
         End If
 
         Me.UserLog = GetUserLogFromEvent(eventRecord)
-        ' Property 8 is read without a count check. A 4624/4625 record with fewer than nine
-        ' properties throws out of this method. If parsing fails, TryParse sets LogonType to
-        ' 0.
+        ' Property 8 (4624) or 10 (4625) is read without a count check. A shorter record throws
+        ' out of this method. If parsing fails, TryParse sets LogonType to 0.
         If IdEvento = "4624" Or IdEvento = "4625" Then
-            Dim propertyValue As String = eventRecord.Properties(8).Value.ToString()
+            Dim propertyValue As String = eventRecord.Properties(If(IdEvento = "4625", 10, 8)).Value.ToString()
             Integer.TryParse(propertyValue, Me.LogonType)
         End If
         If IdEvento = "4688" Or IdEvento = "4689" Then
@@ -163,9 +162,9 @@ Public Class LogEventData
     Public Shared Function GetLogonTypeFromEvent(ByVal eventRecord As EventRecord) As Integer
         Try
             Dim tipoLogon As Integer
-            ' The count check applies only to 4624. For 4625, a record with nine or fewer
-            ' properties reaches Properties(8) unguarded, lands in the catch and returns -1.
-            If ((eventRecord.Properties.Count > 8 AndAlso eventRecord.Id = 4624) Or eventRecord.Id = 4625) AndAlso Integer.TryParse(eventRecord.Properties(8).Value.ToString(), tipoLogon) Then
+            ' The count check applies only to 4624. For 4625, a record with ten or fewer
+            ' properties reaches Properties(10) unguarded, lands in the catch and returns -1.
+            If ((eventRecord.Properties.Count > 8 AndAlso eventRecord.Id = 4624) Or eventRecord.Id = 4625) AndAlso Integer.TryParse(eventRecord.Properties(If(eventRecord.Id = 4625, 10, 8)).Value.ToString(), tipoLogon) Then
                 Return tipoLogon
             End If
         Catch ex As Exception

@@ -52,9 +52,6 @@ Partial Public Class Main
                     Select Case id
                         Case ("200")
                             myevent = Traduzioni.Traduci("log.schedule.start", Globals.m_LinguaAttiva)
-                            ' sca is never reset per record, so once one of these IDs has been
-                            ' seen it stays True for later records and for the move after the
-                            ' loop.
                             sca = True
                         Case ("201")
                             myevent = Traduzioni.Traduci("log.schedule.complete", Globals.m_LinguaAttiva)
@@ -68,14 +65,16 @@ Partial Public Class Main
                         Case ("141")
                             myevent = Traduzioni.Traduci("log.schedule.delete", Globals.m_LinguaAttiva)
                             sca = True
+                        Case Else
+                            sca = False
                     End Select
                     Dim eventRecordID As String = elr.RecordId.ToString
-                    ' A record is dropped only when it is both before DataRiferimento and after
-                    ' the moment reading began. DataRiferimento must be exactly yyyy-MM-dd,
+                    ' A record is dropped when it is before DataRiferimento or after the moment
+                    ' reading began. DataRiferimento must be exactly yyyy-MM-dd,
                     ' otherwise ParseExact throws and the outer Catch ends the whole read. A
                     ' record with no TimeCreated makes the comparison Nothing, which If treats as
                     ' False.
-                    If Date.ParseExact(DataRiferimento, "yyyy-MM-dd", CultureInfo.InvariantCulture) > elr.TimeCreated And DataInizioLettura < elr.TimeCreated Then
+                    If Date.ParseExact(DataRiferimento, "yyyy-MM-dd", CultureInfo.InvariantCulture) > elr.TimeCreated Or DataInizioLettura < elr.TimeCreated Then
                         sca = False
                     End If
                     If sca Then
@@ -88,7 +87,7 @@ Partial Public Class Main
             Loop
 
             ' On an exception this is not reached, and the partial file stays in tmp.
-            If sca And File.Exists(pathCompletoTemp) Then
+            If File.Exists(pathCompletoTemp) Then
                 File.Move(pathCompletoTemp, Folder & fIleNome)
             End If
 
@@ -206,18 +205,6 @@ Partial Public Class Main
                                     Exit While
                                 End If
                             End While
-                            ' The output is written in db\Incoming and moved to out once per
-                            ' profile.
-                            If File.Exists(pathcompleto) Then
-                                ' All profiles share one fileOutput, so each profile's result
-                                ' replaces the file moved for the previous one.
-                                If Not File.Exists(Folder & fileOutput) Then
-                                    File.Move(pathcompleto, Folder & fileOutput)
-                                Else
-                                    File.Copy(pathcompleto, Folder & fileOutput, True)
-                                    File.Delete(pathcompleto)
-                                End If
-                            End If
                         End Using
                         Try
                             ' The parts are not zero-padded, so two different times can give the
@@ -239,6 +226,16 @@ Partial Public Class Main
                         File.Delete(path_log & ".txt")
                     End If
                 Next
+                ' The output of all profiles is written in tmp and moved to out once, after the
+                ' loop.
+                If File.Exists(pathcompleto) Then
+                    If Not File.Exists(Folder & fileOutput) Then
+                        File.Move(pathcompleto, Folder & fileOutput)
+                    Else
+                        File.Copy(pathcompleto, Folder & fileOutput, True)
+                        File.Delete(pathcompleto)
+                    End If
+                End If
                 Globals.StartService("AnyDesk")
             End If
         Catch ex As Exception

@@ -107,8 +107,7 @@ Partial Public Class Main
                                 IdEvento += 1
 
                                 ' Exit Do leaves only the line loop. The partly read file is still
-                                ' moved and archived below, and the For Each goes on to the next
-                                ' file.
+                                ' archived below, and the For Each goes on to the next file.
                                 If cts.Token.IsCancellationRequested Then
                                     ScriviTxt("IsCancellationRequested", "RegRemote")
                                     m_run = False
@@ -118,16 +117,6 @@ Partial Public Class Main
                                 ScriviTxt("Err Iperius: " & ex.Message, "RegRemote")
                             End Try
                         Loop
-                        ' File.Move throws if the target exists, so an existing file in out is
-                        ' overwritten by copy and then delete.
-                        If System.IO.File.Exists(Pathfout) Then
-                            If Not System.IO.File.Exists(PathOUT & NomeFileLOG1) Then
-                                System.IO.File.Move(Pathfout, PathOUT & NomeFileLOG1)
-                            Else
-                                System.IO.File.Copy(Pathfout, PathOUT & NomeFileLOG1, True)
-                                System.IO.File.Delete(Pathfout)
-                            End If
-                        End If
                     End Using
                     Try
                         ' The date parts are not padded either. For example, day 1 month 12 and
@@ -151,6 +140,16 @@ Partial Public Class Main
                         ScriviTxt(Traduci("tasktv.scrivilogex.errore", m_LinguaAttiva) & ex.Message, "RegRemote")
                     End Try
                 Next fileName
+                ' File.Move throws if the target exists, so an existing file in out is
+                ' overwritten by copy and then delete.
+                If System.IO.File.Exists(Pathfout) Then
+                    If Not System.IO.File.Exists(PathOUT & NomeFileLOG1) Then
+                        System.IO.File.Move(Pathfout, PathOUT & NomeFileLOG1)
+                    Else
+                        System.IO.File.Copy(Pathfout, PathOUT & NomeFileLOG1, True)
+                        System.IO.File.Delete(Pathfout)
+                    End If
+                End If
             End If
 
         Catch ex As Exception
@@ -235,16 +234,16 @@ Partial Public Class Main
 
 
                     End If
-                    If System.IO.File.Exists(Pathfout) Then
-                        If Not System.IO.File.Exists(PathOUT & NomeFileLOG1) Then
-                            System.IO.File.Move(Pathfout, PathOUT & NomeFileLOG1)
-                        Else
-                            System.IO.File.Copy(Pathfout, PathOUT & NomeFileLOG1, True)
-                            System.IO.File.Delete(Pathfout)
-                        End If
-                    End If
 
                 Next fname
+                If System.IO.File.Exists(Pathfout) Then
+                    If Not System.IO.File.Exists(PathOUT & NomeFileLOG1) Then
+                        System.IO.File.Move(Pathfout, PathOUT & NomeFileLOG1)
+                    Else
+                        System.IO.File.Copy(Pathfout, PathOUT & NomeFileLOG1, True)
+                        System.IO.File.Delete(Pathfout)
+                    End If
+                End If
 
             End If
         Catch ex As Exception

@@ -279,10 +279,9 @@ Partial Public Class Main
         If (accessMask And &H20000) <> 0 Then permissions.Add(Traduzioni.Traduci("shared.H20000", m_LinguaAttiva))
         If (accessMask And &H10000) <> 0 Then permissions.Add(Traduzioni.Traduci("shared.H10000", m_LinguaAttiva))
         If (accessMask And &H100000) <> 0 Then permissions.Add(Traduzioni.Traduci("shared.H100000", m_LinguaAttiva))
-        ' These two composite masks are tested with <> 0, so any one shared bit adds their label.
-        ' For example, mask &H1 alone yields three entries: H1, H120089 and H1301BF.
-        If (accessMask And &H120089) <> 0 Then permissions.Add(Traduzioni.Traduci("shared.H120089", m_LinguaAttiva))
-        If (accessMask And &H1301BF) <> 0 Then permissions.Add(Traduzioni.Traduci("shared.H1301BF", m_LinguaAttiva))
+        ' These two composite masks add their label only when all their bits are set.
+        If (accessMask And &H120089) = &H120089 Then permissions.Add(Traduzioni.Traduci("shared.H120089", m_LinguaAttiva))
+        If (accessMask And &H1301BF) = &H1301BF Then permissions.Add(Traduzioni.Traduci("shared.H1301BF", m_LinguaAttiva))
 
         ' A mask of zero, or one with only untested bits, falls back to "Sconosciuto (n)". For
         ' example, &H40000 gives "Sconosciuto (262144)".

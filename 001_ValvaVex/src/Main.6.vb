@@ -72,6 +72,7 @@ Partial Public Class Main
                             ' on Printer1 through port" gives userName "user1" and account
                             ' "Printer1".
                             userName = Regex.Match(msg, logonType).Groups(1).Value
+                            account = Regex.Match(msg, logonProcess).Groups(1).Value
                         Else 'inglese
                             logonType = "\bowned\sby\s(\w+)\s"
                             logonProcess = "printed\son\s(.*?)\sthrough"
@@ -96,11 +97,11 @@ Partial Public Class Main
                         End If
                     End If
 
-                    ' A record is skipped only when it is older than DataRiferimento and also
-                    ' newer than ultimaLettura, so both conditions must hold. The dates pass
+                    ' A record is skipped when it is older than DataRiferimento or newer than
+                    ' ultimaLettura. The dates pass
                     ' through ToString and CDate, so a record with no TimeCreated throws and
                     ' ends the scan.
-                    If CDate(DataRiferimento) > CDate(eventDetails.TimeCreated.ToString) And ultimaLettura < CDate(eventDetails.TimeCreated.ToString) Then
+                    If CDate(DataRiferimento) > CDate(eventDetails.TimeCreated.ToString) Or ultimaLettura < CDate(eventDetails.TimeCreated.ToString) Then
                         bScrivi = False
                     End If
                     If bScrivi Then
@@ -223,8 +224,7 @@ Partial Public Class Main
                                 End If
                             Next
 
-                            lineeUtilita = "PowerShell: " & account
-                            Left(commandInvocation, 50)
+                            lineeUtilita = "PowerShell: " & account & " " & Left(commandInvocation, 50)
 
                             'La stringa CommandInvocation è solitamente un po' più specificativa e precisa
 
@@ -265,14 +265,13 @@ Partial Public Class Main
                             Next
 
 
-                            lineeUtilita = "PowerShell: " & account
-                            Left(commandInvocation, 50)
+                            lineeUtilita = "PowerShell: " & account & " " & Left(commandInvocation, 50)
                             'La stringa CommandInvocation è solitamente un po' più specificativa e precisa
 
                         End If
 
                     End If
-                    If CDate(DataRiferimento) > CDate(eventDetails.TimeCreated.ToString) And ultimaLettura < CDate(eventDetails.TimeCreated.ToString) Then
+                    If CDate(DataRiferimento) > CDate(eventDetails.TimeCreated.ToString) Or ultimaLettura < CDate(eventDetails.TimeCreated.ToString) Then
                         bScrivi = False
                     End If
                     If bScrivi Then
@@ -362,7 +361,7 @@ Partial Public Class Main
                     ' Nullable.ToString gives "" when RecordId has no value, whereas the other
                     ' readers use "0" in that case.
                     Dim processID As String = eventDetails.RecordId.ToString
-                    If CDate(DataRiferimento) > CDate(eventDetails.TimeCreated.ToString) And ultimaLettura < CDate(eventDetails.TimeCreated.ToString) Then
+                    If CDate(DataRiferimento) > CDate(eventDetails.TimeCreated.ToString) Or ultimaLettura < CDate(eventDetails.TimeCreated.ToString) Then
                         bScrivi = False
                     End If
                     If bScrivi Then
@@ -626,9 +625,10 @@ Partial Public Class Main
                         eventdesc = Traduzioni.Traduci("bsod.appcrash.nomelog", m_LinguaAttiva)
 
                         Dim valMessage As String = msg
-                        msg = InterpretaAppCrash(e.EventRecord) & Environment.NewLine & "Msg = " & valMessage
+                        Dim valore As String = InterpretaAppCrash(e.EventRecord)
 
-                        If msg <> "" Then
+                        If valore <> "" Then
+                            msg = valore & Environment.NewLine & "Msg = " & valMessage
                             bScrivi = True
                             account = "Application"
                             idEvento = "AC1001"

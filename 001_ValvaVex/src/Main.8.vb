@@ -81,12 +81,13 @@ Partial Public Class Main
                 Dim idEvento = CStr(IfNull(idEv.ToString, ""))
                 Dim userLog As String = LogEventData.GetUserLogFromEvent(eventInstance)
                 Dim lType As Integer = -1
-                ' Logon type is read only for 4624/4625, from property index 8. It stays -1 for
-                ' other events, when the index is missing, or when the value does not parse.
+                ' Logon type is read only for 4624/4625, from property index 8 (4624) or 10 (4625).
+                ' It stays -1 for other events, and when the index is missing.
                 If idEvento = "4625" Or idEvento = "4624" Then
-                    If eventInstance.Properties.Count > 8 Then
-                        If eventInstance.Properties(8).Value IsNot Nothing Then
-                            Integer.TryParse(eventInstance.Properties(8).Value.ToString(), lType)
+                    Dim iType As Integer = If(idEvento = "4625", 10, 8)
+                    If eventInstance.Properties.Count > iType Then
+                        If eventInstance.Properties(iType).Value IsNot Nothing Then
+                            Integer.TryParse(eventInstance.Properties(iType).Value.ToString(), lType)
                         End If
                     End If
                 End If
@@ -368,7 +369,7 @@ Partial Public Class Main
                             .PC = pcName,
                             .Message = message,
                             .UserLog = userLog,
-                            .Tipo = tipoMess,
+                            .Tipo = eventoLog.LevelDisplayName,
                             .TaskCategory = Categoria,
                             .CorrelationId = CorrelationId,
                             .LogonType = lType,

@@ -26,9 +26,11 @@ Partial Public Class Main
         Dim printLog As New EventLog("System")
         AddHandler printLog.EntryWritten, AddressOf PrintServiceLog_OnEntryWritten
         printLog.EnableRaisingEvents = True
+        ' Disposed before Mono finalizes its watcher, so Environment.Exit ends with its own code.
+        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() printLog.Dispose()
         LogScheduled()
-        PrendiMacchina()
         LogRDP()
+        PrendiMacchina()
 
         Dim routineTimer As New Timers.Timer(60000)
         AddHandler routineTimer.Elapsed, AddressOf OnTimedEvent

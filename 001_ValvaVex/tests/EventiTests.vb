@@ -14,6 +14,13 @@ Public Class EventiTests
                "{0}", "-", "-", "0", "0x1", "C:\Windows\System32\winlogon.exe", "10.0.0.9", "0")
     End Sub
 
+    ' 4625 with TargetUserName at 5, FailureReason at 8, LogonType at 10 and IpAddress at 19, as Windows lays them out.
+    Private Shared Sub Fallito(utente As String, tipo As Integer)
+        Scrivi("Security", 4625, 0, "Microsoft-Windows-Security-Auditing", "An account failed to log on." & vbCrLf & "Logon Type:" & vbTab & tipo & vbCrLf & "Account Name:" & vbTab & utente,
+               "S-1-0-0", "-", "-", "0x0", "S-1-0-0", utente, "PC", "0xc000006d", "%%2313", "0xc000006a", CStr(tipo), "NtLmSsp", "NTLM", "CLIENT",
+               "-", "-", "0", "0x0", "-", "10.0.0.9", "445")
+    End Sub
+
     ' 4663 with the object folder at 6, the access at 8 and the process at 11.
     Private Shared Sub Accesso(oggetto As String, processo As String)
         Scrivi("Security", 4663, 0, "Microsoft-Windows-Security-Auditing", "An attempt was made to access an object." & vbCrLf & "Account Name:" & vbTab & "mario",
@@ -25,13 +32,23 @@ Public Class EventiTests
         File.WriteAllText(Path.Combine(Cartella, "ProcessExport.xml"), "<NewDataSet><T><PROCESSO>vietato.exe</PROCESSO></T></NewDataSet>")
         ' Catch-up: already in the Security log when the agent starts.
         Logon("recupero", 2)
+        Fallito("recuperofallito", 3)
         Scrivi("Microsoft-Windows-TerminalServices-LocalSessionManager/Operational", 21, 4, "Microsoft-Windows-TerminalServices-LocalSessionManager", "Remote Desktop Services: Session logon succeeded: User: PC\mario")
+        ScriviDel(DateTime.UtcNow.AddDays(-10), "Microsoft-Windows-TaskScheduler/Operational", 200, 4, "Microsoft-Windows-TaskScheduler", "Task Scheduler launched action ""vecchio.exe"" in instance of task ""\Vecchio"".")
         Scrivi("Microsoft-Windows-TaskScheduler/Operational", 200, 4, "Microsoft-Windows-TaskScheduler", "Task Scheduler launched action ""backup.exe"" in instance of task ""\Backup"".")
-        Scrivi("Microsoft-Windows-PowerShell/Operational", 4103, 4, "Microsoft-Windows-PowerShell", "CommandInvocation(Get-Process): ""Get-Process""" & vbLf & "Host Name = ConsoleHost" & vbLf & "User = PC\mario" & vbLf)
-        Scrivi("Microsoft-Windows-PrintService/Operational", 307, 4, "Microsoft-Windows-PrintService", "Document 5, Report owned by anna on \\PC was printed on Laser1 through port USB001.")
+        Scrivi("Microsoft-Windows-TaskScheduler/Operational", 129, 4, "Microsoft-Windows-TaskScheduler", "Task Scheduler launch task ""\Backup"", instance ""backup.exe"".")
         For Each log As String In {"System", "Application"}
             File.AppendAllText(FileLog(log), "")
         Next
+    End Sub
+
+    ' Written after the catch-up, for the routine's scans, beside an event ten days old.
+    Public Shared Sub PreparaRoutine()
+        Dim ps As String = "Microsoft-Windows-PowerShell/Operational"
+        Scrivi(ps, 4103, 4, "Microsoft-Windows-PowerShell", "CommandInvocation(Get-Process): ""Get-Process""" & vbLf & "Host Name = ConsoleHost" & vbLf & "User = PC\mario" & vbLf)
+        ScriviDel(DateTime.UtcNow.AddDays(-10), ps, 4103, 4, "Microsoft-Windows-PowerShell", "CommandInvocation(Remove-Item): ""Remove-Item""" & vbLf & "Host Name = ConsoleHost" & vbLf & "User = PC\mario" & vbLf)
+        Scrivi("Microsoft-Windows-PrintService/Operational", 307, 4, "Microsoft-Windows-PrintService", "Document 5, Report owned by anna on \\PC was printed on Laser1 through port USB001.")
+        Scrivi("Microsoft-Windows-PrintService/Operational", 307, 4, "Microsoft-Windows-PrintService", "Il documento 8, Fattura di proprietà di luca su \\PC è stato stampato su Laser3 attraverso la porta USB001.")
     End Sub
 
     <Fact>
@@ -50,9 +67,11 @@ Public Class EventiTests
         Accesso("C:\Dati\doc.txt", "C:\Windows\explorer2.exe")
         Accesso("C:\Altro\doc.txt", "C:\Windows\explorer2.exe")
         Accesso("C:\Dati\segreto.txt", "C:\Tools\vietato.exe")
+        Fallito("rete", 3)
         Dim r = Record("RT--", "User", "interattivo")
         Assert.NotNull(r)
         Assert.Equal("4624", r("IDEvent"))
+        Assert.Equal("3", Record("RT--", "User", "rete")("LogonType"))
         Assert.NotNull(Record("RT--", "Source", "C:\Dati\doc.txt", 5))
         Assert.Null(Record("RT--", "User", "luigi", 1))
         Assert.Null(Record("RT--", "Source", "C:\Altro\doc.txt", 1))
@@ -72,7 +91,9 @@ Public Class EventiTests
     <Fact>
     Public Sub Security_RecuperoDaDataRiferimento()
         Avvia()
-        Assert.NotNull(Record("RT--", "User", "recupero"))
+        Assert.Equal("Informazioni", Record("RT--", "User", "recupero")("Type"))
+        Dim f = Record("RT--", "User", "recuperofallito")
+        Assert.Equal({"Login Failed: Rete", "3"}, {f("Name"), f("LogonType")})
     End Sub
 
     <Fact>
@@ -91,10 +112,12 @@ Public Class EventiTests
         Avvia()
         Scrivi("Application", 1, 4, "chromoting", "Client connected: mario@example.com/ABC123")
         Scrivi("Application", 100, 4, "ScreenConnect", "anna Connected to session")
+        Scrivi("Application", 1001, 4, "Windows Error Reporting", "Fault bucket StoreAgentScanForUpdatesFailure0", "0", "5", "StoreAgentScanForUpdatesFailure0", "Not available", "0", "Update;")
         Scrivi("Application", 1001, 2, "Windows Error Reporting", "Fault bucket", "1", "4", "APPCRASH", "Not available", "0", "gestionale.exe", "2.1.0.0", "x", "modulo.dll")
         Assert.Equal("mario@example.com", Record("RT---", "IDEvent", "CHR1")("User"))
         Assert.Equal("anna", Record("RT---", "IDEvent", "SCC100")("User"))
         Assert.Contains("APPCRASH: gestionale.exe 2.1.0.0 - modulo.dll", Record("RT---", "IDEvent", "AC1001")("Message"))
+        Assert.DoesNotContain(Records("RT---"), Function(x) x("Message").Contains("StoreAgentScanForUpdatesFailure0"))
     End Sub
 
     <Fact>
@@ -105,14 +128,18 @@ Public Class EventiTests
         Assert.NotNull(Record("PRT--", "User", "mario", 20))
         ' LogPrint's scan runs with the routine.
         Assert.Equal("Laser1", Record("PRT--", "User", "anna")("Source"))
+        Assert.Equal("Laser3", Record("PRT--", "User", "luca")("Source"))
     End Sub
 
     <Fact>
     Public Sub Scansioni_PowerShellRdpSchedulazioni()
         Avvia()
-        Assert.Equal("PowerShell: ConsoleHost", Record("PWS--", "IDEvent", "4103")("Name"))
+        Assert.Equal("PowerShell: ConsoleHost Get-Process", Record("PWS--", "IDEvent", "4103")("Name"))
         Assert.Equal("rdp", Record("RT--", "IDEvent", "21")("Category"))
         Assert.Equal("Schedule", Record("RT--", "IDEvent", "200")("Category"))
+        ' Only the window's records: nothing ten days old, no unlisted task id.
+        Assert.Single(Records("PWS--"))
+        Assert.DoesNotContain(Records("RT--"), Function(x) x("IDEvent") = "129" OrElse x("Message").Contains("Vecchio"))
     End Sub
 
     <Fact>
@@ -140,18 +167,21 @@ Public Class EventiTests
     Public Sub PopolaDati_CampiDaEvento()
         Avvia()
         Logon("popola", 10)
-        Dim ev As EventRecord = Nothing
+        Fallito("popola", 3)
+        Dim ev As New List(Of EventRecord)
         Dim reader As New EventLogReader(FileLog("Security"), PathType.FilePath)
         Dim r As EventRecord = reader.ReadEvent()
         While r IsNot Nothing
-            ev = r
+            ev.Add(r)
             r = reader.ReadEvent()
         End While
         Dim d As New ValvaVex.LogEventData()
-        d.PopolaDati(ev)
+        d.PopolaDati(ev(ev.Count - 2))
         Assert.Equal("popola", d.UserLog)
         Assert.Equal(10, d.LogonType)
         Assert.Equal("Login: Logon", d.NomeLog)
+        d.PopolaDati(ev.Last())
+        Assert.Equal(3, d.LogonType)
     End Sub
 
 End Class

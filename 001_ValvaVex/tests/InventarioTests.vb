@@ -34,7 +34,7 @@ Public Class InventarioTests
         Assert.Equal("SN-4242", r("Seriale"))
         Assert.Equal("Workstation: Domain", r("Tipo"))
         Assert.Equal("50", r("Spazio"))
-        Assert.NotEqual("", r("VersioneClient"))
+        Assert.Equal(GetType(ValvaVex.Main).Assembly.GetCustomAttributes(GetType(AssemblyInformationalVersionAttribute), False).Cast(Of AssemblyInformationalVersionAttribute)().Single().InformationalVersion, r("VersioneClient"))
     End Sub
 
     <Fact>
@@ -94,8 +94,9 @@ Public Class InventarioTests
 
     <Theory>
     <InlineData(&H1F01FF, "Controllo completo")>
-    <InlineData(&H1, "Lettura dati, Lettura, Modifica")>
-    <InlineData(&H10000, "Eliminazione, Modifica")>
+    <InlineData(&H1200A9, "Lettura dati, Lettura attributi estesi, Esecuzione, Lettura attributi, Lettura autorizzazioni, Sincronizzazione, Lettura")>
+    <InlineData(&H1, "Lettura dati")>
+    <InlineData(&H10000, "Eliminazione")>
     <InlineData(&H40000, "Sconosciuto (262144)")>
     Public Sub Regola_MaschereShare(maschera As Integer, atteso As String)
         Assert.Equal(atteso, ValvaVex.Main.TraduciPermessiShares(maschera))

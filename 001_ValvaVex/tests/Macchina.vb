@@ -36,6 +36,9 @@ Public Module Macchina
             Dim t As New Thread(AddressOf ValvaVex.Main.Main) With {.IsBackground = True}
             t.Start()
             Attendi(Function() File.Exists(Path.Combine(Cartella, "RegSecurity.log")), 30)
+            ' The routine's scans take what was written between the catch-up's end and their start.
+            Attendi(Function() Registro("Reg").Contains("Chiusura lettura eventi di"), 30)
+            EventiTests.PreparaRoutine()
         End SyncLock
     End Sub
 
@@ -55,11 +58,16 @@ Public Module Macchina
 
     ''' <summary>Appends one event, in Windows event XML, to the log's file.</summary>
     Public Sub Scrivi(log As String, id As Integer, livello As Integer, provider As String, messaggio As String, ParamArray dati As String())
+        ScriviDel(DateTime.UtcNow, log, id, livello, provider, messaggio, dati)
+    End Sub
+
+    ''' <summary>The same, for an event created at quando (UTC).</summary>
+    Public Sub ScriviDel(quando As DateTime, log As String, id As Integer, livello As Integer, provider As String, messaggio As String, ParamArray dati As String())
         prossimoId += 1
         Dim ev As New XElement("Event",
             New XElement("System", New XElement("Provider", New XAttribute("Name", provider)), New XElement("EventID", id),
                 New XElement("Level", livello), New XElement("Task", 0),
-                New XElement("TimeCreated", New XAttribute("SystemTime", DateTime.UtcNow.ToString("yyyy-MM-ddTHH:mm:ss.fffZ"))),
+                New XElement("TimeCreated", New XAttribute("SystemTime", quando.ToString("yyyy-MM-ddTHH:mm:ss.fffZ"))),
                 New XElement("EventRecordID", prossimoId), New XElement("Channel", log), New XElement("Computer", Environment.MachineName)),
             New XElement("EventData", dati.Select(Function(d) New XElement("Data", d))),
             New XElement("RenderingInfo", New XElement("Message", messaggio), New XElement("Level", If(livello = 2, "Errore", "Informazioni"))))
