@@ -70,8 +70,8 @@ Partial Public Class Main
                     End Select
                     Dim eventRecordID As String = elr.RecordId.ToString
                     ' A record is dropped when it is before DataRiferimento or after the moment
-                    ' reading began. DataRiferimento must be exactly yyyy-MM-dd,
-                    ' otherwise ParseExact throws and the outer Catch ends the whole read. A
+                    ' reading began. DataRiferimento must be exactly yyyy-MM-dd, otherwise
+                    ' ParseExact throws and the outer Catch ends the whole read. A
                     ' record with no TimeCreated makes the comparison Nothing, which If treats as
                     ' False.
                     If Date.ParseExact(DataRiferimento, "yyyy-MM-dd", CultureInfo.InvariantCulture) > elr.TimeCreated Or DataInizioLettura < elr.TimeCreated Then

@@ -98,9 +98,8 @@ Partial Public Class Main
                     End If
 
                     ' A record is skipped when it is older than DataRiferimento or newer than
-                    ' ultimaLettura. The dates pass
-                    ' through ToString and CDate, so a record with no TimeCreated throws and
-                    ' ends the scan.
+                    ' ultimaLettura. The dates pass through ToString and CDate, so a record with
+                    ' no TimeCreated throws and ends the scan.
                     If CDate(DataRiferimento) > CDate(eventDetails.TimeCreated.ToString) Or ultimaLettura < CDate(eventDetails.TimeCreated.ToString) Then
                         bScrivi = False
                     End If
