@@ -102,15 +102,15 @@ Public Class LogEventData
                     Return eventRecord.Properties(1).Value.ToString()
 
                 Case "4778", "4779"
-                    Return eventRecord.Properties(1).Value.ToString()
+                    Return eventRecord.Properties(0).Value.ToString()
                 Case "4740" ' Account locked out
-                    Return eventRecord.Properties(3).Value.ToString()
+                    Return eventRecord.Properties(0).Value.ToString()
 
                 Case "4723", "4724", "4738" ' Password change/reset, user account changed
-                    Return eventRecord.Properties(1).Value.ToString()
+                    Return eventRecord.Properties(If(eventRecord.Id = 4738, 1, 0)).Value.ToString()
 
                 Case "4732" ' Member added to group
-                    Return eventRecord.Properties(1).Value.ToString()
+                    Return eventRecord.Properties(0).Value.ToString()
                 Case Else
                     ' Event IDs without a known layout fall back to scanning the formatted
                     ' text. An empty match also ends in "".
@@ -193,11 +193,11 @@ Public Class LogEventData
                     ' Accesso via screensaver unlock
                     Select Case propertyName.ToLower()
                         Case "accountname"
-                            If eventRecord.Properties.Count > 0 Then Return eventRecord.Properties(0).Value.ToString()
+                            If eventRecord.Properties.Count > 1 Then Return eventRecord.Properties(1).Value.ToString()
                         Case "accountdomain"
-                            If eventRecord.Properties.Count > 0 Then Return eventRecord.Properties(1).Value.ToString()
+                            If eventRecord.Properties.Count > 2 Then Return eventRecord.Properties(2).Value.ToString()
                         Case "logonid"
-                            If eventRecord.Properties.Count > 1 Then Return eventRecord.Properties(2).Value.ToString()
+                            If eventRecord.Properties.Count > 3 Then Return eventRecord.Properties(3).Value.ToString()
                     End Select
 
                 Case 4624 ' Logon events
@@ -213,9 +213,9 @@ Public Class LogEventData
                 Case 4688, 4689 ' Process creation/termination
                     Select Case propertyName.ToLower()
                         Case "processid"
-                            If eventRecord.Properties.Count > 6 Then Return eventRecord.Properties(7).Value.ToString()
+                            If eventRecord.Properties.Count > 6 Then Return eventRecord.Properties(If(eventRecord.Id = 4689, 5, 7)).Value.ToString()
                         Case "processname"
-                            If eventRecord.Properties.Count > 12 Then Return eventRecord.Properties(13).Value.ToString()
+                            If eventRecord.Properties.Count > If(eventRecord.Id = 4689, 6, 13) Then Return eventRecord.Properties(If(eventRecord.Id = 4689, 6, 13)).Value.ToString()
                         Case "accountdomain"
                             If eventRecord.Properties.Count > 1 Then Return eventRecord.Properties(2).Value.ToString()
                         Case "accountname"
@@ -243,9 +243,9 @@ Public Class LogEventData
                         Case "logonid"
                             If eventRecord.Properties.Count > 12 Then Return eventRecord.Properties(3).Value.ToString()
                         Case "processid"
-                            If eventRecord.Properties.Count > 12 Then Return eventRecord.Properties(10).Value.ToString()
+                            If eventRecord.Properties.Count > 12 Then Return eventRecord.Properties(If(eventRecord.Id = 4656, 14, 10)).Value.ToString()
                         Case "processname"
-                            If eventRecord.Properties.Count > 12 Then Return Globals.GetStringaLeft(eventRecord.Properties(11).Value.ToString(), "\")
+                            If eventRecord.Properties.Count > 12 Then Return Globals.GetStringaLeft(eventRecord.Properties(If(eventRecord.Id = 4656, 15, 11)).Value.ToString(), "\")
                         Case Else
                             Return ""
                     End Select

@@ -37,54 +37,55 @@ Partial Public Class Main
             Dim fIleNome As String = CreaNomeFile(Globals.m_PC, "RT--")
             Dim pathCompletoTemp As String = TempFolder & fIleNome
             'leggo il log
-            Dim log As New EventLogReader(eventlogName, PathType.FilePath)
-            ' Captured once, so every record is compared against the same instant.
-            Dim DataInizioLettura As Date = Date.Now()
-            Dim elr As EventRecord = log.ReadEvent()
-            Dim myevent As String = String.Empty
-            Dim sev As Byte = 0
-            Dim sca As Boolean = False
-            ' Loop through the records in the event log.
-            Do While (Not (elr) Is Nothing)
-                ' Each record is disposed after use, before the next ReadEvent replaces it.
-                Using (elr)
-                    Dim id As String = CStr(elr.Id)
-                    Select Case id
-                        Case ("200")
-                            myevent = Traduzioni.Traduci("log.schedule.start", Globals.m_LinguaAttiva)
-                            sca = True
-                        Case ("201")
-                            myevent = Traduzioni.Traduci("log.schedule.complete", Globals.m_LinguaAttiva)
-                            sca = True
-                        Case ("202")
-                            myevent = Traduzioni.Traduci("log.schedule.fail", Globals.m_LinguaAttiva)
-                            sca = True
-                        Case ("106")
-                            myevent = Traduzioni.Traduci("log.schedule.create", Globals.m_LinguaAttiva)
-                            sca = True
-                        Case ("141")
-                            myevent = Traduzioni.Traduci("log.schedule.delete", Globals.m_LinguaAttiva)
-                            sca = True
-                        Case Else
+            Using log As New EventLogReader(eventlogName, PathType.FilePath)
+                ' Captured once, so every record is compared against the same instant.
+                Dim DataInizioLettura As Date = Date.Now()
+                Dim elr As EventRecord = log.ReadEvent()
+                Dim myevent As String = String.Empty
+                Dim sev As Byte = 0
+                Dim sca As Boolean = False
+                ' Loop through the records in the event log.
+                Do While (Not (elr) Is Nothing)
+                    ' Each record is disposed after use, before the next ReadEvent replaces it.
+                    Using (elr)
+                        Dim id As String = CStr(elr.Id)
+                        Select Case id
+                            Case ("200")
+                                myevent = Traduzioni.Traduci("log.schedule.start", Globals.m_LinguaAttiva)
+                                sca = True
+                            Case ("201")
+                                myevent = Traduzioni.Traduci("log.schedule.complete", Globals.m_LinguaAttiva)
+                                sca = True
+                            Case ("202")
+                                myevent = Traduzioni.Traduci("log.schedule.fail", Globals.m_LinguaAttiva)
+                                sca = True
+                            Case ("106")
+                                myevent = Traduzioni.Traduci("log.schedule.create", Globals.m_LinguaAttiva)
+                                sca = True
+                            Case ("141")
+                                myevent = Traduzioni.Traduci("log.schedule.delete", Globals.m_LinguaAttiva)
+                                sca = True
+                            Case Else
+                                sca = False
+                        End Select
+                        Dim eventRecordID As String = elr.RecordId.ToString
+                        ' A record is dropped when it is before DataRiferimento or after the moment
+                        ' reading began. DataRiferimento must be exactly yyyy-MM-dd, otherwise
+                        ' ParseExact throws and the outer Catch ends the whole read. A
+                        ' record with no TimeCreated makes the comparison Nothing, which If treats as
+                        ' False.
+                        If Date.ParseExact(DataRiferimento, "yyyy-MM-dd", CultureInfo.InvariantCulture) > elr.TimeCreated Or DataInizioLettura < elr.TimeCreated Then
                             sca = False
-                    End Select
-                    Dim eventRecordID As String = elr.RecordId.ToString
-                    ' A record is dropped when it is before DataRiferimento or after the moment
-                    ' reading began. DataRiferimento must be exactly yyyy-MM-dd, otherwise
-                    ' ParseExact throws and the outer Catch ends the whole read. A
-                    ' record with no TimeCreated makes the comparison Nothing, which If treats as
-                    ' False.
-                    If Date.ParseExact(DataRiferimento, "yyyy-MM-dd", CultureInfo.InvariantCulture) > elr.TimeCreated Or DataInizioLettura < elr.TimeCreated Then
-                        sca = False
-                    End If
-                    If sca Then
-                        ' TimeCreated.Value throws on a record without a timestamp, and the outer
-                        ' Catch then abandons the whole read.
-                        ScriviXml(CStr(elr.Id), "Schedule", elr.LevelDisplayName, elr.MachineName, Globals.m_PC, elr.ProviderName, elr.TimeCreated.Value, elr.FormatDescription, myevent, sev, 0, "", elr.ProviderId.ToString(), eventRecordID, "", -1, pathCompletoTemp)
-                    End If
-                End Using
-                elr = log.ReadEvent()
-            Loop
+                        End If
+                        If sca Then
+                            ' TimeCreated.Value throws on a record without a timestamp, and the outer
+                            ' Catch then abandons the whole read.
+                            ScriviXml(CStr(elr.Id), "Schedule", elr.LevelDisplayName, elr.MachineName, Globals.m_PC, elr.ProviderName, elr.TimeCreated.Value, elr.FormatDescription, myevent, sev, 0, "", elr.ProviderId.ToString(), eventRecordID, "", -1, pathCompletoTemp)
+                        End If
+                    End Using
+                    elr = log.ReadEvent()
+                Loop
+            End Using
 
             ' On an exception this is not reached, and the partial file stays in tmp.
             If File.Exists(pathCompletoTemp) Then
@@ -202,7 +203,7 @@ Partial Public Class Main
                                 If Globals.cts.Token.IsCancellationRequested Then
                                     Globals.ScriviTxt("IsCancellationRequested", "RegRemote")
                                     m_run = False
-                                    Exit While
+                                    Exit For
                                 End If
                             End While
                         End Using
@@ -370,6 +371,7 @@ Partial Public Class Main
                     ' qui il file è stato chiuso quindi si puo spostare
                     'sposto il file processato nella cartella di Archivio
                     Try
+                        If Globals.cts.Token.IsCancellationRequested Then Exit Try
                         Dim AppendoFile As String = Date.Now.Day & Date.Now.Month & Date.Now.Year & Date.Now.Hour & Date.Now.Minute & Date.Now.Second
                         Dim PathArchivio = Globals.GetStringa(percorsoLog, ".")
                         PathArchivio = Left(PathArchivio, PathArchivio.Length - 10) & "Archivio\"
@@ -515,6 +517,7 @@ Partial Public Class Main
                     ' qui il file è stato chiuso quindi si puo spostare
                     'sposto il file processato nella cartella di Archivio
                     Try
+                        If Globals.cts.Token.IsCancellationRequested Then Exit Try
                         Dim AppendoFile As String = Date.Now.Day & Date.Now.Month & Date.Now.Year & Date.Now.Hour & Date.Now.Minute & Date.Now.Second
                         Dim PathArchivio = Globals.GetStringa(percorsoLog, ".")
                         PathArchivio = Left(PathArchivio, PathArchivio.Length - 5) & "Archivio\"

@@ -106,12 +106,12 @@ Partial Public Class Main
                                 End If
                                 IdEvento += 1
 
-                                ' Exit Do leaves only the line loop. The partly read file is still
-                                ' archived below, and the For Each goes on to the next file.
+                                ' Exit For leaves the file loop. The partly read file is not
+                                ' archived, so it is read again, and no later file is opened.
                                 If cts.Token.IsCancellationRequested Then
                                     ScriviTxt("IsCancellationRequested", "RegRemote")
                                     m_run = False
-                                    Exit Do
+                                    Exit For
                                 End If
                             Catch ex As Microsoft.VisualBasic.FileIO.MalformedLineException
                                 ScriviTxt("Err Iperius: " & ex.Message, "RegRemote")
@@ -210,27 +210,26 @@ Partial Public Class Main
                                     If cts.Token.IsCancellationRequested Then
                                         ScriviTxt("IsCancellationRequested", "RegRemote")
                                         m_run = False
-                                        Exit Do
+                                        Exit For
                                     End If
                                 Catch ex As Microsoft.VisualBasic.FileIO.MalformedLineException
                                     ScriviTxt("Err TeamViewer Remote: " & ex.Message, "RegRemote")
 
                                 End Try
                             Loop
-                            Try
-                                Dim tempD As String = DateTime.Now.Day & DateTime.Now.Month & DateTime.Now.Year & DateTime.Now.Hour & DateTime.Now.Minute & DateTime.Now.Second
-                                ' The archive copy stays next to the original with a "_" suffix.
-                                ' Connections.txt is only looked up by its exact name, so the copy
-                                ' is not read again.
-                                System.IO.File.Copy(fileName, fileName & "_" & tempD)
-                                If System.IO.File.Exists(fileName & "_" & tempD) Then
-                                    System.IO.File.Delete(fileName)
-                                End If
-                            Catch ex As Exception
-                                ScriviTxt(Traduci("Err TeamViewer Remote", m_LinguaAttiva) & ex.Message, "RegRemote")
-                            End Try
-
                         End Using
+                        Try
+                            Dim tempD As String = DateTime.Now.Day & DateTime.Now.Month & DateTime.Now.Year & DateTime.Now.Hour & DateTime.Now.Minute & DateTime.Now.Second
+                            ' The archive copy stays next to the original with a "_" suffix.
+                            ' Connections.txt is only looked up by its exact name, so the copy
+                            ' is not read again.
+                            System.IO.File.Copy(fileName, fileName & "_" & tempD)
+                            If System.IO.File.Exists(fileName & "_" & tempD) Then
+                                System.IO.File.Delete(fileName)
+                            End If
+                        Catch ex As Exception
+                            ScriviTxt(Traduci("Err TeamViewer Remote", m_LinguaAttiva) & ex.Message, "RegRemote")
+                        End Try
 
 
                     End If
@@ -312,6 +311,8 @@ Partial Public Class Main
                 ScriviTxt(Traduci("tasktv.finetv", m_LinguaAttiva) & macchina, "RegRemote")
                 Dim temp1 As String = DateTime.Now.Day & DateTime.Now.Month & DateTime.Now.Year & DateTime.Now.Hour & DateTime.Now.Minute & DateTime.Now.Second
                 Try
+                    ' A log whose reading was cancelled is not archived, so it is read again.
+                    If cts.Token.IsCancellationRequested Then Exit Try
                     System.IO.File.Copy(Pathfout, Pathfout & "_" & temp1)
                     If System.IO.File.Exists(Pathfout & "_" & temp1) Then
                         System.IO.File.Delete(Pathfout)
@@ -441,8 +442,9 @@ Partial Public Class Main
                 End Using
                 Dim temp1 As String = DateTime.Now.Day & DateTime.Now.Month & DateTime.Now.Year & DateTime.Now.Hour & DateTime.Now.Minute & DateTime.Now.Second
                 Try
-                    ' The log is deleted only after its copy is confirmed. If the copy fails, the
-                    ' log stays and is re-read next time.
+                    ' The log is deleted only after its copy is confirmed. If the copy fails, or
+                    ' its reading was cancelled, the log stays and is re-read next time.
+                    If cts.Token.IsCancellationRequested Then Exit Try
                     System.IO.File.Copy(Pathfout, Pathfout & "_" & temp1)
                     If System.IO.File.Exists(Pathfout & "_" & temp1) Then
                         System.IO.File.Delete(Pathfout)

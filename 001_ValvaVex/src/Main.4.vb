@@ -81,6 +81,9 @@ Partial Public Class Main
             Case "Ago"
                 mese = "8"
 
+            Case "Aug"
+                mese = "8"
+
             Case "Set"
                 mese = "9"
 

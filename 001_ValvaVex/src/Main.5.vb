@@ -236,11 +236,12 @@ Partial Public Class Main
                     If e.EventRecord.Properties.Count > 6 Then
                         FolderPrefix = e.EventRecord.Properties(6).Value()?.ToString()
                     End If
-                    If e.EventRecord.Properties.Count > 11 Then
-                        objectName = e.EventRecord.Properties(11).Value()?.ToString()
+                    ' A 4656 holds the process at 15 and the access list at 9.
+                    If e.EventRecord.Properties.Count > If(f.IdEvento = "4656", 15, 11) Then
+                        objectName = e.EventRecord.Properties(If(f.IdEvento = "4656", 15, 11)).Value()?.ToString()
                     End If
-                    If e.EventRecord.Properties.Count > 8 Then
-                        accessMask = e.EventRecord.Properties(8).Value()?.ToString().TrimEnd()
+                    If e.EventRecord.Properties.Count > If(f.IdEvento = "4656", 9, 8) Then
+                        accessMask = e.EventRecord.Properties(If(f.IdEvento = "4656", 9, 8)).Value()?.ToString().TrimEnd()
                     End If
 
                 Catch ex As Exception

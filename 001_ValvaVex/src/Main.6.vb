@@ -31,98 +31,99 @@ Partial Public Class Main
 
 
             'scrittura xml
-            Dim elog As New EventLogReader(nomeFileLog, PathType.FilePath)
-            ' Records created after this moment were written while the scan was running.
-            Dim ultimaLettura As Date = Date.Now
-            ' ReadEvent returns Nothing at the end of the log, which ends the While loop.
-            Dim eventDetails As EventRecord = elog.ReadEvent
-            Dim lineeUtilita As String = String.Empty
-            Dim depth As Byte = 0
+            Using elog As New EventLogReader(nomeFileLog, PathType.FilePath)
+                ' Records created after this moment were written while the scan was running.
+                Dim ultimaLettura As Date = Date.Now
+                ' ReadEvent returns Nothing at the end of the log, which ends the While loop.
+                Dim eventDetails As EventRecord = elog.ReadEvent
+                Dim lineeUtilita As String = String.Empty
+                Dim depth As Byte = 0
 
-            While eventDetails IsNot Nothing
-                ' Each record is disposed before the next one is read, so only one record
-                ' handle is held at a time.
-                Using eventDetails
-                    'scrittura xml
-                    Dim idEvento As String = eventDetails.Id
-                    Dim msg As String = eventDetails.FormatDescription
-                    Dim logonType As String = String.Empty
-                    Dim logonProcess As String = String.Empty
-                    Dim userName As String = String.Empty
-                    Dim account As String = String.Empty
-                    ' RecordId is used as the process id, with "0" when the record has none.
-                    Dim processID As String = If(eventDetails.RecordId.HasValue, eventDetails.RecordId.Value.ToString, "0")
-                    Dim tmpProcess As String = eventDetails.FormatDescription
-                    Dim bScrivi As Boolean = False
+                While eventDetails IsNot Nothing
+                    ' Each record is disposed before the next one is read, so only one record
+                    ' handle is held at a time.
+                    Using eventDetails
+                        'scrittura xml
+                        Dim idEvento As String = eventDetails.Id
+                        Dim msg As String = eventDetails.FormatDescription
+                        Dim logonType As String = String.Empty
+                        Dim logonProcess As String = String.Empty
+                        Dim userName As String = String.Empty
+                        Dim account As String = String.Empty
+                        ' RecordId is used as the process id, with "0" when the record has none.
+                        Dim processID As String = If(eventDetails.RecordId.HasValue, eventDetails.RecordId.Value.ToString, "0")
+                        Dim tmpProcess As String = eventDetails.FormatDescription
+                        Dim bScrivi As Boolean = False
 
-                    If idEvento = "307" Then
-                        'documento xxxx -  stampato
-                        lineeUtilita = Traduzioni.Traduci("ideventi.307", m_LinguaAttiva)
+                        If idEvento = "307" Then
+                            'documento xxxx -  stampato
+                            lineeUtilita = Traduzioni.Traduci("ideventi.307", m_LinguaAttiva)
 
-                        bScrivi = True
-                        ' FormatDescription is rendered in the system language. The Italian
-                        ' marker selects the Italian patterns, and any other text falls back
-                        ' to the English ones.
-                        If InStr(tmpProcess, "di proprietà di ") > 0 Then
-                            logonType = "proprietà\sdi\s(\w+)\s"
-                            logonProcess = "stampato\ssu\s(.*?)\sattraverso"
-                            ' A pattern that does not match gives Groups(1).Value = "", not an
-                            ' exception, so the field stays empty. \w+ stops at the first
-                            ' non-word character. Example: "owned by user1 on \\PC was printed
-                            ' on Printer1 through port" gives userName "user1" and account
-                            ' "Printer1".
-                            userName = Regex.Match(msg, logonType).Groups(1).Value
-                            account = Regex.Match(msg, logonProcess).Groups(1).Value
-                        Else 'inglese
-                            logonType = "\bowned\sby\s(\w+)\s"
-                            logonProcess = "printed\son\s(.*?)\sthrough"
-                            userName = Regex.Match(msg, logonType).Groups(1).Value
-                            account = Regex.Match(msg, logonProcess).Groups(1).Value
+                            bScrivi = True
+                            ' FormatDescription is rendered in the system language. The Italian
+                            ' marker selects the Italian patterns, and any other text falls back
+                            ' to the English ones.
+                            If InStr(tmpProcess, "di proprietà di ") > 0 Then
+                                logonType = "proprietà\sdi\s(\S+)\s"
+                                logonProcess = "stampato\ssu\s(.*?)\sattraverso"
+                                ' A pattern that does not match gives Groups(1).Value = "", not an
+                                ' exception, so the field stays empty. \S+ stops at the first
+                                ' whitespace. Example: "owned by user1 on \\PC was printed
+                                ' on Printer1 through port" gives userName "user1" and account
+                                ' "Printer1".
+                                userName = Regex.Match(msg, logonType).Groups(1).Value
+                                account = Regex.Match(msg, logonProcess).Groups(1).Value
+                            Else 'inglese
+                                logonType = "\bowned\sby\s(\S+)\s"
+                                logonProcess = "printed\son\s(.*?)\sthrough"
+                                userName = Regex.Match(msg, logonType).Groups(1).Value
+                                account = Regex.Match(msg, logonProcess).Groups(1).Value
+                            End If
+
+                        ElseIf idEvento = "305" Then
+                            'documento xxxx -  eliminato è 307 il controllo
+                            lineeUtilita = Traduzioni.Traduci("ideventi.305", m_LinguaAttiva)
+
+                            bScrivi = True
+                            If InStr(tmpProcess, "I processi nella coda di stampa") > 0 Then
+                                logonProcess = "stampante\s(.*?)\s"
+                                account = Regex.Match(msg, logonProcess).Groups(1).Value
+                            Else 'inglese
+                                ' The lazy group ends at the first whitespace, so only the first
+                                ' word of a printer name is kept. "printer Printer1 were deleted"
+                                ' gives "Printer1".
+                                logonProcess = "printer\s(.*?)\s"
+                                account = Regex.Match(msg, logonProcess).Groups(1).Value
+                            End If
                         End If
 
-                    ElseIf idEvento = "305" Then
-                        'documento xxxx -  eliminato è 307 il controllo
-                        lineeUtilita = Traduzioni.Traduci("ideventi.305", m_LinguaAttiva)
-
-                        bScrivi = True
-                        If InStr(tmpProcess, "I processi nella coda di stampa") > 0 Then
-                            logonProcess = "stampante\s(.*?)\s"
-                            account = Regex.Match(msg, logonProcess).Groups(1).Value
-                        Else 'inglese
-                            ' The lazy group ends at the first whitespace, so only the first
-                            ' word of a printer name is kept. "printer Printer1 were deleted"
-                            ' gives "Printer1".
-                            logonProcess = "printer\s(.*?)\s"
-                            account = Regex.Match(msg, logonProcess).Groups(1).Value
+                        ' A record is skipped when it is older than DataRiferimento or newer than
+                        ' ultimaLettura. The dates pass through ToString and CDate, so a record with
+                        ' no TimeCreated throws and ends the scan.
+                        If CDate(DataRiferimento) > CDate(eventDetails.TimeCreated.ToString) Or ultimaLettura < CDate(eventDetails.TimeCreated.ToString) Then
+                            bScrivi = False
                         End If
-                    End If
+                        If bScrivi Then
+                            ScriviXml(eventDetails.Id, eventDetails.TaskDisplayName, eventDetails.LevelDisplayName, account, m_PC, userName,
+                                  eventDetails.TimeCreated.Value, eventDetails.FormatDescription, lineeUtilita, depth, 0, "", eventDetails.ProviderId.ToString, processID, "", -1, nomeCompletoFile)
+                        End If
 
-                    ' A record is skipped when it is older than DataRiferimento or newer than
-                    ' ultimaLettura. The dates pass through ToString and CDate, so a record with
-                    ' no TimeCreated throws and ends the scan.
-                    If CDate(DataRiferimento) > CDate(eventDetails.TimeCreated.ToString) Or ultimaLettura < CDate(eventDetails.TimeCreated.ToString) Then
-                        bScrivi = False
-                    End If
-                    If bScrivi Then
-                        ScriviXml(eventDetails.Id, eventDetails.TaskDisplayName, eventDetails.LevelDisplayName, account, m_PC, userName,
-                              eventDetails.TimeCreated.Value, eventDetails.FormatDescription, lineeUtilita, depth, 0, "", eventDetails.ProviderId.ToString, processID, "", -1, nomeCompletoFile)
-                    End If
-
-                    ' Cancellation is checked after every record, so a cancelled scan leaves
-                    ' its partial file in tmp and never moves it.
+                        ' Cancellation is checked after every record, so a cancelled scan leaves
+                        ' its partial file in tmp and never moves it.
+                        If cts.Token.IsCancellationRequested = True Then
+                            ScriviTxt("IsCancellationRequested", "RegPrint")
+                            m_run = False
+                            Exit While
+                        End If
+                    End Using
                     If cts.Token.IsCancellationRequested = True Then
                         ScriviTxt("IsCancellationRequested", "RegPrint")
                         m_run = False
                         Exit While
                     End If
-                End Using
-                If cts.Token.IsCancellationRequested = True Then
-                    ScriviTxt("IsCancellationRequested", "RegPrint")
-                    m_run = False
-                    Exit While
-                End If
-                eventDetails = elog.ReadEvent()
-            End While
+                    eventDetails = elog.ReadEvent()
+                End While
+            End Using
 
             ' If no record matched, there may be no file, which is why the Move is guarded.
             ' File.Move does not overwrite, so CreaNomeFile must give a name not already in
@@ -158,140 +159,141 @@ Partial Public Class Main
             Dim nomeCompletoFile As String = percorsoTmp & nomeFile
 
             'scrittura xml
-            Dim elog As New EventLogReader(nomeFileLog, PathType.FilePath)
-            Dim ultimaLettura As Date = Date.Now
-            Dim eventDetails As EventRecord = elog.ReadEvent
-            Dim lineeUtilita As String = String.Empty
-            Dim depth As Byte = 0
+            Using elog As New EventLogReader(nomeFileLog, PathType.FilePath)
+                Dim ultimaLettura As Date = Date.Now
+                Dim eventDetails As EventRecord = elog.ReadEvent
+                Dim lineeUtilita As String = String.Empty
+                Dim depth As Byte = 0
 
-            While eventDetails IsNot Nothing
-                Using eventDetails
-                    'scrittura xml
-                    Dim idEvento As String = eventDetails.Id
-                    Dim msg As String = eventDetails.FormatDescription
-                    Dim nomeBatch As String = String.Empty
-                    Dim logonType As String = String.Empty
-                    Dim logonProcess As String = String.Empty
-                    Dim userName As String = String.Empty
-                    Dim account As String = String.Empty
-                    Dim processID As String = If(eventDetails.RecordId.HasValue, eventDetails.RecordId.Value.ToString, "0")
-                    Dim tmpProcess As String = String.Empty
-                    Dim commandName As String = String.Empty
-                    Dim commandInvocation As String = String.Empty
-                    Dim tmpdesc As String = eventDetails.FormatDescription
-                    Dim bScrivi As Boolean = False
+                While eventDetails IsNot Nothing
+                    Using eventDetails
+                        'scrittura xml
+                        Dim idEvento As String = eventDetails.Id
+                        Dim msg As String = eventDetails.FormatDescription
+                        Dim nomeBatch As String = String.Empty
+                        Dim logonType As String = String.Empty
+                        Dim logonProcess As String = String.Empty
+                        Dim userName As String = String.Empty
+                        Dim account As String = String.Empty
+                        Dim processID As String = If(eventDetails.RecordId.HasValue, eventDetails.RecordId.Value.ToString, "0")
+                        Dim tmpProcess As String = String.Empty
+                        Dim commandName As String = String.Empty
+                        Dim commandInvocation As String = String.Empty
+                        Dim tmpdesc As String = eventDetails.FormatDescription
+                        Dim bScrivi As Boolean = False
 
-                    ' Every other id leaves bScrivi False, and the date check below can only
-                    ' clear it.
-                    If idEvento = "4103" Then ' operational log , ricerca comando da eseguire
+                        ' Every other id leaves bScrivi False, and the date check below can only
+                        ' clear it.
+                        If idEvento = "4103" Then ' operational log , ricerca comando da eseguire
 
-                        bScrivi = True
-
-
-                        ' "Contesto" appears only in the Italian rendering of the message, so
-                        ' its presence selects the Italian field labels.
-                        If InStr(tmpdesc, "Contesto") > 0 Then 'se italiano
-                            Dim params As New Dictionary(Of String, String) From {
-                                {"Gravità", "Gravità\s=\s(.+?)\n"},
-                                {"CommandInvocation", "CommandInvocation\((.+?)\):"},
-                                {"Nome host", "Nome host\s=\s(.+?)\n"},
-                                {"Tipo comando", "Tipo comando\s=\s(.+?)\n"},
-                                {"Nome comando", "Nome comando\s=\s(.+?)\n"},
-                                {"ID host", "ID host\s=\s(.+?)\n"},
-                                {"Applicazione host", "Applicazione host\s=\s(.+?)\n"},
-                                {"Utente", "Utente\s=\s(.+?)\n"},
-                                {"Numero di sequenza", "Numero di sequenza\s=\s(.+?)$"}
-                            }
-
-                            ' Each pattern captures up to \n. Because . also matches \r, a
-                            ' CRLF line keeps a trailing \r, which TrimEnd removes.
-                            For Each param In params
-                                Dim paramValue As String = Regex.Match(msg, param.Value).Groups(1).Value
-                                Console.WriteLine("{0}: {1}", param.Key, paramValue)
-                                If param.Key = "Nome host" Then
-                                    account = paramValue.TrimEnd
-                                ElseIf param.Key = "Utente" Then
-                                    userName = paramValue.TrimEnd
-                                ElseIf param.Key = "Tipo comando" Then
-                                    commandName = paramValue.TrimEnd
-                                ElseIf param.Key = "CommandInvocation" Then
-                                    commandInvocation = paramValue.TrimEnd
-                                ElseIf param.Key = "Nome comando" And commandInvocation = "" Then
-                                    commandInvocation = paramValue.TrimEnd
-                                ElseIf param.Key = "Numero di sequenza" Then
-                                    paramValue.TrimEnd()
-                                End If
-                            Next
-
-                            lineeUtilita = "PowerShell: " & account & " " & Left(commandInvocation, 50)
-
-                            'La stringa CommandInvocation è solitamente un po' più specificativa e precisa
-
-                        Else
-
-                            ' English labels, used whenever the Italian marker is absent. The
-                            ' same \r and ordering rules apply.
-                            Dim params As New Dictionary(Of String, String) From {
-                                {"Severity", "Severity\s=\s(.+?)\n"},
-                                {"CommandInvocation", "CommandInvocation\((.+?)\):"},
-                                {"Host Name", "Host Name\s=\s(.+?)\n"},
-                                {"Command Type", "Command Type\s=\s(.+?)\n"},
-                                {"Command Name", "Command Name\s=\s(.+?)\n"},
-                                {"Host Id", "Host Id\s=\s(.+?)\n"},
-                                {"Host Application", "Host Application\s=\s(.+?)\n"},
-                                {"User", "User\s=\s(.+?)\n"},
-                                {"Sequence Number", "Sequence Number\s=\s(.+?)$"}
-                            }
-
-                            ' A field whose label is missing yields "", so the XML gets empty
-                            ' values rather than an error.
-                            For Each param In params
-                                Dim paramValue As String = Regex.Match(msg, param.Value).Groups(1).Value
-                                Console.WriteLine("{0}: {1}", param.Key, paramValue)
-                                If param.Key = "Host Name" Then
-                                    account = paramValue.TrimEnd
-                                ElseIf param.Key = "User" Then
-                                    userName = paramValue.TrimEnd
-                                ElseIf param.Key = "Command Type" Then
-                                    commandName = paramValue.TrimEnd
-                                ElseIf param.Key = "CommandInvocation" Then
-                                    commandInvocation = paramValue.TrimEnd
-                                ElseIf param.Key = "Command Name" And commandInvocation = "" Then
-                                    commandInvocation = paramValue.TrimEnd
-                                ElseIf param.Key = "Sequence Number" Then
-                                    paramValue.TrimEnd()
-                                End If
-                            Next
+                            bScrivi = True
 
 
-                            lineeUtilita = "PowerShell: " & account & " " & Left(commandInvocation, 50)
-                            'La stringa CommandInvocation è solitamente un po' più specificativa e precisa
+                            ' "Contesto" appears only in the Italian rendering of the message, so
+                            ' its presence selects the Italian field labels.
+                            If InStr(tmpdesc, "Contesto") > 0 Then 'se italiano
+                                Dim params As New Dictionary(Of String, String) From {
+                                    {"Gravità", "Gravità\s=\s(.+?)\n"},
+                                    {"CommandInvocation", "CommandInvocation\((.+?)\):"},
+                                    {"Nome host", "Nome host\s=\s(.+?)\n"},
+                                    {"Tipo comando", "Tipo comando\s=\s(.+?)\n"},
+                                    {"Nome comando", "Nome comando\s=\s(.+?)\n"},
+                                    {"ID host", "ID host\s=\s(.+?)\n"},
+                                    {"Applicazione host", "Applicazione host\s=\s(.+?)\n"},
+                                    {"Utente", "Utente\s=\s(.+?)\n"},
+                                    {"Numero di sequenza", "Numero di sequenza\s=\s(.+?)$"}
+                                }
+
+                                ' Each pattern captures up to \n. Because . also matches \r, a
+                                ' CRLF line keeps a trailing \r, which TrimEnd removes.
+                                For Each param In params
+                                    Dim paramValue As String = Regex.Match(msg, param.Value).Groups(1).Value
+                                    Console.WriteLine("{0}: {1}", param.Key, paramValue)
+                                    If param.Key = "Nome host" Then
+                                        account = paramValue.TrimEnd
+                                    ElseIf param.Key = "Utente" Then
+                                        userName = paramValue.TrimEnd
+                                    ElseIf param.Key = "Tipo comando" Then
+                                        commandName = paramValue.TrimEnd
+                                    ElseIf param.Key = "CommandInvocation" Then
+                                        commandInvocation = paramValue.TrimEnd
+                                    ElseIf param.Key = "Nome comando" And commandInvocation = "" Then
+                                        commandInvocation = paramValue.TrimEnd
+                                    ElseIf param.Key = "Numero di sequenza" Then
+                                        paramValue.TrimEnd()
+                                    End If
+                                Next
+
+                                lineeUtilita = "PowerShell: " & account & " " & Left(commandInvocation, 50)
+
+                                'La stringa CommandInvocation è solitamente un po' più specificativa e precisa
+
+                            Else
+
+                                ' English labels, used whenever the Italian marker is absent. The
+                                ' same \r and ordering rules apply.
+                                Dim params As New Dictionary(Of String, String) From {
+                                    {"Severity", "Severity\s=\s(.+?)\n"},
+                                    {"CommandInvocation", "CommandInvocation\((.+?)\):"},
+                                    {"Host Name", "Host Name\s=\s(.+?)\n"},
+                                    {"Command Type", "Command Type\s=\s(.+?)\n"},
+                                    {"Command Name", "Command Name\s=\s(.+?)\n"},
+                                    {"Host Id", "Host Id\s=\s(.+?)\n"},
+                                    {"Host Application", "Host Application\s=\s(.+?)\n"},
+                                    {"User", "User\s=\s(.+?)\n"},
+                                    {"Sequence Number", "Sequence Number\s=\s(.+?)$"}
+                                }
+
+                                ' A field whose label is missing yields "", so the XML gets empty
+                                ' values rather than an error.
+                                For Each param In params
+                                    Dim paramValue As String = Regex.Match(msg, param.Value).Groups(1).Value
+                                    Console.WriteLine("{0}: {1}", param.Key, paramValue)
+                                    If param.Key = "Host Name" Then
+                                        account = paramValue.TrimEnd
+                                    ElseIf param.Key = "User" Then
+                                        userName = paramValue.TrimEnd
+                                    ElseIf param.Key = "Command Type" Then
+                                        commandName = paramValue.TrimEnd
+                                    ElseIf param.Key = "CommandInvocation" Then
+                                        commandInvocation = paramValue.TrimEnd
+                                    ElseIf param.Key = "Command Name" And commandInvocation = "" Then
+                                        commandInvocation = paramValue.TrimEnd
+                                    ElseIf param.Key = "Sequence Number" Then
+                                        paramValue.TrimEnd()
+                                    End If
+                                Next
+
+
+                                lineeUtilita = "PowerShell: " & account & " " & Left(commandInvocation, 50)
+                                'La stringa CommandInvocation è solitamente un po' più specificativa e precisa
+
+                            End If
 
                         End If
-
-                    End If
-                    If CDate(DataRiferimento) > CDate(eventDetails.TimeCreated.ToString) Or ultimaLettura < CDate(eventDetails.TimeCreated.ToString) Then
-                        bScrivi = False
-                    End If
-                    If bScrivi Then
-                        ScriviXml(eventDetails.Id, eventDetails.TaskDisplayName, eventDetails.LevelDisplayName, account, m_PC, userName,
-                              eventDetails.TimeCreated.Value, eventDetails.FormatDescription, lineeUtilita, depth, 0, "", eventDetails.ProviderId.ToString, processID, "", -1, nomeCompletoFile)
-                    End If
+                        If CDate(DataRiferimento) > CDate(eventDetails.TimeCreated.ToString) Or ultimaLettura < CDate(eventDetails.TimeCreated.ToString) Then
+                            bScrivi = False
+                        End If
+                        If bScrivi Then
+                            ScriviXml(eventDetails.Id, eventDetails.TaskDisplayName, eventDetails.LevelDisplayName, account, m_PC, userName,
+                                  eventDetails.TimeCreated.Value, eventDetails.FormatDescription, lineeUtilita, depth, 0, "", eventDetails.ProviderId.ToString, processID, "", -1, nomeCompletoFile)
+                        End If
 
 
+                        If cts.Token.IsCancellationRequested = True Then
+                            ScriviTxt("IsCancellationRequested", "RegPS")
+                            m_run = False
+                            Exit While
+                        End If
+                    End Using
                     If cts.Token.IsCancellationRequested = True Then
                         ScriviTxt("IsCancellationRequested", "RegPS")
                         m_run = False
                         Exit While
                     End If
-                End Using
-                If cts.Token.IsCancellationRequested = True Then
-                    ScriviTxt("IsCancellationRequested", "RegPS")
-                    m_run = False
-                    Exit While
-                End If
-                eventDetails = elog.ReadEvent()
-            End While
+                    eventDetails = elog.ReadEvent()
+                End While
+            End Using
 
             If IO.File.Exists(nomeCompletoFile) Then
                 IO.File.Move(nomeCompletoFile, percorsoOut & nomeFile)
@@ -325,61 +327,62 @@ Partial Public Class Main
 
 
             'scrittura xml
-            Dim elog As New EventLogReader(nomeFileLog, PathType.FilePath)
-            Dim ultimaLettura As Date = Date.Now
-            Dim eventDetails As EventRecord = elog.ReadEvent
-            Dim lineeUtilita As String = String.Empty
-            Dim depth As Byte = 0
+            Using elog As New EventLogReader(nomeFileLog, PathType.FilePath)
+                Dim ultimaLettura As Date = Date.Now
+                Dim eventDetails As EventRecord = elog.ReadEvent
+                Dim lineeUtilita As String = String.Empty
+                Dim depth As Byte = 0
 
-            While eventDetails IsNot Nothing
-                Using eventDetails
-                    'scrittura xml
-                    Dim idEvento As String = eventDetails.Id
-                    Dim bScrivi As Boolean = False
+                While eventDetails IsNot Nothing
+                    Using eventDetails
+                        'scrittura xml
+                        Dim idEvento As String = eventDetails.Id
+                        Dim bScrivi As Boolean = False
 
 
-                    ' Ids other than 21, 23, 24 and 25 are never written.
-                    If idEvento = "25" Then
-                        'Riconnessione ad una sessione RDP 25
-                        lineeUtilita = Traduzioni.Traduci("log.rdp.reconn", m_LinguaAttiva)
-                        bScrivi = True
-                    ElseIf idEvento = "24" Then
-                        'Disconnessione da sessione RDP 24
-                        lineeUtilita = Traduzioni.Traduci("log.rdp.disconn", m_LinguaAttiva)
-                        bScrivi = True
-                    ElseIf idEvento = "21" Then
-                        'Connessione ad una sessione RDP 21
-                        lineeUtilita = Traduzioni.Traduci("log.rdp.conn", m_LinguaAttiva)
-                        bScrivi = True
-                    ElseIf idEvento = "23" Then
-                        'Disconnessione (logoff) da sessione RDP 23
-                        lineeUtilita = Traduzioni.Traduci("log.rdp.logoff", m_LinguaAttiva)
-                        bScrivi = True
-                    End If
+                        ' Ids other than 21, 23, 24 and 25 are never written.
+                        If idEvento = "25" Then
+                            'Riconnessione ad una sessione RDP 25
+                            lineeUtilita = Traduzioni.Traduci("log.rdp.reconn", m_LinguaAttiva)
+                            bScrivi = True
+                        ElseIf idEvento = "24" Then
+                            'Disconnessione da sessione RDP 24
+                            lineeUtilita = Traduzioni.Traduci("log.rdp.disconn", m_LinguaAttiva)
+                            bScrivi = True
+                        ElseIf idEvento = "21" Then
+                            'Connessione ad una sessione RDP 21
+                            lineeUtilita = Traduzioni.Traduci("log.rdp.conn", m_LinguaAttiva)
+                            bScrivi = True
+                        ElseIf idEvento = "23" Then
+                            'Disconnessione (logoff) da sessione RDP 23
+                            lineeUtilita = Traduzioni.Traduci("log.rdp.logoff", m_LinguaAttiva)
+                            bScrivi = True
+                        End If
 
-                    ' Nullable.ToString gives "" when RecordId has no value, whereas the other
-                    ' readers use "0" in that case.
-                    Dim processID As String = eventDetails.RecordId.ToString
-                    If CDate(DataRiferimento) > CDate(eventDetails.TimeCreated.ToString) Or ultimaLettura < CDate(eventDetails.TimeCreated.ToString) Then
-                        bScrivi = False
-                    End If
-                    If bScrivi Then
-                        ' The task name is fixed as "rdp". The machine name goes in the
-                        ' account slot and the provider name in the user slot.
-                        ScriviXml(eventDetails.Id, "rdp", eventDetails.LevelDisplayName, eventDetails.MachineName, m_PC, eventDetails.ProviderName,
-                              eventDetails.TimeCreated.Value, eventDetails.FormatDescription, lineeUtilita, depth, 0, "", eventDetails.ProviderId.ToString, processID, "", -1, nomeCompletoFile)
-                    End If
+                        ' Nullable.ToString gives "" when RecordId has no value, whereas the other
+                        ' readers use "0" in that case.
+                        Dim processID As String = eventDetails.RecordId.ToString
+                        If CDate(DataRiferimento) > CDate(eventDetails.TimeCreated.ToString) Or ultimaLettura < CDate(eventDetails.TimeCreated.ToString) Then
+                            bScrivi = False
+                        End If
+                        If bScrivi Then
+                            ' The task name is fixed as "rdp". The machine name goes in the
+                            ' account slot and the provider name in the user slot.
+                            ScriviXml(eventDetails.Id, "rdp", eventDetails.LevelDisplayName, eventDetails.MachineName, m_PC, eventDetails.ProviderName,
+                                  eventDetails.TimeCreated.Value, eventDetails.FormatDescription, lineeUtilita, depth, 0, "", eventDetails.ProviderId.ToString, processID, "", -1, nomeCompletoFile)
+                        End If
 
-                    ' This is the only cancellation check in this loop, and it runs after each
-                    ' record.
-                    If cts.Token.IsCancellationRequested = True Then
-                        ScriviTxt("IsCancellationRequested", "RegRDP")
-                        m_run = False
-                        Exit While
-                    End If
-                End Using
-                eventDetails = elog.ReadEvent()
-            End While
+                        ' This is the only cancellation check in this loop, and it runs after each
+                        ' record.
+                        If cts.Token.IsCancellationRequested = True Then
+                            ScriviTxt("IsCancellationRequested", "RegRDP")
+                            m_run = False
+                            Exit While
+                        End If
+                    End Using
+                    eventDetails = elog.ReadEvent()
+                End While
+            End Using
 
             If IO.File.Exists(nomeCompletoFile) Then
                 IO.File.Move(nomeCompletoFile, percorsoOut & nomeFile)

@@ -65,13 +65,13 @@ Partial Public Class Main
                 Scrivi = Blog.Localizer.Traduzioni.Traduci("ideventi.307", m_LinguaAttiva)
 
                 If InStr(messaggio, "di proprietà di ") > 0 Then
-                    patternuserid = "proprietà\sdi\s(\w+)\s"
+                    patternuserid = "proprietà\sdi\s(\S+)\s"
                     patternstampante = "stampato\ssu\s(.*?)\sattraverso"
-                    ' The user capture is \w+, so it stops at the first dot, hyphen or space. When
+                    ' The user capture is \S+, so it stops at the first space. When
                     ' nothing matches, Groups(1).Value is an empty string, not Nothing.
                     useridrif = Regex.Match(mess, patternuserid).Groups(1).Value
                 Else
-                    patternuserid = "\bowned\sby\s(\w+)\s"
+                    patternuserid = "\bowned\sby\s(\S+)\s"
                     patternstampante = "printed\son\s(.*?)\sthrough"
                     useridrif = Regex.Match(mess, patternuserid).Groups(1).Value
                     stampante = Regex.Match(mess, patternstampante).Groups(1).Value
@@ -152,10 +152,9 @@ Partial Public Class Main
         Dim DataMatch As String = Format(d, "yyyy-MM-dd HH:mm:ss")
         Dim vMese As Integer = d.Month
         Dim vAnno As Integer = d.Year
-        ' The division is floating point and CInt rounds to the nearest integer. Day 1 gives 0.14,
-        ' so week 1. Day 10 gives 1.43, so week 2. Day 11 gives 1.57, so week 3. Day 366 gives
-        ' 52.29, so week 53.
-        Dim vWeek As Integer = CInt(d.DayOfYear / 7) + 1
+        ' Seven-day weeks counted from 1 January: days 1 to 7 are week 1, days 8 to 14 week 2, and
+        ' days 365 and 366 week 53.
+        Dim vWeek As Integer = (d.DayOfYear - 1) \ 7 + 1
         Dim vGiorno As Integer = d.Day
 
         CriptaTrack(id, cat, pc, _
@@ -396,6 +395,7 @@ Partial Public Class Main
             ' set.
             If String.IsNullOrEmpty(currentFilename) Then currentFilename = RicreaNomeFile()
 
+            ' The moment reading begins, the next run's reference once this one has read to the end.
             Dim dataDt As DateTime = DateTime.Now
             Dim dataUT As DateTime = ConvertiData(DataRiferimento)
 
@@ -444,6 +444,9 @@ Partial Public Class Main
 
             End Using
 
+            ' In a custom format, "/" is the culture's date separator, so ConvertiData must read
+            ' back the same form. After a failure the reference stays, and the next run reads again.
+            DataRiferimento = dataDt.ToString("dd/MM/yyyy HH:mm:ss")
             ScriviTxt(Blog.Localizer.Traduzioni.Traduci("taskmachine.finetask", m_LinguaAttiva) + MacchinaX, "Reg")
 
         Catch ex As Exception
@@ -454,10 +457,6 @@ Partial Public Class Main
 
         Finally
 
-            ' Finally runs after a failure too, so the next run starts from this moment in either
-            ' case. In a custom format, "/" is the culture's date separator, so ConvertiData must
-            ' read back the same form.
-            DataRiferimento = DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss")
             ScriviTxt(Blog.Localizer.Traduzioni.Traduci("taskmachine.chisuratask", m_LinguaAttiva) + MacchinaX, "Reg")
             IsLoading = False
 

@@ -120,8 +120,8 @@ Partial Public Class Main
                 Dim nomeWs As String = String.Empty
                 Dim AllowRegisters As Boolean = False
                 Try
-                    If InStr(tipoMess, "Login") < 1 Then nomeLog = BlogEvents.TransEvents.CercaNomeLog(tipoMess, eventoLog.ContainerLog, 0, idEvento, lType)
-                    If String.IsNullOrEmpty(nomeLog) And InStr(tipoMess, "Logoff") < 1 Then nomeLog = BlogEvents.TransEvents.CercaNomeLog(tipoMess, eventoLog.ContainerLog, 0, idEvento, lType)
+                    If InStr(tipoMess, "login") < 1 Then nomeLog = BlogEvents.TransEvents.CercaNomeLog(tipoMess, eventoLog.ContainerLog, 0, idEvento, lType)
+                    If String.IsNullOrEmpty(nomeLog) And InStr(tipoMess, "logoff") < 1 Then nomeLog = BlogEvents.TransEvents.CercaNomeLog(tipoMess, eventoLog.ContainerLog, 0, idEvento, lType)
                     IsLogin = BlogEvents.TransEvents.CercaNomeLog(tipoMess, eventoLog.ContainerLog, 1, idEvento, lType)
                     If userLog Is Nothing Then userLog = String.Empty
                 Catch ex As Exception
@@ -229,8 +229,8 @@ Partial Public Class Main
                 Dim PCreatorProcessId As String = String.Empty
                 Dim PCreatorProcessName As String = String.Empty
                 Dim PTokenElevationType As String = String.Empty
-                ' For 4688/4689, the origin and target fields search the same labels. Both sets
-                ' therefore take the first match in the message and hold the same values.
+                ' For 4688/4689, the origin and target fields search the same labels: the origin in the
+                ' whole message, the target after the creator's logon id, where the target subject stands.
                 If idEvento = "4688" OrElse idEvento = "4689" Then  ' nome processo	ProcessName
                     OrEsterno = True
                     Dim oriSid As String = CercaInMessaggio(tipoMess, "idsicurezza:", ":")
@@ -241,14 +241,15 @@ Partial Public Class Main
                     If String.IsNullOrEmpty(oriAccount) Then oriAccount = CercaInMessaggio(tipoMess, "accountname:", ":")
                     oriLuid = CercaInMessaggio(tipoMess, "idaccesso:", ":")
                     If String.IsNullOrEmpty(oriLuid) Then oriLuid = CercaInMessaggio(tipoMess, "logonid:", ":")
-                    targUser = CercaInMessaggio(tipoMess, "idsicurezza:", ":")
-                    If String.IsNullOrEmpty(targUser) Then targUser = CercaInMessaggio(tipoMess, "securityid:", ":")
-                    targDomain = CercaInMessaggio(tipoMess, "dominioaccount:", ":")
-                    If String.IsNullOrEmpty(targDomain) Then targDomain = CercaInMessaggio(tipoMess, "accountdomain:", ":")
-                    targAccount = CercaInMessaggio(tipoMess, "nomeaccount:", ":")
-                    If String.IsNullOrEmpty(targAccount) Then targAccount = CercaInMessaggio(tipoMess, "accountname:", ":")
-                    targID = CercaInMessaggio(tipoMess, "idaccesso:", ":")
-                    If String.IsNullOrEmpty(targID) Then targID = CercaInMessaggio(tipoMess, "logonid:", ":")
+                    Dim tipoTarget As String = Mid(tipoMess, Math.Max(InStr(tipoMess, "idaccesso:"), InStr(tipoMess, "logonid:")) + 1)
+                    targUser = CercaInMessaggio(tipoTarget, "idsicurezza:", ":")
+                    If String.IsNullOrEmpty(targUser) Then targUser = CercaInMessaggio(tipoTarget, "securityid:", ":")
+                    targDomain = CercaInMessaggio(tipoTarget, "dominioaccount:", ":")
+                    If String.IsNullOrEmpty(targDomain) Then targDomain = CercaInMessaggio(tipoTarget, "accountdomain:", ":")
+                    targAccount = CercaInMessaggio(tipoTarget, "nomeaccount:", ":")
+                    If String.IsNullOrEmpty(targAccount) Then targAccount = CercaInMessaggio(tipoTarget, "accountname:", ":")
+                    targID = CercaInMessaggio(tipoTarget, "idaccesso:", ":")
+                    If String.IsNullOrEmpty(targID) Then targID = CercaInMessaggio(tipoTarget, "logonid:", ":")
                     PProcessId = CercaInMessaggio(tipoMess, "idnuovoprocesso:", ":")
                     If String.IsNullOrEmpty(PProcessId) Then PProcessId = CercaInMessaggio(tipoMess, "newprocessid:", ":")
                     If String.IsNullOrEmpty(PProcessId) Then PProcessId = CercaInMessaggio(tipoMess, "idprocesso:", ":")
@@ -298,8 +299,8 @@ Partial Public Class Main
                 If processiList.Any(Function(µ) (ExeName).Contains(µ)) Then AllowRegisters = False
                 If recId = 0 Then recId = eventoLog.TimeCreated.Value.Millisecond
                 ' For file-access events, the property indexes are fixed at 6 (object path), 11
-                ' (process) and 8 (access flag). If one is missing, the path resets to "" but
-                ' fields already read keep their values.
+                ' (process) and 8 (access flag), 15 and 9 for a 4656. If one is missing, the path
+                ' resets to "" but fields already read keep their values.
                 If {"4663", "4656", "4670", "4659"}.Contains(idEvento) Then
                     Categoria = "File System"
                     nomeLog = "Login: File Access"
@@ -309,8 +310,8 @@ Partial Public Class Main
                     Try
 
                         cartella = eventoLog.Properties(6).Value.ToString
-                        File_Share = eventoLog.Properties(11).Value.ToString
-                        flagNum = eventoLog.Properties(8).Value.ToString().TrimEnd()
+                        File_Share = eventoLog.Properties(If(idEvento = "4656", 15, 11)).Value.ToString
+                        flagNum = eventoLog.Properties(If(idEvento = "4656", 9, 8)).Value.ToString().TrimEnd()
                     Catch ex As Exception
                         cartella = ""
                         ScriviTxt("Error Properties(6): " & ex.Message, "Reg")
@@ -467,9 +468,8 @@ Partial Public Class Main
         Dim mydate As String = Format(d, "yyyy-MM-dd HH:mm:ss").ToString.Replace(".", ":")
         Dim myMonth = d.Month
         Dim myYear = d.Year
-        ' CInt rounds to nearest, with halves going to even. Day 3 gives 0.43, so week 1; day 4
-        ' gives 0.57, so week 2; day 10 gives 1.43, so week 2.
-        Dim myWeek = CInt(d.DayOfYear / 7) + 1
+        ' Seven-day weeks counted from 1 January: days 1 to 7 are week 1, day 8 starts week 2.
+        Dim myWeek = (d.DayOfYear - 1) \ 7 + 1
         Dim MyDay = d.Day
         ' The origin is cut to 50 characters before storage.
         VaieCripta(id, cat, tipo, Microsoft.VisualBasic.Left(orig, 50), pc, utente, mydate, mess, nome, IsLogin, IsAdmin, NomeAdmin, idaccesso, myMonth, myYear, myWeek, MyDay, EventRecord, cID, lType, name)
@@ -483,9 +483,9 @@ Partial Public Class Main
                                   , xData As String, xMsg As String, xNome As String, xlogin As String, xadmin As String _
                                   , xnomeadmin As String, xidaccesso As String, xMese As Integer, xAnno As Integer, xWeek As Integer _
                                   , xGiorno As Integer, xRecord As String, xCid As String, xTypeLogon As Integer, filename As String)
-        ' There are at most three attempts, one second apart, and only IOException is retried. If
-        ' the third attempt also throws IOException, the loop ends with nothing logged. Any other
-        ' exception is logged under "RegInfo". In both cases the entry is not written.
+        ' There are at most three attempts, one second apart, and only IOException is retried. The
+        ' third attempt's IOException, like any other exception, is logged under "RegInfo". In both
+        ' cases the entry is not written.
         Dim maxRetries = 3
         Dim retryDelayMs = 1000
         Dim attempt = 0
@@ -582,7 +582,7 @@ Partial Public Class Main
                     ' Save the document to a file.
                     doc.WriteTo(wr)
                 End Using
-            Catch ex As IOException When attempt < maxRetries
+            Catch ex As IOException When attempt < maxRetries - 1
                 attempt += 1
 
                 Thread.Sleep(retryDelayMs)

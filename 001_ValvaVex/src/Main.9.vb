@@ -49,11 +49,12 @@ Partial Public Class Main
                     Dim Installato = InstalledPrograms(i).Installed
                     Dim TodayDate As Date = Date.Now.Date
 
-                    ' Only a non-empty value is converted. CDate throws on text it cannot parse,
-                    ' and the outer Catch then abandons the rest of this machine's list.
+                    ' Only a non-empty value is converted. Text that does not parse as a date is
+                    ' kept as it is, and the loop goes on with the rest of this machine's list.
                     If Installato <> "" Then
                         Installato = FormattaData(Installato)
-                        Dim DataInstallazione As Date = CDate(Installato)
+                        Dim DataInstallazione As Date
+                        Date.TryParse(Installato, DataInstallazione)
                     End If
 
                     Dim Controllo = "C"
@@ -457,14 +458,15 @@ Public Class UpdateManager
     End Sub
 
     ''' <summary>
-    ''' Call once per instance: each call adds another handler, so repeated calls run the completion
-    ''' handler once per call.
+    ''' The handler is removed before it is added, so repeated calls run the completion handler once
+    ''' per check.
     ''' </summary>
     Public Sub CheckForUpdates()
         Try
 
 
             ' Controlla asincronamente gli aggiornamenti
+            RemoveHandler controller.CheckForUpdateCompleted, AddressOf Controller_CheckForUpdateCompleted
             AddHandler controller.CheckForUpdateCompleted, AddressOf Controller_CheckForUpdateCompleted
             controller.CheckForUpdateAsync()
 
@@ -487,8 +489,9 @@ Public Class UpdateManager
                 Dim updateController = CType(sender, Kjs.AppLife.Update.Controller.UpdateController)
                 If updateController.CurrentUpdate IsNot Nothing Then
                     ScriviTxt("Aggiornamento disponibile alla versione: " & updateController.CurrentUpdate.Version.ToString(), "RegAppLife")
-                    ' The download handler is attached on each completed check, so each check that
-                    ' finds an update adds one more handler.
+                    ' The download handler is removed before it is attached, so it runs once per
+                    ' download however many checks found an update.
+                    RemoveHandler updateController.DownloadUpdateCompleted, AddressOf Controller_DownloadUpdateCompleted
                     AddHandler updateController.DownloadUpdateCompleted, AddressOf Controller_DownloadUpdateCompleted
                     updateController.DownloadUpdateAsync()
                 Else

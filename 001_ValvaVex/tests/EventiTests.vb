@@ -27,12 +27,19 @@ Public Class EventiTests
                "S-1-5-21-1", "mario", "PC", "0x1234", "Security", "File", oggetto, "0x1f0", "%%4417", "0x2", "", processo)
     End Sub
 
+    ' 4656 with the object folder at 6, the access list at 9 and the process at 15.
+    Private Shared Sub Richiesta(oggetto As String, processo As String)
+        Scrivi("Security", 4656, 0, "Microsoft-Windows-Security-Auditing", "A handle to an object was requested." & vbCrLf & "Account Name:" & vbTab & "mario",
+               "S-1-5-21-1", "mario", "PC", "0x1234", "Security", "File", oggetto, "0x1f0", "{00000000-0000-0000-0000-000000000000}", "%%1538", "-", "0x20000", "-", "0", "0x2bc", processo)
+    End Sub
+
     Public Shared Sub Prepara()
         File.WriteAllText(Path.Combine(Cartella, "CartelleExport.xml"), "<NewDataSet><T><CARTELLA>C:\Dati</CARTELLA></T></NewDataSet>")
         File.WriteAllText(Path.Combine(Cartella, "ProcessExport.xml"), "<NewDataSet><T><PROCESSO>vietato.exe</PROCESSO></T></NewDataSet>")
         ' Catch-up: already in the Security log when the agent starts.
         Logon("recupero", 2)
         Fallito("recuperofallito", 3)
+        Richiesta("C:\Dati\recupero.txt", "C:\Windows\explorer.exe")
         Scrivi("Microsoft-Windows-TerminalServices-LocalSessionManager/Operational", 21, 4, "Microsoft-Windows-TerminalServices-LocalSessionManager", "Remote Desktop Services: Session logon succeeded: User: PC\mario")
         ScriviDel(DateTime.UtcNow.AddDays(-10), "Microsoft-Windows-TaskScheduler/Operational", 200, 4, "Microsoft-Windows-TaskScheduler", "Task Scheduler launched action ""vecchio.exe"" in instance of task ""\Vecchio"".")
         Scrivi("Microsoft-Windows-TaskScheduler/Operational", 200, 4, "Microsoft-Windows-TaskScheduler", "Task Scheduler launched action ""backup.exe"" in instance of task ""\Backup"".")
@@ -47,8 +54,8 @@ Public Class EventiTests
         Dim ps As String = "Microsoft-Windows-PowerShell/Operational"
         Scrivi(ps, 4103, 4, "Microsoft-Windows-PowerShell", "CommandInvocation(Get-Process): ""Get-Process""" & vbLf & "Host Name = ConsoleHost" & vbLf & "User = PC\mario" & vbLf)
         ScriviDel(DateTime.UtcNow.AddDays(-10), ps, 4103, 4, "Microsoft-Windows-PowerShell", "CommandInvocation(Remove-Item): ""Remove-Item""" & vbLf & "Host Name = ConsoleHost" & vbLf & "User = PC\mario" & vbLf)
-        Scrivi("Microsoft-Windows-PrintService/Operational", 307, 4, "Microsoft-Windows-PrintService", "Document 5, Report owned by anna on \\PC was printed on Laser1 through port USB001.")
-        Scrivi("Microsoft-Windows-PrintService/Operational", 307, 4, "Microsoft-Windows-PrintService", "Il documento 8, Fattura di proprietà di luca su \\PC è stato stampato su Laser3 attraverso la porta USB001.")
+        Scrivi("Microsoft-Windows-PrintService/Operational", 307, 4, "Microsoft-Windows-PrintService", "Document 5, Report owned by anna-maria on \\PC was printed on Laser1 through port USB001.")
+        Scrivi("Microsoft-Windows-PrintService/Operational", 307, 4, "Microsoft-Windows-PrintService", "Il documento 8, Fattura di proprietà di luca.bianchi su \\PC è stato stampato su Laser3 attraverso la porta USB001.")
     End Sub
 
     <Fact>
@@ -68,6 +75,7 @@ Public Class EventiTests
         Accesso("C:\Altro\doc.txt", "C:\Windows\explorer2.exe")
         Accesso("C:\Dati\segreto.txt", "C:\Tools\vietato.exe")
         Fallito("rete", 3)
+        Richiesta("C:\Dati\esplora.txt", "C:\Windows\explorer.exe")
         Dim r = Record("RT--", "User", "interattivo")
         Assert.NotNull(r)
         Assert.Equal("4624", r("IDEvent"))
@@ -76,6 +84,8 @@ Public Class EventiTests
         Assert.Null(Record("RT--", "User", "luigi", 1))
         Assert.Null(Record("RT--", "Source", "C:\Altro\doc.txt", 1))
         Assert.Null(Record("RT--", "Source", "C:\Dati\segreto.txt", 1))
+        ' A 4656 read by explorer.exe (%%1538) is left out.
+        Assert.Null(Record("RT--", "Source", "C:\Dati\esplora.txt", 1))
     End Sub
 
     <Fact>
@@ -94,6 +104,7 @@ Public Class EventiTests
         Assert.Equal("Informazioni", Record("RT--", "User", "recupero")("Type"))
         Dim f = Record("RT--", "User", "recuperofallito")
         Assert.Equal({"Login Failed: Rete", "3"}, {f("Name"), f("LogonType")})
+        Assert.Null(Record("RT--", "Source", "C:\Dati\recupero.txt", 1))
     End Sub
 
     <Fact>
@@ -124,11 +135,11 @@ Public Class EventiTests
     Public Sub Print_EventoClassicoEScansione()
         Avvia()
         If Not EventLog.SourceExists("Print") Then EventLog.CreateEventSource("Print", "System")
-        EventLog.WriteEntry("Print", "Document 7, Fattura owned by mario on \\PC was printed on Laser2 through port USB001.", EventLogEntryType.Information, 307)
-        Assert.NotNull(Record("PRT--", "User", "mario", 20))
+        EventLog.WriteEntry("Print", "Document 7, Fattura owned by mario.rossi on \\PC was printed on Laser2 through port USB001.", EventLogEntryType.Information, 307)
+        Assert.NotNull(Record("PRT--", "User", "mario.rossi", 20))
         ' LogPrint's scan runs with the routine.
-        Assert.Equal("Laser1", Record("PRT--", "User", "anna")("Source"))
-        Assert.Equal("Laser3", Record("PRT--", "User", "luca")("Source"))
+        Assert.Equal("Laser1", Record("PRT--", "User", "anna-maria")("Source"))
+        Assert.Equal("Laser3", Record("PRT--", "User", "luca.bianchi")("Source"))
     End Sub
 
     <Fact>
@@ -182,6 +193,30 @@ Public Class EventiTests
         Assert.Equal("Login: Logon", d.NomeLog)
         d.PopolaDati(ev.Last())
         Assert.Equal(3, d.LogonType)
+    End Sub
+
+    <Fact>
+    Public Sub LogEventData_CampiSecondoIlTracciato()
+        Dim sa As String = "Microsoft-Windows-Security-Auditing"
+        Scrivi("Prova", 4800, 0, sa, "", "S-1-5-21-1", "mario", "PC", "0x5678", "1")
+        Scrivi("Prova", 4740, 0, sa, "", "bloccato", "PC", "S-1-5-21-2", "S-1-5-18", "PC$", "WORKGROUP", "0x3e7")
+        Scrivi("Prova", 4778, 0, sa, "", "riconnesso", "PC", "0x9", "RDP-Tcp#1", "CLIENT", "10.0.0.9")
+        Scrivi("Prova", 4724, 0, sa, "", "reimpostato", "PC", "S-1-5-21-3", "S-1-5-21-1", "mario", "PC", "0x9")
+        Scrivi("Prova", 4738, 0, sa, "", "-", "cambiato", "PC", "S-1-5-21-4", "S-1-5-21-1", "mario", "PC", "0x9")
+        Scrivi("Prova", 4732, 0, sa, "", "CN=membro", "S-1-5-21-5", "Administrators", "Builtin", "S-1-5-32-544", "S-1-5-21-1", "mario", "PC", "0x9")
+        Scrivi("Prova", 4689, 0, sa, "", "S-1-5-21-1", "mario", "PC", "0x9", "0x0", "0x1a4", "C:\Tools\app.exe")
+        Scrivi("Prova", 4656, 0, sa, "", "S-1-5-21-1", "mario", "PC", "0x9", "Security", "File", "C:\Dati\a.txt", "0x1f0", "{0}", "%%1538", "-", "0x20000", "-", "0", "0x2bc", "C:\Windows\explorer.exe")
+        Dim ev As New List(Of EventRecord)
+        Dim reader As New EventLogReader(FileLog("Prova"), PathType.FilePath)
+        Dim r As EventRecord = reader.ReadEvent()
+        While r IsNot Nothing
+            ev.Add(r)
+            r = reader.ReadEvent()
+        End While
+        Dim p = Function(i As Integer, nome As String) ValvaVex.LogEventData.GetEventProperty(ev(i), nome)
+        Assert.Equal({"mario", "PC", "0x5678"}, {p(0, "AccountName"), p(0, "AccountDomain"), p(0, "LogonId")})
+        Assert.Equal({"bloccato", "riconnesso", "reimpostato", "cambiato", "CN=membro"}, ev.Skip(1).Take(5).Select(Function(x) ValvaVex.LogEventData.GetUserLogFromEvent(x)))
+        Assert.Equal({"0x1a4", "C:\Tools\app.exe", "0x2bc", "explorer.exe"}, {p(6, "ProcessId"), p(6, "ProcessName"), p(7, "ProcessId"), p(7, "ProcessName")})
     End Sub
 
 End Class

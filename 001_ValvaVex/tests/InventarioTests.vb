@@ -21,6 +21,10 @@ Public Class InventarioTests
             k.SetValue("ParentKeyName", "OperatingSystem")
             k.SetValue("InstallDate", "20240110")
         End Using
+        Using k As RegistryKey = Registry.LocalMachine.CreateSubKey(radice & "DataIgnota")
+            k.SetValue("DisplayName", "Programma Senza Data")
+            k.SetValue("InstallDate", "sconosciuta")
+        End Using
     End Sub
 
     <Fact>
@@ -43,6 +47,8 @@ Public Class InventarioTests
         Dim p = Record("PRG--", "Programma", "Editor Prova")
         Assert.Equal({"2.1.0", "Prova Srl", "15/03/2024", "P"}, {p("Versione"), p("Gruppi"), p("Inserimento"), p("Tipo")})
         Assert.Equal("10/01/2024", Record("PRG--", "Programma", "Aggiornamento KB5001234")("Inserimento"))
+        ' A date that does not parse is kept as it is, and the list goes on.
+        Assert.Equal("sconosciuta", Record("PRG--", "Programma", "Programma Senza Data")("Inserimento"))
     End Sub
 
     <Fact>

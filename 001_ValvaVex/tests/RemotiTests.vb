@@ -121,7 +121,7 @@ Public Class RemotiTests
     <Fact>
     Public Sub ConvertiMeseTakesItalianAndEnglishAbbreviations()
         Dim m As MethodInfo = GetType(ValvaVex.Main).GetMethod("ConvertiMese", BindingFlags.NonPublic Or BindingFlags.Static)
-        Assert.Equal({"1", "1", "5", "9", "12", "12", ""}, {"Gen", "Jan", "Mag", "Set", "Dic", "Dec", "jan"}.Select(Function(x) CStr(m.Invoke(Nothing, {x}))))
+        Assert.Equal({"1", "1", "5", "8", "8", "9", "12", "12", ""}, {"Gen", "Jan", "Mag", "Ago", "Aug", "Set", "Dic", "Dec", "jan"}.Select(Function(x) CStr(m.Invoke(Nothing, {x}))))
     End Sub
 
     <Fact>

@@ -52,13 +52,14 @@ namespace RTUpdater
         }
 
         /// <summary>
-        /// Subscribes and starts a check. Each call adds another handler, so calling it twice runs
-        /// the completion logic twice.
+        /// Subscribes and starts a check. The handler is removed before it is added, so it is
+        /// attached once however often this is called.
         /// </summary>
         public void CheckForUpdates()
         {
             try
             {
+                this._controller.CheckForUpdateCompleted -= new CheckForUpdateCompletedEventHandler(this.Controller_CheckForUpdateCompleted);
                 this._controller.CheckForUpdateCompleted += new CheckForUpdateCompletedEventHandler(this.Controller_CheckForUpdateCompleted);
                 this._controller.CheckForUpdateAsync();
             }
@@ -87,7 +88,8 @@ namespace RTUpdater
                     {
                         UpdateManager.ScriviTxt("Aggiornamento disponibile alla versione: " + this._controller.CurrentUpdate.Version.ToString(), "RegAppLife");
                         // The download handler is attached only once an update is confirmed, and
-                        // before the download starts.
+                        // before the download starts; removed first, so it is attached once.
+                        this._controller.DownloadUpdateCompleted -= new AsyncCompletedEventHandler(this.Controller_DownloadUpdateCompleted);
                         this._controller.DownloadUpdateCompleted += new AsyncCompletedEventHandler(this.Controller_DownloadUpdateCompleted);
                         this._controller.DownloadUpdateAsync();
                     }
