@@ -55,8 +55,8 @@ namespace RTUpdater
         {
             var manager = new UpdateManager();
             // Created unsignaled; it is manual-reset, so once Set it stays signaled for every
-            // later wait. It is disposed when this method returns, on the timeout path too.
-            using var resetEvent = new ManualResetEvent(false);
+            // later wait.
+            var resetEvent = new ManualResetEvent(false);
             // Each path through this handler must end in resetEvent.Set(), or the wait below lasts
             // the full 60 seconds. When an update is found, the download handler sets the event
             // instead.
