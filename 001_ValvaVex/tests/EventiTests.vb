@@ -41,6 +41,7 @@ Public Class EventiTests
         Fallito("recuperofallito", 3)
         Richiesta("C:\Dati\recupero.txt", "C:\Windows\explorer.exe")
         Scrivi("Microsoft-Windows-TerminalServices-LocalSessionManager/Operational", 21, 4, "Microsoft-Windows-TerminalServices-LocalSessionManager", "Remote Desktop Services: Session logon succeeded: User: PC\mario")
+        ScriviDel(DateTime.UtcNow.AddDays(-10), "Microsoft-Windows-TerminalServices-LocalSessionManager/Operational", 21, 4, "Microsoft-Windows-TerminalServices-LocalSessionManager", "Remote Desktop Services: Session logon succeeded: User: PC\Vecchio")
         ScriviDel(DateTime.UtcNow.AddDays(-10), "Microsoft-Windows-TaskScheduler/Operational", 200, 4, "Microsoft-Windows-TaskScheduler", "Task Scheduler launched action ""vecchio.exe"" in instance of task ""\Vecchio"".")
         Scrivi("Microsoft-Windows-TaskScheduler/Operational", 200, 4, "Microsoft-Windows-TaskScheduler", "Task Scheduler launched action ""backup.exe"" in instance of task ""\Backup"".")
         Scrivi("Microsoft-Windows-TaskScheduler/Operational", 129, 4, "Microsoft-Windows-TaskScheduler", "Task Scheduler launch task ""\Backup"", instance ""backup.exe"".")
@@ -55,6 +56,7 @@ Public Class EventiTests
         Scrivi(ps, 4103, 4, "Microsoft-Windows-PowerShell", "CommandInvocation(Get-Process): ""Get-Process""" & vbLf & "Host Name = ConsoleHost" & vbLf & "User = PC\mario" & vbLf)
         ScriviDel(DateTime.UtcNow.AddDays(-10), ps, 4103, 4, "Microsoft-Windows-PowerShell", "CommandInvocation(Remove-Item): ""Remove-Item""" & vbLf & "Host Name = ConsoleHost" & vbLf & "User = PC\mario" & vbLf)
         Scrivi("Microsoft-Windows-PrintService/Operational", 307, 4, "Microsoft-Windows-PrintService", "Document 5, Report owned by anna-maria on \\PC was printed on Laser1 through port USB001.")
+        ScriviDel(DateTime.UtcNow.AddDays(-10), "Microsoft-Windows-PrintService/Operational", 307, 4, "Microsoft-Windows-PrintService", "Document 4, Bozza owned by vecchio on \\PC was printed on Laser1 through port USB001.")
         Scrivi("Microsoft-Windows-PrintService/Operational", 307, 4, "Microsoft-Windows-PrintService", "Il documento 8, Fattura di proprietà di luca.bianchi su \\PC è stato stampato su Laser3 attraverso la porta USB001.")
     End Sub
 
@@ -140,6 +142,7 @@ Public Class EventiTests
         ' LogPrint's scan runs with the routine.
         Assert.Equal("Laser1", Record("PRT--", "User", "anna-maria")("Source"))
         Assert.Equal("Laser3", Record("PRT--", "User", "luca.bianchi")("Source"))
+        Assert.DoesNotContain(Records("PRT--"), Function(x) x("User") = "vecchio")
     End Sub
 
     <Fact>
