@@ -177,18 +177,24 @@ Public Class EventiTests
         Assert.Equal("10", r("Week"))
     End Sub
 
-    <Fact>
-    Public Sub PopolaDati_CampiDaEvento()
-        Avvia()
-        Logon("popola", 10)
-        Fallito("popola", 3)
+    ' The records of the log's file, in order.
+    Private Shared Function Leggi(log As String) As List(Of EventRecord)
         Dim ev As New List(Of EventRecord)
-        Dim reader As New EventLogReader(FileLog("Security"), PathType.FilePath)
+        Dim reader As New EventLogReader(FileLog(log), PathType.FilePath)
         Dim r As EventRecord = reader.ReadEvent()
         While r IsNot Nothing
             ev.Add(r)
             r = reader.ReadEvent()
         End While
+        Return ev
+    End Function
+
+    <Fact>
+    Public Sub PopolaDati_CampiDaEvento()
+        Avvia()
+        Logon("popola", 10)
+        Fallito("popola", 3)
+        Dim ev As List(Of EventRecord) = Leggi("Security")
         Dim d As New ValvaVex.LogEventData()
         d.PopolaDati(ev(ev.Count - 2))
         Assert.Equal("popola", d.UserLog)
@@ -209,13 +215,7 @@ Public Class EventiTests
         Scrivi("Prova", 4732, 0, sa, "", "CN=membro", "S-1-5-21-5", "Administrators", "Builtin", "S-1-5-32-544", "S-1-5-21-1", "mario", "PC", "0x9")
         Scrivi("Prova", 4689, 0, sa, "", "S-1-5-21-1", "mario", "PC", "0x9", "0x0", "0x1a4", "C:\Tools\app.exe")
         Scrivi("Prova", 4656, 0, sa, "", "S-1-5-21-1", "mario", "PC", "0x9", "Security", "File", "C:\Dati\a.txt", "0x1f0", "{0}", "%%1538", "-", "0x20000", "-", "0", "0x2bc", "C:\Windows\explorer.exe")
-        Dim ev As New List(Of EventRecord)
-        Dim reader As New EventLogReader(FileLog("Prova"), PathType.FilePath)
-        Dim r As EventRecord = reader.ReadEvent()
-        While r IsNot Nothing
-            ev.Add(r)
-            r = reader.ReadEvent()
-        End While
+        Dim ev As List(Of EventRecord) = Leggi("Prova")
         Dim p = Function(i As Integer, nome As String) ValvaVex.LogEventData.GetEventProperty(ev(i), nome)
         Assert.Equal({"mario", "PC", "0x5678"}, {p(0, "AccountName"), p(0, "AccountDomain"), p(0, "LogonId")})
         Assert.Equal({"bloccato", "riconnesso", "reimpostato", "cambiato", "CN=membro"}, ev.Skip(1).Take(5).Select(Function(x) ValvaVex.LogEventData.GetUserLogFromEvent(x)))
