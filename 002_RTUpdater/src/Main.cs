@@ -2,11 +2,8 @@ using System;
 using System.ComponentModel;
 using System.Diagnostics;
 using System.IO;
-using System.Runtime.CompilerServices;
 using System.ServiceProcess;
 using System.Threading;
-using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 using Kjs.AppLife.Update.Controller;
 
 namespace RTUpdater
@@ -23,7 +20,7 @@ namespace RTUpdater
         /// A single shared lock object, so log lines written from the controller's callback threads
         /// and from the main thread never interleave within the file.
         /// </summary>
-        private static object @lock = RuntimeHelpers.GetObjectValue(new object());
+        private static object lockLog = new object();
 
         /// <summary>
         /// Marks the method for a single-threaded apartment, which only takes effect when this
@@ -40,10 +37,7 @@ namespace RTUpdater
             }
             catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex);
-                Exception widened = ex;
-                Main.ScriviTxt("Errore durante la procedura: " + widened.Message, "RegAppLife");
-                ProjectData.ClearProjectError();
+                Main.ScriviTxt("Errore durante la procedura: " + ex.Message, "RegAppLife");
             }
         }
 
@@ -64,9 +58,9 @@ namespace RTUpdater
                 try
                 {
                     // A failed check leaves e.Result unusable, so the error is tested first.
-                    if (((AsyncCompletedEventArgs)e).Error != null)
+                    if (e.Error != null)
                     {
-                        Main.ScriviTxt("Errore durante il controllo aggiornamenti: " + ((AsyncCompletedEventArgs)e).Error.Message, "RegAppLife");
+                        Main.ScriviTxt("Errore durante il controllo aggiornamenti: " + e.Error.Message, "RegAppLife");
                         resetEvent.Set();
                     }
                     else if (e.Result)
@@ -91,10 +85,7 @@ namespace RTUpdater
                             }
                             catch (Exception ex)
                             {
-                                ProjectData.SetProjectError(ex);
-                                Exception innerEx = ex;
-                                Main.ScriviTxt("Errore durante l'applicazione dell'aggiornamento: " + innerEx.Message, "RegAppLife");
-                                ProjectData.ClearProjectError();
+                                Main.ScriviTxt("Errore durante l'applicazione dell'aggiornamento: " + ex.Message, "RegAppLife");
                             }
                             finally
                             {
@@ -115,13 +106,10 @@ namespace RTUpdater
                 }
                 catch (Exception ex)
                 {
-                    ProjectData.SetProjectError(ex);
-                    Exception innerEx2 = ex;
-                    Main.ScriviTxt("Errore durante la gestione dell'aggiornamento: " + innerEx2.Message, "RegAppLife");
+                    Main.ScriviTxt("Errore durante la gestione dell'aggiornamento: " + ex.Message, "RegAppLife");
                     // Set before ClearProjectError, so even an unexpected failure in this handler
                     // releases the wait.
                     resetEvent.Set();
-                    ProjectData.ClearProjectError();
                 }
             };
             Main.ScriviTxt("Avvio controllo aggiornamenti...", "RegAppLife");
@@ -149,7 +137,6 @@ namespace RTUpdater
         /// </summary>
         private static bool StopService(string serviceName)
         {
-            bool result;
             try
             {
                 ServiceController serviceController = new ServiceController(serviceName);
@@ -161,17 +148,13 @@ namespace RTUpdater
                     // call indefinitely.
                     serviceController.WaitForStatus(ServiceControllerStatus.Stopped);
                 }
-                result = true;
+                return true;
             }
             catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex);
-                Exception exception = ex;
-                Main.ScriviTxt("Errore durante l'arresto del servizio: " + exception.Message, "RegAppLife");
-                result = false;
-                ProjectData.ClearProjectError();
+                Main.ScriviTxt("Errore durante l'arresto del servizio: " + ex.Message, "RegAppLife");
+                return false;
             }
-            return result;
         }
 
         /// <summary>
@@ -179,7 +162,6 @@ namespace RTUpdater
         /// </summary>
         private static bool StartService(string serviceName)
         {
-            bool result;
             try
             {
                 ServiceController serviceController = new ServiceController(serviceName);
@@ -190,17 +172,13 @@ namespace RTUpdater
                     // Has no timeout, like the wait in StopService.
                     serviceController.WaitForStatus(ServiceControllerStatus.Running);
                 }
-                result = true;
+                return true;
             }
             catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex);
-                Exception exception = ex;
-                Main.ScriviTxt("Errore durante il riavvio del servizio: " + exception.Message, "RegAppLife");
-                result = false;
-                ProjectData.ClearProjectError();
+                Main.ScriviTxt("Errore durante il riavvio del servizio: " + ex.Message, "RegAppLife");
+                return false;
             }
-            return result;
         }
 
         /// <summary>
@@ -211,24 +189,19 @@ namespace RTUpdater
         {
             try
             {
-                Process[] processesByName = Process.GetProcessesByName("valvavex");
-                for (int i = 0; i < processesByName.Length; i = checked(i + 1))
+                foreach (Process process in Process.GetProcessesByName("valvavex"))
                 {
-                    processesByName[i].Kill();
+                    process.Kill();
                 }
-                Process[] processesByName2 = Process.GetProcessesByName("BlogTransfer");
-                for (int j = 0; j < processesByName2.Length; j = checked(j + 1))
+                foreach (Process process in Process.GetProcessesByName("BlogTransfer"))
                 {
-                    processesByName2[j].Kill();
+                    process.Kill();
                 }
                 Main.ScriviTxt("Processi valvavex.exe e BlogTransfer.exe fermati con successo", "RegAppLife");
             }
             catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex);
-                Exception exception = ex;
-                Main.ScriviTxt("Errore durante il fermo dei processi: " + exception.Message, "RegAppLife");
-                ProjectData.ClearProjectError();
+                Main.ScriviTxt("Errore durante il fermo dei processi: " + ex.Message, "RegAppLife");
             }
         }
 
@@ -238,42 +211,29 @@ namespace RTUpdater
         /// </summary>
         public static void ScriviTxt(string Testo, string fx)
         {
-            object obj = @lock;
-            ObjectFlowControl.CheckForSyncLockOnValueType(obj);
-            bool lockTaken = false;
-            try
+            lock (lockLog)
             {
-                // lockTaken tells the finally block whether Exit is owed, even if Enter is
-                // interrupted.
-                Monitor.Enter(obj, ref lockTaken);
-                string path = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, fx + ".log");
-                // For example, "2024-01-05 09:03:07 - Avvio controllo aggiornamenti...", using
-                // local time in 24-hour format.
-                string line = string.Format("{0:yyyy-MM-dd HH:mm:ss} - {1}", DateTime.Now, Testo);
-                // AppendAllLines creates a missing file itself. This explicit creation only runs
-                // the first time the file is absent.
-                if (!File.Exists(path))
+                try
                 {
-                    using (File.CreateText(path))
+                    string path = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, fx + ".log");
+                    // For example, "2024-01-05 09:03:07 - Avvio controllo aggiornamenti...", using
+                    // local time in 24-hour format.
+                    string line = string.Format("{0:yyyy-MM-dd HH:mm:ss} - {1}", DateTime.Now, Testo);
+                    // AppendAllLines creates a missing file itself. This explicit creation only runs
+                    // the first time the file is absent.
+                    if (!File.Exists(path))
                     {
+                        using (File.CreateText(path))
+                        {
+                        }
                     }
+                    File.AppendAllLines(path, new string[]
+                    {
+                        line
+                    });
                 }
-                File.AppendAllLines(path, new string[]
+                catch (Exception)
                 {
-                    line
-                });
-            }
-            catch (Exception ex)
-            {
-                ProjectData.SetProjectError(ex);
-                Exception exception = ex;
-                ProjectData.ClearProjectError();
-            }
-            finally
-            {
-                if (lockTaken)
-                {
-                    Monitor.Exit(obj);
                 }
             }
         }

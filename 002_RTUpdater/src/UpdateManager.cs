@@ -1,10 +1,6 @@
 using System;
 using System.ComponentModel;
 using System.IO;
-using System.Runtime.CompilerServices;
-using System.Threading;
-using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 using Kjs.AppLife.Update.Controller;
 
 namespace RTUpdater
@@ -12,7 +8,7 @@ namespace RTUpdater
     public class UpdateManager
     {
         private UpdateController _controller;
-        private static object @lock = RuntimeHelpers.GetObjectValue(new object());
+        private static object lockLog = new object();
 
         public UpdateController Controller
         {
@@ -65,10 +61,7 @@ namespace RTUpdater
             }
             catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex);
-                Exception exception = ex;
-                UpdateManager.ScriviTxt("Errore durante il controllo degli aggiornamenti: " + exception.Message, "RegAppLife");
-                ProjectData.ClearProjectError();
+                UpdateManager.ScriviTxt("Errore durante il controllo degli aggiornamenti: " + ex.Message, "RegAppLife");
             }
         }
 
@@ -76,9 +69,9 @@ namespace RTUpdater
         {
             try
             {
-                if (((AsyncCompletedEventArgs)e).Error != null)
+                if (e.Error != null)
                 {
-                    UpdateManager.ScriviTxt("Errore durante il controllo degli aggiornamenti: " + ((AsyncCompletedEventArgs)e).Error.Message, "RegAppLife");
+                    UpdateManager.ScriviTxt("Errore durante il controllo degli aggiornamenti: " + e.Error.Message, "RegAppLife");
                 }
                 else if (e.Result)
                 {
@@ -105,10 +98,7 @@ namespace RTUpdater
             }
             catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex);
-                Exception exception = ex;
-                UpdateManager.ScriviTxt("Errore durante la gestione del controllo aggiornamenti: " + exception.Message, "RegAppLife");
-                ProjectData.ClearProjectError();
+                UpdateManager.ScriviTxt("Errore durante la gestione del controllo aggiornamenti: " + ex.Message, "RegAppLife");
             }
         }
 
@@ -132,10 +122,7 @@ namespace RTUpdater
             }
             catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex);
-                Exception exception = ex;
-                UpdateManager.ScriviTxt("Errore durante l'applicazione dell'aggiornamento: " + exception.Message, "RegAppLife");
-                ProjectData.ClearProjectError();
+                UpdateManager.ScriviTxt("Errore durante l'applicazione dell'aggiornamento: " + ex.Message, "RegAppLife");
             }
         }
 
@@ -145,36 +132,25 @@ namespace RTUpdater
         /// </summary>
         public static void ScriviTxt(string Testo, string fx)
         {
-            object obj = @lock;
-            ObjectFlowControl.CheckForSyncLockOnValueType(obj);
-            bool lockTaken = false;
-            try
+            lock (lockLog)
             {
-                Monitor.Enter(obj, ref lockTaken);
-                string path = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, fx + ".log");
-                string line = string.Format("{0:yyyy-MM-dd HH:mm:ss} - {1}", DateTime.Now, Testo);
-                if (!File.Exists(path))
+                try
                 {
-                    using (File.CreateText(path))
+                    string path = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, fx + ".log");
+                    string line = string.Format("{0:yyyy-MM-dd HH:mm:ss} - {1}", DateTime.Now, Testo);
+                    if (!File.Exists(path))
                     {
+                        using (File.CreateText(path))
+                        {
+                        }
                     }
+                    File.AppendAllLines(path, new string[]
+                    {
+                        line
+                    });
                 }
-                File.AppendAllLines(path, new string[]
+                catch (Exception)
                 {
-                    line
-                });
-            }
-            catch (Exception ex)
-            {
-                ProjectData.SetProjectError(ex);
-                Exception exception = ex;
-                ProjectData.ClearProjectError();
-            }
-            finally
-            {
-                if (lockTaken)
-                {
-                    Monitor.Exit(obj);
                 }
             }
         }
