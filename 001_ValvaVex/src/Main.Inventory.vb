@@ -58,7 +58,7 @@ Partial Public Class Main
                 mese = "3"
 
             Case "Apr"
-                mese = CStr(4)
+                mese = "4"
 
             Case "Mag"
                 mese = "5"
@@ -199,11 +199,11 @@ Partial Public Class Main
             If shares Is Nothing OrElse shares.Count = 0 Then Exit Sub
 
             macchina = macchina.TrimEnd()
-            Dim tmp As String = OutFolder
-            If Not Directory.Exists(tmp) Then Directory.CreateDirectory(tmp)
+            Dim outPath As String = OutFolder
+            If Not Directory.Exists(outPath) Then Directory.CreateDirectory(outPath)
 
             Dim Outfile As String = CreaNomeFile(macchina, "SHR--")
-            Dim OutputFileName As String = tmp & Outfile
+            Dim OutputFileName As String = outPath & Outfile
             If Not File.Exists(OutputFileName) Then IniziaXml(OutputFileName)
 
             Dim doc As New XmlDocument()
@@ -300,9 +300,9 @@ Partial Public Class Main
                 Directory.CreateDirectory(tempPath)
             End If
 
-            Dim tmp As String = AppDomain.CurrentDomain.BaseDirectory & "\out\"
-            If Not Directory.Exists(tmp) Then
-                Directory.CreateDirectory(tmp)
+            Dim outPath As String = AppDomain.CurrentDomain.BaseDirectory & "\out\"
+            If Not Directory.Exists(outPath) Then
+                Directory.CreateDirectory(outPath)
             End If
 
             Dim Outfile As String = CreaNomeFile(macchina, "INF--")
@@ -363,7 +363,7 @@ Partial Public Class Main
             ' copy and the source is deleted.
             If File.Exists(OutputFileName) Then
 
-                Dim destfile As String = tmp & Outfile
+                Dim destfile As String = outPath & Outfile
                 If Not File.Exists(destfile) Then
                     File.Move(OutputFileName, destfile)
                 Else
@@ -422,19 +422,17 @@ Partial Public Class Main
 
         Try
 
-            Dim machine As String = m
-
             Dim tempPath = AppDomain.CurrentDomain.BaseDirectory & "\tmp\"
             If Not Directory.Exists(tempPath) Then
                 Directory.CreateDirectory(tempPath)
             End If
 
-            Dim tmp As String = AppDomain.CurrentDomain.BaseDirectory & "\out\"
-            If Not Directory.Exists(tmp) Then
-                Directory.CreateDirectory(tmp)
+            Dim outPath As String = AppDomain.CurrentDomain.BaseDirectory & "\out\"
+            If Not Directory.Exists(outPath) Then
+                Directory.CreateDirectory(outPath)
             End If
 
-            Dim Outfile As String = CreaNomeFile(machine, "UPD--")
+            Dim Outfile As String = CreaNomeFile(m, "UPD--")
             Dim OutputFileName As String = tempPath & Outfile
 
             Dim updateSession As New UpdateSession
@@ -457,11 +455,11 @@ Partial Public Class Main
 
             Next
 
-            ScriviTxt("UPD: Count " & searchResult.Updates.Count & " - " & machine, "RegInfo")
+            ScriviTxt("UPD: Count " & searchResult.Updates.Count & " - " & m, "RegInfo")
 
             If File.Exists(OutputFileName) Then
 
-                Dim destfile As String = tmp & Outfile
+                Dim destfile As String = outPath & Outfile
                 If Not File.Exists(destfile) Then
                     File.Move(OutputFileName, destfile)
                 Else
@@ -529,9 +527,9 @@ Partial Public Class Main
                     Directory.CreateDirectory(tempPath)
                 End If
 
-                Dim tmp As String = AppDomain.CurrentDomain.BaseDirectory & "\out\"
-                If Not Directory.Exists(tmp) Then
-                    Directory.CreateDirectory(tmp)
+                Dim outPath As String = AppDomain.CurrentDomain.BaseDirectory & "\out\"
+                If Not Directory.Exists(outPath) Then
+                    Directory.CreateDirectory(outPath)
                 End If
 
                 Dim Outfile As String = CreaNomeFile(macchina, "HWD--")
@@ -543,13 +541,9 @@ Partial Public Class Main
 
                     Dim Version As String = InstalledPrograms(i).Version
 
-                    Dim Update As Boolean = InstalledPrograms(i).IsUpdate
-
                     Dim Group As String = InstalledPrograms(i).Group
 
                     Dim Installato As String = InstalledPrograms(i).Installed
-
-                    Dim VeraData As DateTime = DateTime.Now.Date
 
                     ' An empty install date is written as empty. Otherwise the formatted text must
                     ' parse with CDate. A parse failure ends the whole list in the catch, leaving
@@ -563,7 +557,7 @@ Partial Public Class Main
                     Dim TipoHW = "H"
                     ' Both the English and the Italian group label mark a service entry. Every
                     ' other group is recorded as hardware.
-                    If CBool(Group = "Services") Or CBool(Group = "Servizi") Then
+                    If Group = "Services" Or Group = "Servizi" Then
                         TipoHW = "S"
                     End If
 
@@ -582,7 +576,7 @@ Partial Public Class Main
 
                 If File.Exists(OutputFileName) Then
 
-                    Dim destfile As String = tmp & Outfile
+                    Dim destfile As String = outPath & Outfile
                     If Not File.Exists(destfile) Then
                         File.Move(OutputFileName, destfile)
                     Else
@@ -595,7 +589,7 @@ Partial Public Class Main
             End If
 
         Catch ex As Exception
-            ScriviTxt(Traduzioni.Traduci("taskextra.autolog.impcaricareinfohardware", m_LinguaAttiva) & MacchinaSelezionata & " - " & ex.Message.ToString, "RegInfo")
+            ScriviTxt(Traduzioni.Traduci("taskextra.autolog.impcaricareinfohardware", m_LinguaAttiva) & MacchinaSelezionata & " - " & ex.Message, "RegInfo")
         End Try
 
     End Sub

@@ -48,9 +48,8 @@ Partial Public Class Main
             ' logged under RegEnergy and no record is added.
             xmlDoc.Load(filename)
             Dim xmlns As String = xmlDoc.DocumentElement.NamespaceURI
-            Dim xmlItem As XmlElement = xmlDoc.CreateElement("LogItem")
-            Dim xmlItem2 As XmlElement = xmlDoc.CreateElement("LogItem", xmlns)
-            Dim xmCity As XmlElement = xmlDoc.CreateElement("Macchina", xmlns)
+            Dim xmlItem As XmlElement = xmlDoc.CreateElement("LogItem", xmlns)
+            Dim xmlMacchina As XmlElement = xmlDoc.CreateElement("Macchina", xmlns)
             Dim xmlcpu As XmlElement = xmlDoc.CreateElement("Cpu", xmlns)
             Dim xmlgpu As XmlElement = xmlDoc.CreateElement("Gpu", xmlns)
             Dim xmlram As XmlElement = xmlDoc.CreateElement("Ram", xmlns)
@@ -58,7 +57,7 @@ Partial Public Class Main
             Dim xmltot As XmlElement = xmlDoc.CreateElement("Total", xmlns)
             Dim xmlDate As XmlElement = xmlDoc.CreateElement("DataRilevazione", xmlns)
 
-            xmCity.InnerText = CryXml.EncryptData(pc)
+            xmlMacchina.InnerText = CryXml.EncryptData(pc)
             xmlcpu.InnerText = CryXml.EncryptData(xcpu)
             xmlgpu.InnerText = CryXml.EncryptData(xgpu)
             xmlram.InnerText = CryXml.EncryptData(xram)
@@ -66,14 +65,14 @@ Partial Public Class Main
             xmltot.InnerText = CryXml.EncryptData(xtotal)
             xmlDate.InnerText = CryXml.EncryptData(Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
 
-            xmlItem2.AppendChild(xmCity)
-            xmlItem2.AppendChild(xmlcpu)
-            xmlItem2.AppendChild(xmlgpu)
-            xmlItem2.AppendChild(xmlram)
-            xmlItem2.AppendChild(xmldisk)
-            xmlItem2.AppendChild(xmltot)
-            xmlItem2.AppendChild(xmlDate)
-            xmlDoc.DocumentElement.AppendChild(xmlItem2)
+            xmlItem.AppendChild(xmlMacchina)
+            xmlItem.AppendChild(xmlcpu)
+            xmlItem.AppendChild(xmlgpu)
+            xmlItem.AppendChild(xmlram)
+            xmlItem.AppendChild(xmldisk)
+            xmlItem.AppendChild(xmltot)
+            xmlItem.AppendChild(xmlDate)
+            xmlDoc.DocumentElement.AppendChild(xmlItem)
 
             xmlDoc.PreserveWhitespace = True
             Dim tw As XmlTextWriter = New XmlTextWriter(filename, System.Text.Encoding.Unicode)
@@ -182,7 +181,7 @@ Partial Public Class Main
                 Dim utenteTask As String = task.Definition.Principal.UserId
                 Dim StatoAttivo As Byte = If(task.Definition.Settings.Enabled, 1, 0)
                 ' Holds the folder path the task lives in, for example "\Microsoft\Windows".
-                Dim categoria As String = task.Folder.Path.ToString()
+                Dim categoria As String = task.Folder.Path
 
                 ' Ottiene l'elenco delle azioni eseguibili associte al task
                 Dim actionsList As New List(Of String)()
@@ -217,8 +216,7 @@ Partial Public Class Main
         ' An empty machine name or an empty task list produces no file at all.
         If m <> "" Then
             If taskList IsNot Nothing AndAlso taskList.Count > 0 Then
-                Dim pc As String = String.Empty
-                pc = m.TrimEnd()
+                Dim pc As String = m.TrimEnd()
                 Dim tmpFol = AppDomain.CurrentDomain.BaseDirectory + "\tmp\"
                 If Not Directory.Exists(tmpFol) Then
                     Directory.CreateDirectory(tmpFol)
@@ -227,8 +225,8 @@ Partial Public Class Main
                 If Not Directory.Exists(outFol) Then
                     Directory.CreateDirectory(outFol)
                 End If
-                Dim filenameAuth As String = CreaNomeFile(pc, "TSK--")
-                Dim fName As String = tmpFol + filenameAuth
+                Dim fileOutput As String = CreaNomeFile(pc, "TSK--")
+                Dim fName As String = tmpFol + fileOutput
                 ' If a tmp file with this name is left over from an earlier run, the new records
                 ' are appended to it rather than starting a fresh document.
                 If Not File.Exists(fName) Then
@@ -245,10 +243,10 @@ Partial Public Class Main
                 ' appended, so out never holds a half-written file. File.Move throws if the target
                 ' exists, so an existing target is overwritten by copy and then delete.
                 If File.Exists(fName) Then
-                    If Not File.Exists(outFol + filenameAuth) Then
-                        File.Move(fName, outFol + filenameAuth)
+                    If Not File.Exists(outFol + fileOutput) Then
+                        File.Move(fName, outFol + fileOutput)
                     Else
-                        File.Copy(fName, outFol + filenameAuth, True)
+                        File.Copy(fName, outFol + fileOutput, True)
                         File.Delete(fName)
                     End If
                 End If
@@ -271,9 +269,8 @@ Partial Public Class Main
             ' New elements take the root's namespace so they match the existing document instead
             ' of being created in no namespace.
             Dim xmlns As String = xmlDoc.DocumentElement.NamespaceURI
-            Dim xmlItem As XmlElement = xmlDoc.CreateElement("LogItem")
-            Dim xmlItem2 As XmlElement = xmlDoc.CreateElement("LogItem", xmlns)
-            Dim xmCity As XmlElement = xmlDoc.CreateElement("Nome", xmlns)
+            Dim xmlItem As XmlElement = xmlDoc.CreateElement("LogItem", xmlns)
+            Dim xmlMacchina As XmlElement = xmlDoc.CreateElement("Nome", xmlns)
             Dim xmlTaskName As XmlElement = xmlDoc.CreateElement("NomeTask", xmlns)
             Dim xmlStatoTask As XmlElement = xmlDoc.CreateElement("StatoTask", xmlns)
             Dim xmlProssimaEsecuzione As XmlElement = xmlDoc.CreateElement("ProssimaEsecuzione", xmlns)
@@ -283,7 +280,7 @@ Partial Public Class Main
             Dim xmlUltimaEsecuzione As XmlElement = xmlDoc.CreateElement("UltimaEsecuzione", xmlns)
             Dim xmlCategoria As XmlElement = xmlDoc.CreateElement("Categoria", xmlns)
 
-            xmCity.InnerText = CryXml.EncryptData(macchina)
+            xmlMacchina.InnerText = CryXml.EncryptData(macchina)
             xmlTaskName.InnerText = CryXml.EncryptData(xTask)
             xmlStatoTask.InnerText = CryXml.EncryptData(statoTask)
             xmlProssimaEsecuzione.InnerText = CryXml.EncryptData(prossimaEsecuzione)
@@ -293,16 +290,16 @@ Partial Public Class Main
             xmlUltimaEsecuzione.InnerText = CryXml.EncryptData(ultimaEsecuzione)
             xmlCategoria.InnerText = CryXml.EncryptData(categoria)
 
-            xmlItem2.AppendChild(xmCity)
-            xmlItem2.AppendChild(xmlTaskName)
-            xmlItem2.AppendChild(xmlStatoTask)
-            xmlItem2.AppendChild(xmlProssimaEsecuzione)
-            xmlItem2.AppendChild(xmlUtenteTask)
-            xmlItem2.AppendChild(xmlAzioneEseguibile)
-            xmlItem2.AppendChild(xmlstatoAttivo)
-            xmlItem2.AppendChild(xmlUltimaEsecuzione)
-            xmlItem2.AppendChild(xmlCategoria)
-            xmlDoc.DocumentElement.AppendChild(xmlItem2)
+            xmlItem.AppendChild(xmlMacchina)
+            xmlItem.AppendChild(xmlTaskName)
+            xmlItem.AppendChild(xmlStatoTask)
+            xmlItem.AppendChild(xmlProssimaEsecuzione)
+            xmlItem.AppendChild(xmlUtenteTask)
+            xmlItem.AppendChild(xmlAzioneEseguibile)
+            xmlItem.AppendChild(xmlstatoAttivo)
+            xmlItem.AppendChild(xmlUltimaEsecuzione)
+            xmlItem.AppendChild(xmlCategoria)
+            xmlDoc.DocumentElement.AppendChild(xmlItem)
 
             xmlDoc.PreserveWhitespace = True
             ' The file is written back as UTF-16 and fully replaces the previous content. The
@@ -375,8 +372,7 @@ Partial Public Class Main
     Public Shared Sub CaricaUtentiMacchina(m As String, utenti As List(Of Tuple(Of String, String, Byte, Date, Date, Boolean)))
         If m <> "" Then
             If utenti IsNot Nothing AndAlso utenti.Count > 0 Then
-                Dim pc As String = String.Empty
-                pc = m.TrimEnd()
+                Dim pc As String = m.TrimEnd()
                 Dim tmpFol = AppDomain.CurrentDomain.BaseDirectory + "\tmp\"
                 If Not Directory.Exists(tmpFol) Then
                     Directory.CreateDirectory(tmpFol)
@@ -385,8 +381,8 @@ Partial Public Class Main
                 If Not Directory.Exists(outFol) Then
                     Directory.CreateDirectory(outFol)
                 End If
-                Dim filenameAuth As String = CreaNomeFile(pc, "USR--")
-                Dim fName As String = tmpFol + filenameAuth
+                Dim fileOutput As String = CreaNomeFile(pc, "USR--")
+                Dim fName As String = tmpFol + fileOutput
                 If Not File.Exists(fName) Then
                     IniziaXml(fName)
                 End If
@@ -398,10 +394,10 @@ Partial Public Class Main
 
                 ' Sposta il file avviso nella cartella "out" e se già presente copia il file per sovrascriverlo
                 If File.Exists(fName) Then
-                    If Not File.Exists(outFol + filenameAuth) Then
-                        File.Move(fName, outFol + filenameAuth)
+                    If Not File.Exists(outFol + fileOutput) Then
+                        File.Move(fName, outFol + fileOutput)
                     Else
-                        File.Copy(fName, outFol + filenameAuth, True)
+                        File.Copy(fName, outFol + fileOutput, True)
                         File.Delete(fName)
                     End If
                 End If
@@ -417,9 +413,8 @@ Partial Public Class Main
             Dim xmlDoc As XmlDocument = New XmlDocument()
             xmlDoc.Load(filename)
             Dim xmlns As String = xmlDoc.DocumentElement.NamespaceURI
-            Dim xmlItem As XmlElement = xmlDoc.CreateElement("LogItem")
-            Dim xmlItem2 As XmlElement = xmlDoc.CreateElement("LogItem", xmlns)
-            Dim xmCity As XmlElement = xmlDoc.CreateElement("Nome", xmlns)
+            Dim xmlItem As XmlElement = xmlDoc.CreateElement("LogItem", xmlns)
+            Dim xmlMacchina As XmlElement = xmlDoc.CreateElement("Nome", xmlns)
 
             Dim xmlUtente As XmlElement = xmlDoc.CreateElement("Utente", xmlns)
             Dim xmlGruppo As XmlElement = xmlDoc.CreateElement("Gruppo", xmlns)
@@ -428,7 +423,7 @@ Partial Public Class Main
             Dim xmlBadPassword As XmlElement = xmlDoc.CreateElement("BadPassword", xmlns)
             Dim xmlPasswordNeverExpire As XmlElement = xmlDoc.CreateElement("PasswordNeverExpire", xmlns)
 
-            xmCity.InnerText = CryXml.EncryptData(macchina)
+            xmlMacchina.InnerText = CryXml.EncryptData(macchina)
             xmlUtente.InnerText = CryXml.EncryptData(utente)
             xmlGruppo.InnerText = CryXml.EncryptData(gruppo)
             xmlAttivo.InnerText = CryXml.EncryptData(IsAttivo)
@@ -436,14 +431,14 @@ Partial Public Class Main
             xmlBadPassword.InnerText = CryXml.EncryptData(BadPassword)
             xmlPasswordNeverExpire.InnerText = CryXml.EncryptData(PasswordNeverExpire)
 
-            xmlItem2.AppendChild(xmCity)
-            xmlItem2.AppendChild(xmlUtente)
-            xmlItem2.AppendChild(xmlGruppo)
-            xmlItem2.AppendChild(xmlAttivo)
-            xmlItem2.AppendChild(xmlLastPassword)
-            xmlItem2.AppendChild(xmlBadPassword)
-            xmlItem2.AppendChild(xmlPasswordNeverExpire)
-            xmlDoc.DocumentElement.AppendChild(xmlItem2)
+            xmlItem.AppendChild(xmlMacchina)
+            xmlItem.AppendChild(xmlUtente)
+            xmlItem.AppendChild(xmlGruppo)
+            xmlItem.AppendChild(xmlAttivo)
+            xmlItem.AppendChild(xmlLastPassword)
+            xmlItem.AppendChild(xmlBadPassword)
+            xmlItem.AppendChild(xmlPasswordNeverExpire)
+            xmlDoc.DocumentElement.AppendChild(xmlItem)
 
             xmlDoc.PreserveWhitespace = True
             Dim tw As XmlTextWriter = New XmlTextWriter(filename, System.Text.Encoding.Unicode)
@@ -530,13 +525,9 @@ Partial Public Class Main
     End Sub
 
     Private Shared Function ControllaAltreIstanze(modulo As String) As Boolean
-        Dim ret As Boolean = False
         ' GetProcessesByName takes a name without extension, so "BlogTransfer.exe" becomes
         ' "blogtransfer". Any running process with that name counts as an instance.
-        If Process.GetProcessesByName(LCase((Path.GetFileNameWithoutExtension(LCase(modulo))))).Length > 0 Then
-            ret = True
-        End If
-        Return ret
+        Return Process.GetProcessesByName(LCase((Path.GetFileNameWithoutExtension(LCase(modulo))))).Length > 0
     End Function
 
     Private Shared Function CaricaInfoDisco(m As String) As Long
