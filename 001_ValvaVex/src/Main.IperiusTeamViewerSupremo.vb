@@ -30,20 +30,19 @@ Partial Public Class Main
             ' The parts are not padded, so different times can give the same name. For example,
             ' 1:23:45.6 and 12:3:4.56 both give "RT--123456.xml". The move below overwrites on a
             ' clash.
-            Dim NomeFileLOG1 As String = "RT--" & DateTime.Now.Hour & DateTime.Now.Minute & DateTime.Now.Second & DateTime.Now.Millisecond & ".xml"
+            Dim fileOutput As String = "RT--" & DateTime.Now.Hour & DateTime.Now.Minute & DateTime.Now.Second & DateTime.Now.Millisecond & ".xml"
             Dim PathLavoro As String = AppDomain.CurrentDomain.BaseDirectory + "\tmp\"
             Dim PathOUT As String = AppDomain.CurrentDomain.BaseDirectory + "\out\"
             If Not IO.Directory.Exists(PathOUT) Then
                 IO.Directory.CreateDirectory(PathOUT)
             End If
 
-            Dim Pathfout As String = PathLavoro + NomeFileLOG1
+            Dim pathcompleto As String = PathLavoro + fileOutput
 
             If Path <> "" Then
                 If Not IO.Directory.Exists(Path) Then Exit Sub
                 For Each fileName As String In IO.Directory.GetFiles(Path)
 
-                    Dim fileMio As New IO.FileInfo(fileName)
                     Using MyReader As New FileIO.TextFieldParser(fileName)
                         ' Only ReadLine is used here, so the field type and widths have no effect
                         ' on what is read.
@@ -58,13 +57,13 @@ Partial Public Class Main
                                 Dim messaggio As String = Globals.GetStringaLeft(testo, "]").TrimStart
                                 ' Current millisecond, 0 to 999, as text. It is passed through to
                                 ' ScriviXml with each event.
-                                Dim TEMPAH = DateTime.Now.Millisecond.ToString
+                                Dim eventRecordID = DateTime.Now.Millisecond.ToString
                                 Dim scrivi As Boolean = False
-                                Dim sint As Byte = 0
+                                Dim operazione As Byte = 0
 
                                 ' These checks are independent and the last match wins. For
                                 ' example, a line with both "logged in" and "Remote user" is sent
-                                ' as sint 3.
+                                ' as operazione 3.
                                 If InStr(messaggio, "Username:") > 0 Then
                                     ' Utente is declared outside both loops. A user name stays
                                     ' attached to every later event, including events in later
@@ -77,28 +76,28 @@ Partial Public Class Main
                                 End If
                                 If InStr(messaggio, "logged in") > 0 Then
                                     scrivi = True
-                                    sint = 1
+                                    operazione = 1
                                 End If
                                 If InStr(messaggio, "logged out") > 0 Then
                                     scrivi = True
-                                    sint = 2
+                                    operazione = 2
                                 End If
                                 If InStr(messaggio, "Remote user") > 0 Then
                                     scrivi = True
-                                    sint = 3
+                                    operazione = 3
                                 End If
                                 If scrivi Then
-                                    If sint = 0 Then
-                                        ScriviXml("I0", "IperiusRemote", "8", m_PC, m_PC, Utente, CDate(tempo), messaggio, "Process: Iperius", 1, 0, "", Utente, TEMPAH, "", -1, Pathfout)
+                                    If operazione = 0 Then
+                                        ScriviXml("I0", "IperiusRemote", "8", m_PC, m_PC, Utente, CDate(tempo), messaggio, "Process: Iperius", 1, 0, "", Utente, eventRecordID, "", -1, pathcompleto)
                                     Else
-                                        If sint = 1 Then
-                                            ScriviXml("I1", "IperiusRemote", "8", m_PC, m_PC, Utente, CDate(tempo), messaggio, "Login: Iperius", 1, 0, "", Utente, TEMPAH, "", -1, Pathfout)
+                                        If operazione = 1 Then
+                                            ScriviXml("I1", "IperiusRemote", "8", m_PC, m_PC, Utente, CDate(tempo), messaggio, "Login: Iperius", 1, 0, "", Utente, eventRecordID, "", -1, pathcompleto)
                                         Else
-                                            If sint = 2 Then
-                                                ScriviXml("I2", "IperiusRemote", "8", m_PC, m_PC, Utente, CDate(tempo), messaggio, "Logoff: Iperius", 1, 0, "", Utente, TEMPAH, "", -1, Pathfout)
+                                            If operazione = 2 Then
+                                                ScriviXml("I2", "IperiusRemote", "8", m_PC, m_PC, Utente, CDate(tempo), messaggio, "Logoff: Iperius", 1, 0, "", Utente, eventRecordID, "", -1, pathcompleto)
                                             Else
-                                                If sint = 3 Then
-                                                    ScriviXml("I3", "IperiusRemote", "8", m_PC, m_PC, Utente, CDate(tempo), messaggio, "Remote: Iperius", 1, 0, "", Utente, TEMPAH, "", -1, Pathfout)
+                                                If operazione = 3 Then
+                                                    ScriviXml("I3", "IperiusRemote", "8", m_PC, m_PC, Utente, CDate(tempo), messaggio, "Remote: Iperius", 1, 0, "", Utente, eventRecordID, "", -1, pathcompleto)
                                                 End If
                                             End If
                                         End If
@@ -121,19 +120,19 @@ Partial Public Class Main
                     Try
                         ' The date parts are not padded either. For example, day 1 month 12 and
                         ' day 11 month 2 both start with "112", so archive names can collide.
-                        Dim tempD As String = DateTime.Now.Day & DateTime.Now.Month & DateTime.Now.Year & DateTime.Now.Hour & DateTime.Now.Minute & DateTime.Now.Second
-                        Dim pathori As String = Path & "\Archivio\"
+                        Dim AppendoFile As String = DateTime.Now.Day & DateTime.Now.Month & DateTime.Now.Year & DateTime.Now.Hour & DateTime.Now.Minute & DateTime.Now.Second
+                        Dim PathArchivio As String = Path & "\Archivio\"
                         ' Archived files go to an Archivio subfolder inside the log folder.
                         ' GetFiles lists only the top folder, so they are not read again.
-                        If Not IO.Directory.Exists(pathori) Then IO.Directory.CreateDirectory(pathori)
-                        Dim fullNameFix = Globals.GetStringaLeft(fileName, "\")
+                        If Not IO.Directory.Exists(PathArchivio) Then IO.Directory.CreateDirectory(PathArchivio)
+                        Dim nomeFile = Globals.GetStringaLeft(fileName, "\")
                         ' Copy without overwrite throws if that archive name already exists. The
                         ' catch below then leaves the source in place, so it is read again on the
                         ' next pass.
-                        System.IO.File.Copy(fileName, pathori & "\" & fullNameFix & "_" & tempD)
+                        System.IO.File.Copy(fileName, PathArchivio & "\" & nomeFile & "_" & AppendoFile)
                         ' The source is deleted only after its copy is confirmed, so a failed copy
                         ' never loses the log.
-                        If System.IO.File.Exists(pathori & "\" & fullNameFix & "_" & tempD) Then
+                        If System.IO.File.Exists(PathArchivio & "\" & nomeFile & "_" & AppendoFile) Then
                             System.IO.File.Delete(fileName)
                         End If
                     Catch ex As Exception
@@ -142,12 +141,12 @@ Partial Public Class Main
                 Next fileName
                 ' File.Move throws if the target exists, so an existing file in out is
                 ' overwritten by copy and then delete.
-                If System.IO.File.Exists(Pathfout) Then
-                    If Not System.IO.File.Exists(PathOUT & NomeFileLOG1) Then
-                        System.IO.File.Move(Pathfout, PathOUT & NomeFileLOG1)
+                If System.IO.File.Exists(pathcompleto) Then
+                    If Not System.IO.File.Exists(PathOUT & fileOutput) Then
+                        System.IO.File.Move(pathcompleto, PathOUT & fileOutput)
                     Else
-                        System.IO.File.Copy(Pathfout, PathOUT & NomeFileLOG1, True)
-                        System.IO.File.Delete(Pathfout)
+                        System.IO.File.Copy(pathcompleto, PathOUT & fileOutput, True)
+                        System.IO.File.Delete(pathcompleto)
                     End If
                 End If
             End If
@@ -164,31 +163,31 @@ Partial Public Class Main
             Dim Path As String = "C:\users\"
 
 
-            Dim NomeFileLOG1 As String = "RT--" & DateTime.Now.Hour & DateTime.Now.Minute & DateTime.Now.Second & DateTime.Now.Millisecond & ".xml"
+            Dim fileOutput As String = "RT--" & DateTime.Now.Hour & DateTime.Now.Minute & DateTime.Now.Second & DateTime.Now.Millisecond & ".xml"
             Dim PathLavoro As String = AppDomain.CurrentDomain.BaseDirectory + "\tmp\"
             Dim PathOUT As String = AppDomain.CurrentDomain.BaseDirectory + "\out\"
             If Not IO.Directory.Exists(PathOUT) Then
                 IO.Directory.CreateDirectory(PathOUT)
             End If
 
-            Dim Pathfout As String = PathLavoro + NomeFileLOG1
+            Dim pathcompleto As String = PathLavoro + fileOutput
 
 
             If IO.Directory.Exists(Path) Then
-                Dim fileNames() As String = IO.Directory.GetDirectories(Path)
-                For Each fname As String In fileNames
-                    Dim fileName = fname & "\appdata\roaming\teamviewer\Connections.txt"
+                Dim cartelleUtente() As String = IO.Directory.GetDirectories(Path)
+                For Each cartellaUtente As String In cartelleUtente
+                    Dim fileName = cartellaUtente & "\appdata\roaming\teamviewer\Connections.txt"
                     If IO.File.Exists(fileName) Then
-                        Using MyReader2 As New FileIO.TextFieldParser(fileName)
-                            MyReader2.TextFieldType = Microsoft.VisualBasic.FileIO.FieldType.FixedWidth
+                        Using MyReader As New FileIO.TextFieldParser(fileName)
+                            MyReader.TextFieldType = Microsoft.VisualBasic.FileIO.FieldType.FixedWidth
                             ' Six fixed 32-character columns: machine, start, end, user, source
                             ' PC, session code. Rows too short for these widths raise
                             ' MalformedLineException and are skipped.
-                            MyReader2.SetFieldWidths(32, 32, 32, 32, 32, 32)
+                            MyReader.SetFieldWidths(32, 32, 32, 32, 32, 32)
                             Dim currentRowFields As String()
-                            Do While MyReader2.EndOfData = False
+                            Do While MyReader.EndOfData = False
                                 Try
-                                    currentRowFields = MyReader2.ReadFields()
+                                    currentRowFields = MyReader.ReadFields()
 
 
                                     Dim PC As String = currentRowFields(0)
@@ -205,8 +204,8 @@ Partial Public Class Main
                                     ' Fields are trimmed by default, so an all-blank user column
                                     ' gives "" and marks the record as type 0.
                                     If User = "" Then Tipo = 0
-                                    Dim TEMPAH = DateTime.Now.Millisecond.ToString
-                                    ScriviXml("TV", Pcfrom, "8", PC, m_PC, User, CDate(dalle), Message, "Login: TeamViewer Remote", 1, Tipo, User, codice, TEMPAH, "", -1, Pathfout)
+                                    Dim eventRecordID = DateTime.Now.Millisecond.ToString
+                                    ScriviXml("TV", Pcfrom, "8", PC, m_PC, User, CDate(dalle), Message, "Login: TeamViewer Remote", 1, Tipo, User, codice, eventRecordID, "", -1, pathcompleto)
                                     If cts.Token.IsCancellationRequested Then
                                         ScriviTxt("IsCancellationRequested", "RegRemote")
                                         m_run = False
@@ -219,12 +218,12 @@ Partial Public Class Main
                             Loop
                         End Using
                         Try
-                            Dim tempD As String = DateTime.Now.Day & DateTime.Now.Month & DateTime.Now.Year & DateTime.Now.Hour & DateTime.Now.Minute & DateTime.Now.Second
+                            Dim AppendoFile As String = DateTime.Now.Day & DateTime.Now.Month & DateTime.Now.Year & DateTime.Now.Hour & DateTime.Now.Minute & DateTime.Now.Second
                             ' The archive copy stays next to the original with a "_" suffix.
                             ' Connections.txt is only looked up by its exact name, so the copy
                             ' is not read again.
-                            System.IO.File.Copy(fileName, fileName & "_" & tempD)
-                            If System.IO.File.Exists(fileName & "_" & tempD) Then
+                            System.IO.File.Copy(fileName, fileName & "_" & AppendoFile)
+                            If System.IO.File.Exists(fileName & "_" & AppendoFile) Then
                                 System.IO.File.Delete(fileName)
                             End If
                         Catch ex As Exception
@@ -234,13 +233,13 @@ Partial Public Class Main
 
                     End If
 
-                Next fname
-                If System.IO.File.Exists(Pathfout) Then
-                    If Not System.IO.File.Exists(PathOUT & NomeFileLOG1) Then
-                        System.IO.File.Move(Pathfout, PathOUT & NomeFileLOG1)
+                Next cartellaUtente
+                If System.IO.File.Exists(pathcompleto) Then
+                    If Not System.IO.File.Exists(PathOUT & fileOutput) Then
+                        System.IO.File.Move(pathcompleto, PathOUT & fileOutput)
                     Else
-                        System.IO.File.Copy(Pathfout, PathOUT & NomeFileLOG1, True)
-                        System.IO.File.Delete(Pathfout)
+                        System.IO.File.Copy(pathcompleto, PathOUT & fileOutput, True)
+                        System.IO.File.Delete(pathcompleto)
                     End If
                 End If
 
@@ -261,39 +260,39 @@ Partial Public Class Main
             IO.Directory.CreateDirectory(PathOUT)
         End If
 
-        Dim NomeFileLOG1 As String = PathLavoro & "RT--" & DateTime.Now.Hour & DateTime.Now.Minute & DateTime.Now.Second & DateTime.Now.Millisecond & ".xml"
-        Dim Pathfout As String = String.Empty
+        Dim pathcompleto As String = PathLavoro & "RT--" & DateTime.Now.Hour & DateTime.Now.Minute & DateTime.Now.Second & DateTime.Now.Millisecond & ".xml"
+        Dim percorsoLog As String = String.Empty
 
         Try
             ' Tries the unversioned folder first, then Version9 down to Version5. The first file
             ' found wins.
-            Pathfout = VerificaPathTeam(macchina, 10)
-            If Pathfout = "" Then Pathfout = VerificaPathTeam(macchina, 9)
-            If Pathfout = "" Then Pathfout = VerificaPathTeam(macchina, 8)
-            If Pathfout = "" Then Pathfout = VerificaPathTeam(macchina, 7)
-            If Pathfout = "" Then Pathfout = VerificaPathTeam(macchina, 6)
-            If Pathfout = "" Then Pathfout = VerificaPathTeam(macchina, 5)
-            ScriviTxt("ApriFileTV=" & Pathfout, "RegRemote")
-            If Pathfout <> "" Then
-                Using MyReader2 As New FileIO.TextFieldParser(Pathfout)
-                    MyReader2.TextFieldType = Microsoft.VisualBasic.FileIO.FieldType.Delimited
+            percorsoLog = VerificaPathTeam(macchina, 10)
+            If percorsoLog = "" Then percorsoLog = VerificaPathTeam(macchina, 9)
+            If percorsoLog = "" Then percorsoLog = VerificaPathTeam(macchina, 8)
+            If percorsoLog = "" Then percorsoLog = VerificaPathTeam(macchina, 7)
+            If percorsoLog = "" Then percorsoLog = VerificaPathTeam(macchina, 6)
+            If percorsoLog = "" Then percorsoLog = VerificaPathTeam(macchina, 5)
+            ScriviTxt("ApriFileTV=" & percorsoLog, "RegRemote")
+            If percorsoLog <> "" Then
+                Using MyReader As New FileIO.TextFieldParser(percorsoLog)
+                    MyReader.TextFieldType = Microsoft.VisualBasic.FileIO.FieldType.Delimited
                     ' Tab-separated columns as used here: 0 remote ID, 1 name, 2 start, 3 end, 4
                     ' user, 5 passed as the source, 6 session code. A row with fewer than seven
                     ' columns throws out of the loop.
-                    MyReader2.Delimiters = New String() {vbTab}
+                    MyReader.Delimiters = New String() {vbTab}
                     Dim currentRowFields As String()
-                    Do While MyReader2.EndOfData = False
+                    Do While MyReader.EndOfData = False
                         Try
-                            currentRowFields = MyReader2.ReadFields()
+                            currentRowFields = MyReader.ReadFields()
                             Dim Message As String = Traduci("tasktv.teamviewer", m_LinguaAttiva) & currentRowFields(0) & " (" & currentRowFields(1) & ") " & Traduci("tasktv.teamviewer.utente", m_LinguaAttiva) & currentRowFields(4) & Traduci("tasktv.dalle", m_LinguaAttiva) & currentRowFields(2) & Traduci("tasktv.alle", m_LinguaAttiva) & currentRowFields(3) & Traduci("tasktv.sessioneunivoca", m_LinguaAttiva) & currentRowFields(6)
                             ScriviTxt(Traduci("tasktv.mes", m_LinguaAttiva) & Message, "RegRemote")
-                            Dim val As Byte = 1
+                            Dim Tipo As Byte = 1
                             ' An empty user column marks the record as type 0 instead of 1.
                             If currentRowFields(4) = "" Then
-                                val = 0
+                                Tipo = 0
                             End If
-                            Dim TEMPAH = DateTime.Now.Millisecond.ToString
-                            ScriviXml("TV", currentRowFields(5), "8", currentRowFields(0), m_PC, currentRowFields(4), CDate(currentRowFields(2)), Message, "Login: TeamViewer Client", 1, val, currentRowFields(1), currentRowFields(6), TEMPAH, "", -1, NomeFileLOG1)
+                            Dim eventRecordID = DateTime.Now.Millisecond.ToString
+                            ScriviXml("TV", currentRowFields(5), "8", currentRowFields(0), m_PC, currentRowFields(4), CDate(currentRowFields(2)), Message, "Login: TeamViewer Client", 1, Tipo, currentRowFields(1), currentRowFields(6), eventRecordID, "", -1, pathcompleto)
                             If cts.Token.IsCancellationRequested Then
                                 ScriviTxt("IsCancellationRequested", "RegRemote")
                                 m_run = False
@@ -304,18 +303,18 @@ Partial Public Class Main
 
                         End Try
                     Loop
-                    If System.IO.File.Exists(NomeFileLOG1) Then
-                        System.IO.File.Move(NomeFileLOG1, PathOUT & IO.Path.GetFileName(NomeFileLOG1))
+                    If System.IO.File.Exists(pathcompleto) Then
+                        System.IO.File.Move(pathcompleto, PathOUT & IO.Path.GetFileName(pathcompleto))
                     End If
                 End Using
                 ScriviTxt(Traduci("tasktv.finetv", m_LinguaAttiva) & macchina, "RegRemote")
-                Dim temp1 As String = DateTime.Now.Day & DateTime.Now.Month & DateTime.Now.Year & DateTime.Now.Hour & DateTime.Now.Minute & DateTime.Now.Second
+                Dim AppendoFile As String = DateTime.Now.Day & DateTime.Now.Month & DateTime.Now.Year & DateTime.Now.Hour & DateTime.Now.Minute & DateTime.Now.Second
                 Try
                     ' A log whose reading was cancelled is not archived, so it is read again.
                     If cts.Token.IsCancellationRequested Then Exit Try
-                    System.IO.File.Copy(Pathfout, Pathfout & "_" & temp1)
-                    If System.IO.File.Exists(Pathfout & "_" & temp1) Then
-                        System.IO.File.Delete(Pathfout)
+                    System.IO.File.Copy(percorsoLog, percorsoLog & "_" & AppendoFile)
+                    If System.IO.File.Exists(percorsoLog & "_" & AppendoFile) Then
+                        System.IO.File.Delete(percorsoLog)
                     End If
                 Catch ex As Exception
                     ScriviTxt(Traduci("tasktv.scrivilogex.errore", m_LinguaAttiva) & ex.Message, "RegRemote")
@@ -325,7 +324,7 @@ Partial Public Class Main
 
         Catch ex As Exception
             m_run = False
-            ScriviTxt(Traduzioni.Traduci("tasktv.scrivilogex.errore", m_LinguaAttiva) & ex.Message & "Path=" & Pathfout, "RegRemote")
+            ScriviTxt(Traduzioni.Traduci("tasktv.scrivilogex.errore", m_LinguaAttiva) & ex.Message & "Path=" & percorsoLog, "RegRemote")
         Finally
             ' Runs on success and on error, so every pass logs its closing line.
             ScriviTxt(Traduzioni.Traduci("tasktv.chiusuratv", m_LinguaAttiva) & macchina, "RegRemote")
@@ -372,18 +371,18 @@ Partial Public Class Main
         End If
 
         ' All rows of this pass go to this one name, given to ScriviXml as the output target.
-        Dim NomeFileLOG1 As String = PathLavoro & "RT--" & DateTime.Now.Hour & DateTime.Now.Minute & DateTime.Now.Second & DateTime.Now.Millisecond & ".xml"
+        Dim pathcompleto As String = PathLavoro & "RT--" & DateTime.Now.Hour & DateTime.Now.Minute & DateTime.Now.Second & DateTime.Now.Millisecond & ".xml"
 
 
-        Dim Pathfout As String = String.Empty
+        Dim percorsoLog As String = String.Empty
 
         Try
 
 
-            Pathfout = VerificaPathSupremo("")
+            percorsoLog = VerificaPathSupremo("")
             Dim aggiuntaRiga As Integer = 0
-            If Pathfout <> "" Then
-                Using MyReader As New FileIO.TextFieldParser(Pathfout)
+            If percorsoLog <> "" Then
+                Using MyReader As New FileIO.TextFieldParser(percorsoLog)
                     MyReader.TextFieldType = Microsoft.VisualBasic.FileIO.FieldType.Delimited
                     ' Splitting on "[" makes each bracketed segment a field: the timestamp at
                     ' aggiuntaRiga, the source at +1 and the user, up to "]", at +2.
@@ -415,8 +414,8 @@ Partial Public Class Main
 
                             Dim Messaggio As String = Traduci("tasktv.connsupremo", m_LinguaAttiva) & PCFrom & " . " & Traduci("tasktv.lutente", m_LinguaAttiva) & Utente & Traduci("tasktv.dataora", m_LinguaAttiva) & currentRow(aggiuntaRiga).TrimEnd
 
-                            Dim TEMPAH = DateTime.Now.Millisecond.ToString
-                            ScriviXml("Supremo", "Supremo", "8", m_PC, macchina, PCFrom, data, Messaggio, "Login: Supremo", 1, 0, "", Globals.GetStringa(Utente, " "), TEMPAH, "", -1, NomeFileLOG1)
+                            Dim eventRecordID = DateTime.Now.Millisecond.ToString
+                            ScriviXml("Supremo", "Supremo", "8", m_PC, macchina, PCFrom, data, Messaggio, "Login: Supremo", 1, 0, "", Globals.GetStringa(Utente, " "), eventRecordID, "", -1, pathcompleto)
                             If cts.Token.IsCancellationRequested Then
                                 ScriviTxt("IsCancellationRequested", "RegRemote")
                                 m_run = False
@@ -430,24 +429,24 @@ Partial Public Class Main
 
                     ' File.Move throws if the target exists, hence the copy-overwrite-delete
                     ' branch.
-                    If System.IO.File.Exists(NomeFileLOG1) Then
-                        If Not System.IO.File.Exists(PathOUT & IO.Path.GetFileName(NomeFileLOG1)) Then
-                            System.IO.File.Move(NomeFileLOG1, PathOUT & IO.Path.GetFileName(NomeFileLOG1))
+                    If System.IO.File.Exists(pathcompleto) Then
+                        If Not System.IO.File.Exists(PathOUT & IO.Path.GetFileName(pathcompleto)) Then
+                            System.IO.File.Move(pathcompleto, PathOUT & IO.Path.GetFileName(pathcompleto))
                         Else
-                            System.IO.File.Copy(NomeFileLOG1, PathOUT & IO.Path.GetFileName(NomeFileLOG1), True)
-                            System.IO.File.Delete(NomeFileLOG1)
+                            System.IO.File.Copy(pathcompleto, PathOUT & IO.Path.GetFileName(pathcompleto), True)
+                            System.IO.File.Delete(pathcompleto)
                         End If
                     End If
 
                 End Using
-                Dim temp1 As String = DateTime.Now.Day & DateTime.Now.Month & DateTime.Now.Year & DateTime.Now.Hour & DateTime.Now.Minute & DateTime.Now.Second
+                Dim AppendoFile As String = DateTime.Now.Day & DateTime.Now.Month & DateTime.Now.Year & DateTime.Now.Hour & DateTime.Now.Minute & DateTime.Now.Second
                 Try
                     ' The log is deleted only after its copy is confirmed. If the copy fails, or
                     ' its reading was cancelled, the log stays and is re-read next time.
                     If cts.Token.IsCancellationRequested Then Exit Try
-                    System.IO.File.Copy(Pathfout, Pathfout & "_" & temp1)
-                    If System.IO.File.Exists(Pathfout & "_" & temp1) Then
-                        System.IO.File.Delete(Pathfout)
+                    System.IO.File.Copy(percorsoLog, percorsoLog & "_" & AppendoFile)
+                    If System.IO.File.Exists(percorsoLog & "_" & AppendoFile) Then
+                        System.IO.File.Delete(percorsoLog)
                     End If
                 Catch ex As Exception
                     ScriviTxt(Traduci("tasktv.scrivilogex.errore", m_LinguaAttiva) & ex.Message, "RegRemote")
@@ -456,7 +455,7 @@ Partial Public Class Main
             End If
         Catch ex As Exception
             m_run = False
-            ScriviTxt(Traduci("tasktv.scrivilogex.errore", m_LinguaAttiva) & ex.Message & "Path=" & Pathfout, "RegRemote")
+            ScriviTxt(Traduci("tasktv.scrivilogex.errore", m_LinguaAttiva) & ex.Message & "Path=" & percorsoLog, "RegRemote")
         Finally
             ScriviTxt(Traduci("taskv.chiusurasup", m_LinguaAttiva) & macchina, "RegRemote")
         End Try

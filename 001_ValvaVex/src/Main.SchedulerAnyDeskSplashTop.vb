@@ -34,15 +34,15 @@ Partial Public Class Main
                 Directory.CreateDirectory(Folder)
             End If
             'creo i percorsi completi
-            Dim fIleNome As String = CreaNomeFile(Globals.m_PC, "RT--")
-            Dim pathCompletoTemp As String = TempFolder & fIleNome
+            Dim fileNome As String = CreaNomeFile(Globals.m_PC, "RT--")
+            Dim pathCompletoTemp As String = TempFolder & fileNome
             'leggo il log
             Using log As New EventLogReader(eventlogName, PathType.FilePath)
                 ' Captured once, so every record is compared against the same instant.
                 Dim DataInizioLettura As Date = Date.Now()
                 Dim elr As EventRecord = log.ReadEvent()
                 Dim myevent As String = String.Empty
-                Dim sev As Byte = 0
+                Dim isLogin As Byte = 0
                 Dim sca As Boolean = False
                 ' Loop through the records in the event log.
                 Do While (Not (elr) Is Nothing)
@@ -80,7 +80,7 @@ Partial Public Class Main
                         If sca Then
                             ' TimeCreated.Value throws on a record without a timestamp, and the outer
                             ' Catch then abandons the whole read.
-                            ScriviXml(CStr(elr.Id), "Schedule", elr.LevelDisplayName, elr.MachineName, Globals.m_PC, elr.ProviderName, elr.TimeCreated.Value, elr.FormatDescription, myevent, sev, 0, "", elr.ProviderId.ToString(), eventRecordID, "", -1, pathCompletoTemp)
+                            ScriviXml(CStr(elr.Id), "Schedule", elr.LevelDisplayName, elr.MachineName, Globals.m_PC, elr.ProviderName, elr.TimeCreated.Value, elr.FormatDescription, myevent, isLogin, 0, "", elr.ProviderId.ToString(), eventRecordID, "", -1, pathCompletoTemp)
                         End If
                     End Using
                     elr = log.ReadEvent()
@@ -89,7 +89,7 @@ Partial Public Class Main
 
             ' On an exception this is not reached, and the partial file stays in tmp.
             If File.Exists(pathCompletoTemp) Then
-                File.Move(pathCompletoTemp, Folder & fIleNome)
+                File.Move(pathCompletoTemp, Folder & fileNome)
             End If
 
         Catch ex As Exception
@@ -132,10 +132,10 @@ Partial Public Class Main
                 ' The service stays stopped for all profiles and restarts only after the loop. An
                 ' exception that reaches the outer Catch leaves it stopped.
                 Globals.StopService("AnyDesk")
-                Dim edirectories As String() = Directory.GetDirectories(path)
-                For Each edirectory As String In edirectories
+                Dim cartelleUtente As String() = Directory.GetDirectories(path)
+                For Each cartellaUtente As String In cartelleUtente
                     'File list
-                    Dim path_log As String = edirectory & "\appdata\roaming\anydesk\ad.trace"
+                    Dim path_log As String = cartellaUtente & "\appdata\roaming\anydesk\ad.trace"
                     ' Profiles without a trace file are skipped silently.
                     If File.Exists(path_log) Then
                         ' copio il file per leggerlo anche mentre anydesk è acceso
@@ -252,7 +252,6 @@ Partial Public Class Main
     Private Shared Sub PrendiSplashTopClient()
         Try
             Dim percorsoLog As String = VerificaPathSplashTopClient(Environment.MachineName)
-            Dim i As Integer = 0
             Dim IdConnessione As String = String.Empty
             Dim IPRemoto As String = String.Empty
             Dim fileOutput As String = "RT--" & Date.Now.Hour & Date.Now.Minute & Date.Now.Second & Date.Now.Millisecond & ".xml"
@@ -265,19 +264,17 @@ Partial Public Class Main
 
             ' An empty path means no log, and nothing is written or archived.
             If percorsoLog <> "" Then
-                Dim spath As String = percorsoLog
-
                 If File.Exists(percorsoLog) Then
                     ' Only ReadLine is used, which returns the raw line, so the fixed-width
                     ' setting never splits fields.
-                    Using Reader As New FileIO.TextFieldParser(spath)
+                    Using Reader As New FileIO.TextFieldParser(percorsoLog)
                         Reader.TextFieldType = FileIO.FieldType.FixedWidth
                         Dim DataEvento As String
                         Dim fileparser As String = ""
 
                         While (Not Reader.EndOfData)
                             Try
-                                Dim currentRow As String = CStr(Reader.ReadLine())
+                                Dim currentRow As String = Reader.ReadLine()
 
 
                                 fileparser = Globals.GetStringa(currentRow, "[")
@@ -329,7 +326,7 @@ Partial Public Class Main
 
                                 ' Only the current millisecond, 0 to 999, so record ids repeat
                                 ' within a file.
-                                Dim EventosRecordID = Date.Now.Millisecond.ToString
+                                Dim eventRecordID = Date.Now.Millisecond.ToString
                                 If scrive Then
                                     If operazione = 0 Then
                                         ' CDate parses DataEvento with the current culture. A bad
@@ -337,15 +334,13 @@ Partial Public Class Main
                                         ' MalformedLineException handler does not catch, so the
                                         ' outer Catch stops this file and the archive step is
                                         ' skipped.
-                                        ScriviXml("ST0", "SplashTop", "8", IPRemoto, Globals.m_PC, IdConnessione, CDate(DataEvento), fileparser, "Login: SplashTop Client", 1, 0, "", IdConnessione, EventosRecordID, "", -1, pathcompleto)
+                                        ScriviXml("ST0", "SplashTop", "8", IPRemoto, Globals.m_PC, IdConnessione, CDate(DataEvento), fileparser, "Login: SplashTop Client", 1, 0, "", IdConnessione, eventRecordID, "", -1, pathcompleto)
                                     ElseIf operazione = 1 Then
-                                        ScriviXml("ST1", "SplashTop", "8", IPRemoto, Globals.m_PC, IdConnessione, CDate(DataEvento), fileparser, "Login: SplashTop Client", 1, 0, "", IdConnessione, EventosRecordID, "", -1, pathcompleto)
+                                        ScriviXml("ST1", "SplashTop", "8", IPRemoto, Globals.m_PC, IdConnessione, CDate(DataEvento), fileparser, "Login: SplashTop Client", 1, 0, "", IdConnessione, eventRecordID, "", -1, pathcompleto)
                                     ElseIf operazione = 2 Then
-                                        ScriviXml("ST2", "SplashTop", "8", IPRemoto, Globals.m_PC, IdConnessione, CDate(DataEvento), fileparser, "Logoff: SplashTop Client", 1, 0, "", IdConnessione, EventosRecordID, "", -1, pathcompleto)
+                                        ScriviXml("ST2", "SplashTop", "8", IPRemoto, Globals.m_PC, IdConnessione, CDate(DataEvento), fileparser, "Logoff: SplashTop Client", 1, 0, "", IdConnessione, eventRecordID, "", -1, pathcompleto)
                                     End If
                                 End If
-
-                                i = i + 1
 
                                 'Ferma il server quando ricevo una notifica di cancellazione
                                 If Globals.cts.Token.IsCancellationRequested Then
@@ -378,11 +373,11 @@ Partial Public Class Main
                         If Not Directory.Exists(PathArchivio) Then
                             Directory.CreateDirectory(PathArchivio)
                         End If
-                        Dim FileName As String = Globals.GetStringaLeft(spath, "\")
-                        File.Copy(spath, PathArchivio & "\" & FileName & "_" & AppendoFile, True)
+                        Dim FileName As String = Globals.GetStringaLeft(percorsoLog, "\")
+                        File.Copy(percorsoLog, PathArchivio & "\" & FileName & "_" & AppendoFile, True)
                         ' The source is deleted only when the archived copy exists.
                         If File.Exists(PathArchivio & "\" & FileName & "_" & AppendoFile) Then
-                            File.Delete(spath)
+                            File.Delete(percorsoLog)
                         End If
                     Catch ex As Exception
                         Globals.ScriviTxt(Traduzioni.Traduci("tasktv.scrivilogex.errore", Globals.m_LinguaAttiva) & ex.Message, "RegRemote")
@@ -404,7 +399,6 @@ Partial Public Class Main
     Private Shared Sub PrendiSplashTopServer()
         Try
             Dim percorsoLog As String = VerificaPathSplashTopServer(Environment.MachineName)
-            Dim i As Integer = 0
             Dim IdConnessione As String = String.Empty
             Dim IPRemoto As String = String.Empty
             Dim fileOutput As String = "RT--" & Date.Now.Hour & Date.Now.Minute & Date.Now.Second & Date.Now.Millisecond & ".xml"
@@ -416,17 +410,15 @@ Partial Public Class Main
             Dim pathcompleto = pathCartella & fileOutput
 
             If percorsoLog <> "" Then
-                Dim spath As String = percorsoLog
-
                 If File.Exists(percorsoLog) Then
-                    Using Reader As New FileIO.TextFieldParser(spath)
+                    Using Reader As New FileIO.TextFieldParser(percorsoLog)
                         Reader.TextFieldType = FileIO.FieldType.FixedWidth
                         Dim DataEvento As String
                         Dim fileparser As String = ""
 
                         While (Not Reader.EndOfData)
                             Try
-                                Dim currentRow As String = CStr(Reader.ReadLine())
+                                Dim currentRow As String = Reader.ReadLine()
 
                                 fileparser = Globals.GetStringa(currentRow, "[")
                                 fileparser = fileparser.TrimEnd()
@@ -479,18 +471,16 @@ Partial Public Class Main
                                     operazione = 2
                                 End If
 
-                                Dim EventosRecordID = Date.Now.Millisecond.ToString
+                                Dim eventRecordID = Date.Now.Millisecond.ToString
                                 If scrive Then
                                     If operazione = 0 Then
-                                        ScriviXml("ST0", "SplashTop", "8", IPRemoto, Globals.m_PC, IdConnessione, CDate(DataEvento), fileparser, "Login: SplashTop", 1, 0, "", IdConnessione, EventosRecordID, "", -1, pathcompleto)
+                                        ScriviXml("ST0", "SplashTop", "8", IPRemoto, Globals.m_PC, IdConnessione, CDate(DataEvento), fileparser, "Login: SplashTop", 1, 0, "", IdConnessione, eventRecordID, "", -1, pathcompleto)
                                     ElseIf operazione = 1 Then
-                                        ScriviXml("ST1", "SplashTop", "8", IPRemoto, Globals.m_PC, IdConnessione, CDate(DataEvento), fileparser, "Login: SplashTop", 1, 0, "", IdConnessione, EventosRecordID, "", -1, pathcompleto)
+                                        ScriviXml("ST1", "SplashTop", "8", IPRemoto, Globals.m_PC, IdConnessione, CDate(DataEvento), fileparser, "Login: SplashTop", 1, 0, "", IdConnessione, eventRecordID, "", -1, pathcompleto)
                                     ElseIf operazione = 2 Then
-                                        ScriviXml("ST2", "SplashTop", "8", IPRemoto, Globals.m_PC, IdConnessione, CDate(DataEvento), fileparser, "Logoff: SplashTop", 1, 0, "", IdConnessione, EventosRecordID, "", -1, pathcompleto)
+                                        ScriviXml("ST2", "SplashTop", "8", IPRemoto, Globals.m_PC, IdConnessione, CDate(DataEvento), fileparser, "Logoff: SplashTop", 1, 0, "", IdConnessione, eventRecordID, "", -1, pathcompleto)
                                     End If
                                 End If
-
-                                i = i + 1
 
                                 'Ferma il server quando ricevo una notifica di cancellazione
                                 If Globals.cts.Token.IsCancellationRequested Then
@@ -524,10 +514,10 @@ Partial Public Class Main
                         If Not Directory.Exists(PathArchivio) Then
                             Directory.CreateDirectory(PathArchivio)
                         End If
-                        Dim FileName As String = Globals.GetStringaLeft(spath, "\")
-                        File.Copy(spath, PathArchivio & "\" & FileName & "_" & AppendoFile, True)
+                        Dim FileName As String = Globals.GetStringaLeft(percorsoLog, "\")
+                        File.Copy(percorsoLog, PathArchivio & "\" & FileName & "_" & AppendoFile, True)
                         If File.Exists(PathArchivio & "\" & FileName & "_" & AppendoFile) Then
-                            File.Delete(spath)
+                            File.Delete(percorsoLog)
                         End If
                     Catch ex As Exception
                         Globals.ScriviTxt(Traduzioni.Traduci("tasktv.scrivilogex.errore", Globals.m_LinguaAttiva) & ex.Message, "RegRemote")
