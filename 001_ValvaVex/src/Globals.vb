@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.ServiceProcess
-Imports System.Text.RegularExpressions
 Imports System.Threading
 Imports System.Diagnostics.Eventing.Reader
 
@@ -129,12 +128,6 @@ Public Module Globals
 
     Public Function OttieniCategoriaAttivita(record As EventLogRecord) As String
         Return OttieniCategoriaAttivita(If(record.Task, 0).ToString(), record.LevelDisplayName)
-    End Function
-
-    ' The last executable name (xxx.exe) that the message names, or "".
-    Public Function EstraiNomeEseguibile(msg As String) As String
-        Dim trovati As MatchCollection = Regex.Matches(If(msg, ""), "[^\\/:""\s]+\.exe", RegexOptions.IgnoreCase)
-        Return If(trovati.Count = 0, "", trovati(trovati.Count - 1).Value)
     End Function
 
     Public Function GetPropertySafe(properties As IList(Of EventProperty), index As Integer) As String

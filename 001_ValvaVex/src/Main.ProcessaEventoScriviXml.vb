@@ -41,27 +41,26 @@ Partial Public Class Main
                     recId = 0L
                 End Try
             End If
-            Dim eventId = CStr(IfNull(eventInstance.Id, ""))
-            Dim pcName = CStr(IfNull(eventoLog.MachineName, ""))
+            Dim pcName = IfNull(eventoLog.MachineName, "")
             Dim message As String = String.Empty
             ' Message sources are tried in order: the formatted description, then the same through
             ' EventLogRecord, then the first property value. If all three are empty, the event is
             ' skipped at the next If.
             Try
-                message = CStr(IfNull(eventInstance.FormatDescription(), ""))
+                message = IfNull(eventInstance.FormatDescription(), "")
             Catch
                 message = ""
             End Try
             If String.IsNullOrEmpty(message) Then
                 Try
-                    message = CStr(IfNull(eventoLog.FormatDescription(), ""))
+                    message = IfNull(eventoLog.FormatDescription(), "")
                 Catch
                     message = ""
                 End Try
             End If
             If String.IsNullOrEmpty(message) Then
                 Try
-                    message = CStr(IfNull(eventoLog.Properties(0).Value.ToString(), ""))
+                    message = IfNull(eventoLog.Properties(0).Value.ToString(), "")
                 Catch
                 End Try
             End If
@@ -78,7 +77,7 @@ Partial Public Class Main
             End Try
             If Not String.IsNullOrEmpty(tipoMess) Then
                 Dim idEv As Integer = eventoLog.Id
-                Dim idEvento = CStr(IfNull(idEv.ToString, ""))
+                Dim idEvento = IfNull(idEv.ToString, "")
                 Dim userLog As String = LogEventData.GetUserLogFromEvent(eventInstance)
                 Dim lType As Integer = -1
                 ' Logon type is read only for 4624/4625, from property index 8 (4624) or 10 (4625).
@@ -100,20 +99,18 @@ Partial Public Class Main
                 End If
                 Dim nomeLog As String = String.Empty
                 Dim IsLogin As Boolean = False
-                Dim IsAdmin As Byte = 0
-                Dim NomeAdmin As String = String.Empty
                 Dim Categoria As String = OttieniCategoriaAttivita(eventoLog)
                 If String.IsNullOrEmpty(Categoria) Then Categoria = eventoLog.LevelDisplayName
                 Dim IdAccesso As String = String.Empty
                 Dim threadId As String = String.Empty
                 Try
                     idEv = eventoLog.ThreadId.Value
-                    threadId = CStr(IfNull(idEv.ToString, ""))
+                    threadId = IfNull(idEv.ToString, "")
                 Catch
 
                 End Try
                 Try
-                    IdAccesso = CStr(IfNull(eventoLog.Properties(3).Value.ToString, ""))
+                    IdAccesso = IfNull(eventoLog.Properties(3).Value.ToString, "")
                 Catch
 
                 End Try
@@ -181,7 +178,6 @@ Partial Public Class Main
                     nomeWs = CercaInMessaggio(tipoMess, "indirizzodirete:", ":")
                 End If
                 Dim IsAdminAccess As Byte = 0
-                Dim NomeAdminAccess As String = String.Empty
                 If IsLogin Then
                     AllowRegisters = True
                 End If
@@ -265,9 +261,6 @@ Partial Public Class Main
                     If String.IsNullOrEmpty(PCreatorProcessId) Then PCreatorProcessId = CercaInMessaggio(tipoMess, "creatorprocessid:", ":")
                     PCreatorProcessName = CercaInMessaggio(tipoMess, "nomeprocessocreatore:", ":")
                     If String.IsNullOrEmpty(PCreatorProcessName) Then PCreatorProcessName = CercaInMessaggio(tipoMess, "creatorprocessname:", ":")
-                    If Not String.IsNullOrEmpty(PCreatorProcessName) Then
-                        Dim PcreatorProcessNameExt As String = GetStringaLeft(PProcessName, "\")
-                    End If
                     PTokenElevationType = CercaInMessaggio(tipoMess, "tipoelevazionetoken:", ":")
                     If String.IsNullOrEmpty(PTokenElevationType) Then PTokenElevationType = CercaInMessaggio(tipoMess, "tokenelevationtype:", ":")
                     ' This block resets AllowRegisters from the user alone, discarding the
@@ -290,13 +283,10 @@ Partial Public Class Main
                 If Not String.IsNullOrWhiteSpace(ExeName) Then
                     ExeName = System.IO.Path.GetFileName(ExeName).ToLower
                 End If
-                If Not ExeName = "" Then
-                    Dim exeDaMessaggio As String = EstraiNomeEseguibile(tipoMess).ToLower
-                End If
                 If ExeName = "dfsrs.exe" OrElse ExeName = "dfsr.exe" OrElse ExeName = "winreupdateinstaller.exe" Then AllowRegisters = False
                 ' Matching is by case-sensitive substring on the lowercased file name, so list
                 ' entries must be lowercase.
-                If processiList.Any(Function(µ) (ExeName).Contains(µ)) Then AllowRegisters = False
+                If processiList.Any(Function(processo) ExeName.Contains(processo)) Then AllowRegisters = False
                 If recId = 0 Then recId = eventoLog.TimeCreated.Value.Millisecond
                 ' For file-access events, the property indexes are fixed at 6 (object path), 11
                 ' (process) and 8 (access flag), 15 and 9 for a 4656. If one is missing, the path
@@ -326,7 +316,7 @@ Partial Public Class Main
                     ' An empty folder list accepts every path. Otherwise the path must contain at
                     ' least one entry, case-sensitive, and this replaces all earlier decisions.
                     If cartelleList.Count > 0 Then
-                        AllowRegisters = cartelleList.Any(Function(µ) (cartella).Contains(µ))
+                        AllowRegisters = cartelleList.Any(Function(voce) cartella.Contains(voce))
                     Else
                         AllowRegisters = True
                     End If
@@ -420,8 +410,6 @@ Partial Public Class Main
     ''' Parses with the current culture. On failure it returns Nothing, which is DateTime.MinValue.
     ''' </summary>
     Private Shared Function ConvertiData(dataStr As String) As DateTime
-        Dim formato As String = "dd/MM/yyyy HH:mm:ss.fffffff"
-
         Dim dataOut As DateTime
         If DateTime.TryParse(dataStr, dataOut) Then
             Return dataOut
@@ -465,7 +453,7 @@ Partial Public Class Main
         ' In a .NET format string, ":" is replaced by the culture's time separator. The Replace
         ' turns a "." separator back into ":", so the stored date always reads like "2020-01-05
         ' 14:03:09".
-        Dim mydate As String = Format(d, "yyyy-MM-dd HH:mm:ss").ToString.Replace(".", ":")
+        Dim mydate As String = Format(d, "yyyy-MM-dd HH:mm:ss").Replace(".", ":")
         Dim myMonth = d.Month
         Dim myYear = d.Year
         ' Seven-day weeks counted from 1 January: days 1 to 7 are week 1, day 8 starts week 2.
@@ -501,8 +489,6 @@ Partial Public Class Main
                 doc.Load(filename)
 
                 Dim Namespace_URI = doc.DocumentElement.NamespaceURI
-
-                Dim myXmlNode As XmlNode = doc.CreateElement("LogItem")
 
                 ' Children are created in the root's namespace so new items match the existing
                 ' ones. Without it, each element would carry xmlns="".

@@ -105,7 +105,7 @@ Partial Public Class Main
     ' ======================== ================================================================= ========================
     Private Shared Sub SecurityLog_OnEventRecordWritten(ByVal sender As Object, ByVal e As EventRecordWrittenEventArgs)
         Try
-            Dim ExpectedName As String
+            Dim ExeName As String
             ' A watcher callback can carry no record, so there is nothing to read.
             If e.EventRecord Is Nothing Then Return
             Dim logEvent As New LogEventData With {
@@ -135,13 +135,8 @@ Partial Public Class Main
                 .Filename = currentFilename
                 }
 
-            Dim f = logEvent
-
-            'Usa il token globale Globals.cts.Token
-            Dim token As CancellationToken
-            token = Globals.cts.Token
             ' Controlla se il token è stato cancellato
-            If token.IsCancellationRequested Then
+            If Globals.cts.Token.IsCancellationRequested Then
                 ScriviTxt("IsCancellationRequested", "RegSecurity")
                 m_run = False
                 Return
@@ -151,46 +146,46 @@ Partial Public Class Main
             Dim ScriviSuXML As Boolean = False
             ' This is the lower-cased message with spaces and tabs removed, the form
             ' CercaEccezioni expects.
-            Dim msgLower = LCase(f.Message.Replace(" ", "").Replace(vbTab, ""))
+            Dim msgLower = LCase(logEvent.Message.Replace(" ", "").Replace(vbTab, ""))
             ' The Count checks keep events with fewer properties from throwing. In that case
             ' Origine keeps the provider name.
-            If (f.IdEvento = "4625") AndAlso e.EventRecord.Properties.Count > 19 Then
-                f.Origine = e.EventRecord.Properties(19).Value?.ToString()
-            ElseIf (f.IdEvento = "4624") AndAlso e.EventRecord.Properties.Count > 18 Then
-                f.Origine = e.EventRecord.Properties(18).Value?.ToString()
+            If (logEvent.IdEvento = "4625") AndAlso e.EventRecord.Properties.Count > 19 Then
+                logEvent.Origine = e.EventRecord.Properties(19).Value?.ToString()
+            ElseIf (logEvent.IdEvento = "4624") AndAlso e.EventRecord.Properties.Count > 18 Then
+                logEvent.Origine = e.EventRecord.Properties(18).Value?.ToString()
             End If
             ' From here on the order of steps decides the result. Each later rule overrides the
             ' earlier ones, and the process and user-name exclusions near the end override
             ' everything, including forced True values.
-            ScriviSuXML = IsLoginEvent(f.IdEvento)
+            ScriviSuXML = IsLoginEvent(logEvent.IdEvento)
 
             '' Gestione LogonType 3 (network logon) per ridurre rumore
-            If (f.IdEvento = "4624" Or f.IdEvento = "4634") AndAlso
-                   (f.LogonType = 3 Or f.LogonType = 4 Or f.LogonType = 5 Or f.LogonType = 6 Or f.LogonType = 8) Then
+            If (logEvent.IdEvento = "4624" Or logEvent.IdEvento = "4634") AndAlso
+                   (logEvent.LogonType = 3 Or logEvent.LogonType = 4 Or logEvent.LogonType = 5 Or logEvent.LogonType = 6 Or logEvent.LogonType = 8) Then
                 ScriviSuXML = False 'Improbabile ci sia Cliente RT Diretto
             End If
 
             '' Scrive su Xml in caso di eventi da bloccare o forzare Flag su XML
-            ScriviSuXML = TransEvents.CercaEccezioni(f.IdEvento, f.UserLog, CByte(0), f.TaskCategory, msgLower, CBool(ScriviSuXML))
-            If (f.IdEvento = "4634") And
-               (f.LogonType = 3) Then
+            ScriviSuXML = TransEvents.CercaEccezioni(logEvent.IdEvento, logEvent.UserLog, 0, logEvent.TaskCategory, msgLower, ScriviSuXML)
+            If (logEvent.IdEvento = "4634") And
+               (logEvent.LogonType = 3) Then
                 ScriviSuXML = False
             End If
 
-            If (f.IdEvento = "4625") And (InStr(f.Message, "86400") > 0) Then
+            If (logEvent.IdEvento = "4625") And (InStr(logEvent.Message, "86400") > 0) Then
                 ScriviSuXML = False
                 ' Timeout de solución: tiempo de inactividad: 0x15180 (86400s)
             End If
 
-            If f.IdEvento = "4719" Then
+            If logEvent.IdEvento = "4719" Then
                 ' System audit policy was changed.
                 ScriviSuXML = True
             End If
-            If f.IdEvento = "4648" Then
+            If logEvent.IdEvento = "4648" Then
                 ' A logon was attempted using explicit credentials
                 ScriviSuXML = ScriviSuXML
             End If
-            If f.IdEvento = "4740" Then
+            If logEvent.IdEvento = "4740" Then
                 ' Account is locked out.
                 ScriviSuXML = ScriviSuXML
 
@@ -198,23 +193,23 @@ Partial Public Class Main
 
 
             'Direttamente vasi in Security Exceptions
-            If f.IdEvento = "1102" And f.UserLog = "%2" Then '(1102)(The audit log was cleared)
+            If logEvent.IdEvento = "1102" And logEvent.UserLog = "%2" Then '(1102)(The audit log was cleared)
                 ScriviSuXML = False
             End If
-            If f.IdEvento = "4659" Then '(4659) (A handle to an object was requested with intent to delete)
+            If logEvent.IdEvento = "4659" Then '(4659) (A handle to an object was requested with intent to delete)
                 ScriviSuXML = True
             End If
-            If f.IdEvento = "4740" Then '(4740) (A user account was locked out)
+            If logEvent.IdEvento = "4740" Then '(4740) (A user account was locked out)
                 ScriviSuXML = True
             End If
-            If f.IdEvento = "4647" Then '(4647) (User initiated logoff)
+            If logEvent.IdEvento = "4647" Then '(4647) (User initiated logoff)
                 ScriviSuXML = True
             End If
 
-            If f.IdEvento.ToString() = "4663" Or
-                f.IdEvento.ToString() = "4656" Or
-                f.IdEvento.ToString() = "4670" Or
-                f.IdEvento.ToString() = "4659" Then
+            If logEvent.IdEvento = "4663" Or
+                logEvent.IdEvento = "4656" Or
+                logEvent.IdEvento = "4670" Or
+                logEvent.IdEvento = "4659" Then
 
                 ' Object must have SACL setup to be audited. Setup in local file / folder security
                 ' Object Server: Security Source
@@ -225,8 +220,8 @@ Partial Public Class Main
                 ' Process Name:  Process Name
                 ' Resource Attributes: Used with Dynamic Access Control rules
                 Dim FolderPrefix As String
-                f.TaskCategory = "File System"
-                f.NomeLog = "Login: File Access"
+                logEvent.TaskCategory = "File System"
+                logEvent.NomeLog = "Login: File Access"
 
                 FolderPrefix = ""
                 Dim objectName = ""
@@ -237,11 +232,11 @@ Partial Public Class Main
                         FolderPrefix = e.EventRecord.Properties(6).Value()?.ToString()
                     End If
                     ' A 4656 holds the process at 15 and the access list at 9.
-                    If e.EventRecord.Properties.Count > If(f.IdEvento = "4656", 15, 11) Then
-                        objectName = e.EventRecord.Properties(If(f.IdEvento = "4656", 15, 11)).Value()?.ToString()
+                    If e.EventRecord.Properties.Count > If(logEvent.IdEvento = "4656", 15, 11) Then
+                        objectName = e.EventRecord.Properties(If(logEvent.IdEvento = "4656", 15, 11)).Value()?.ToString()
                     End If
-                    If e.EventRecord.Properties.Count > If(f.IdEvento = "4656", 9, 8) Then
-                        accessMask = e.EventRecord.Properties(If(f.IdEvento = "4656", 9, 8)).Value()?.ToString().TrimEnd()
+                    If e.EventRecord.Properties.Count > If(logEvent.IdEvento = "4656", 9, 8) Then
+                        accessMask = e.EventRecord.Properties(If(logEvent.IdEvento = "4656", 9, 8)).Value()?.ToString().TrimEnd()
                     End If
 
                 Catch ex As Exception
@@ -252,20 +247,20 @@ Partial Public Class Main
                 End Try
 
                 If FolderPrefix <> "" Then
-                    f.Origine = FolderPrefix
+                    logEvent.Origine = FolderPrefix
                 End If
 
                 ' Se objectName non è vuoto
                 ' Implementato per evento file Access
                 If objectName <> "" Then
-                    f.ProcessoNome = objectName
+                    logEvent.ProcessoNome = objectName
                 End If
 
                 ' This is a case-sensitive substring test on the raw value, so the category and
                 ' name set above are replaced only for that prefix.
                 If FolderPrefix.Contains("\Device\HarddiskVolume") Then
-                    f.TaskCategory = "Removable Storage"
-                    f.NomeLog = "Login: Removable Access"
+                    logEvent.TaskCategory = "Removable Storage"
+                    logEvent.NomeLog = "Login: Removable Access"
                 End If
 
                 ' Verifica se la cartella è nella lista
@@ -280,7 +275,7 @@ Partial Public Class Main
                 End If
 
                 ' Elimina eventi 4663 relativi lettura denominazione ad es, C:\Windows
-                If (f.IdEvento = "4663") And
+                If (logEvent.IdEvento = "4663") And
                     (FolderPrefix <> "") And
                     (accessMask = "%%1538") And
                     (InStr(objectName.ToLower(), "explorer.exe") > 0) Then
@@ -288,7 +283,7 @@ Partial Public Class Main
                 End If
 
                 ' Elimina eventi 4663 relativi lettura denominazione ad es, C:\Windows
-                If (f.IdEvento = "4663") And
+                If (logEvent.IdEvento = "4663") And
                     (FolderPrefix <> "") And
                     (accessMask = "%%4416") And
                     (InStr(objectName.ToLower(), "explorer.exe") > 0) Then
@@ -296,7 +291,7 @@ Partial Public Class Main
                 End If
 
                 ' Elimina eventi 4656 relativi lettura denominazione ad es, C:\Windows
-                If (f.IdEvento = "4656") And
+                If (logEvent.IdEvento = "4656") And
                     (FolderPrefix <> "") And
                     (accessMask = "%%1538") And
                     (InStr(objectName.ToLower(), "explorer.exe") > 0) Then
@@ -304,18 +299,18 @@ Partial Public Class Main
                 End If
 
                 '' Non scrive UserLog che terminano con $
-                If Right(f.UserLog, 1) = "$" Then
+                If Right(logEvent.UserLog, 1) = "$" Then
                     ScriviSuXML = False
                 End If
 
-                If f.UserLog.ToUpper() = "SYSTEM" Then
+                If logEvent.UserLog.ToUpper() = "SYSTEM" Then
                     ScriviSuXML = False
                 End If
             End If
 
             ' For device events only the three listed classes are kept, and the device name is cut
             ' to at most 50 characters. Every other 6416 is dropped, whatever was decided earlier.
-            If f.IdEvento = "6416" Then
+            If logEvent.IdEvento = "6416" Then
                 Dim devName As String = String.Empty
                 Dim devDesc As String = GetPropertySafe(e.EventRecord.Properties, 7)
 
@@ -324,8 +319,8 @@ Partial Public Class Main
                     devName = GetPropertySafe(e.EventRecord.Properties, 5)
 
                     ' salva i riferimenti nella struttura evento.
-                    f.Origine = Left(devName, 50)
-                    f.Tipo = devDesc
+                    logEvent.Origine = Left(devName, 50)
+                    logEvent.Tipo = devDesc
                 Else
                     ScriviSuXML = False
                 End If
@@ -333,36 +328,33 @@ Partial Public Class Main
 
             ' Eliminazione eventi relativi a file di sistema
 
-            ExpectedName = f.ProcessoNome
-            If Not String.IsNullOrWhiteSpace(ExpectedName) Then
+            ExeName = logEvent.ProcessoNome
+            If Not String.IsNullOrWhiteSpace(ExeName) Then
                 ' Only the file name is compared, lower-cased, so a path in any folder matches.
-                ExpectedName = Path.GetFileName(ExpectedName).ToLower()
+                ExeName = Path.GetFileName(ExeName).ToLower()
             End If
-            If ExpectedName <> "" Then
-                Call EstraiNomeEseguibile(msgLower).ToLower()
-            End If
-            If ExpectedName = "dfsrs.exe" OrElse ExpectedName = "dfsr.exe" OrElse ExpectedName = "winreupdateinstaller.exe" Then
+            If ExeName = "dfsrs.exe" OrElse ExeName = "dfsr.exe" OrElse ExeName = "winreupdateinstaller.exe" Then
                 ScriviSuXML = False
             End If
 
             '' Elimina processi dalla lista in Processi 
             'always exclude this process 
-            If processiList.Any(Function(processo) ExpectedName.Contains(processo.ToLower())) Then
+            If processiList.Any(Function(processo) ExeName.Contains(processo.ToLower())) Then
                 ScriviSuXML = False
             End If
 
             ' Pulizia UserLog da Nome Gruppi Dwm
             '-------------------------------------
-            If f.UserLog <> String.Empty Then
+            If logEvent.UserLog <> String.Empty Then
                 ' The match is a case-insensitive substring. Clearing UserLog here leaves the
                 ' following check running on an empty string, which cannot match.
-                If InStr(f.UserLog.ToLower, "dwm") > 0 Then
+                If InStr(logEvent.UserLog.ToLower, "dwm") > 0 Then
                     ScriviSuXML = False
-                    f.UserLog = String.Empty
+                    logEvent.UserLog = String.Empty
                 End If
-                If InStr(f.UserLog.ToLower, "umfd") > 0 Then
+                If InStr(logEvent.UserLog.ToLower, "umfd") > 0 Then
                     ScriviSuXML = False
-                    f.UserLog = String.Empty
+                    logEvent.UserLog = String.Empty
                 End If
             End If
 
@@ -372,7 +364,7 @@ Partial Public Class Main
                 ' change bufferEventi and currentFilename. A batch is written as soon as it
                 ' reaches 200 events, while the lock is still held.
                 If ScriviSuXML Then
-                    bufferEventi.Add(f)
+                    bufferEventi.Add(logEvent)
                     If bufferEventi.Count >= 200 Then FlushBuffer()
 
                     ' Reset timer per evento quiet window
@@ -408,17 +400,17 @@ Partial Public Class Main
             ' Scrive tutti gli eventi del buffer correnti
             For Each logEvent In bufferEventi
                 Try
-                    Dim dd As Date = logEvent.DataOra
+                    Dim dataOra As Date = logEvent.DataOra
                     ' The date fields stay 0 if reading them fails.
-                    Dim mM As Integer = 0, yY As Integer = 0, wW As Integer = 0, gG As Integer = 0
+                    Dim mese As Integer = 0, anno As Integer = 0, settimana As Integer = 0, giorno As Integer = 0
                     Try
-                        mM = dd.Month
-                        yY = dd.Year
+                        mese = dataOra.Month
+                        anno = dataOra.Year
                         ' Week numbers count from the first day of the year, with weeks starting
                         ' on Monday. If 1 January is a Sunday, that day alone is week 1 and Monday
                         ' 2 January starts week 2.
-                        wW = CultureInfo.InvariantCulture.Calendar.GetWeekOfYear(dd, CalendarWeekRule.FirstDay, DayOfWeek.Monday)
-                        gG = dd.Day
+                        settimana = CultureInfo.InvariantCulture.Calendar.GetWeekOfYear(dataOra, CalendarWeekRule.FirstDay, DayOfWeek.Monday)
+                        giorno = dataOra.Day
                     Catch ex As Exception
                     End Try
 
@@ -445,14 +437,14 @@ Partial Public Class Main
                         logEvent.Origine,
                         logEvent.PC,
                         logEvent.UserLog,
-                        dd.ToString("yyyy-MM-dd HH:mm:ss"),
+                        dataOra.ToString("yyyy-MM-dd HH:mm:ss"),
                         logEvent.Message,
                         logEvent.NomeLog,
                         "1",
                         "0",
                         "",
                         IfNull(logEvent.IdAccesso, ""),
-                        mM, yY, wW, gG, logEvent.RecordId,
+                        mese, anno, settimana, giorno, logEvent.RecordId,
                         IfNull(logEvent.CorrelationId, "N/A"),
                         logEvent.LogonType, currentFile)
                 Catch exInner As Exception
