@@ -37,7 +37,7 @@ Partial Public Class Main
                 ' ReadEvent returns Nothing at the end of the log, which ends the While loop.
                 Dim eventDetails As EventRecord = elog.ReadEvent
                 Dim lineeUtilita As String = String.Empty
-                Dim depth As Byte = 0
+                Dim isLogin As Byte = 0
 
                 While eventDetails IsNot Nothing
                     ' Each record is disposed before the next one is read, so only one record
@@ -46,13 +46,12 @@ Partial Public Class Main
                         'scrittura xml
                         Dim idEvento As String = eventDetails.Id
                         Dim msg As String = eventDetails.FormatDescription
-                        Dim logonType As String = String.Empty
-                        Dim logonProcess As String = String.Empty
+                        Dim patternuserid As String = String.Empty
+                        Dim patternstampante As String = String.Empty
                         Dim userName As String = String.Empty
-                        Dim account As String = String.Empty
-                        ' RecordId is used as the process id, with "0" when the record has none.
-                        Dim processID As String = If(eventDetails.RecordId.HasValue, eventDetails.RecordId.Value.ToString, "0")
-                        Dim tmpProcess As String = eventDetails.FormatDescription
+                        Dim stampante As String = String.Empty
+                        ' The record id is "0" when the record has none.
+                        Dim eventRecordID As String = If(eventDetails.RecordId.HasValue, eventDetails.RecordId.Value.ToString, "0")
                         Dim bScrivi As Boolean = False
 
                         If idEvento = "307" Then
@@ -63,21 +62,21 @@ Partial Public Class Main
                             ' FormatDescription is rendered in the system language. The Italian
                             ' marker selects the Italian patterns, and any other text falls back
                             ' to the English ones.
-                            If InStr(tmpProcess, "di proprietà di ") > 0 Then
-                                logonType = "proprietà\sdi\s(\S+)\s"
-                                logonProcess = "stampato\ssu\s(.*?)\sattraverso"
+                            If InStr(msg, "di proprietà di ") > 0 Then
+                                patternuserid = "proprietà\sdi\s(\S+)\s"
+                                patternstampante = "stampato\ssu\s(.*?)\sattraverso"
                                 ' A pattern that does not match gives Groups(1).Value = "", not an
                                 ' exception, so the field stays empty. \S+ stops at the first
                                 ' whitespace. Example: "owned by user1 on \\PC was printed
-                                ' on Printer1 through port" gives userName "user1" and account
+                                ' on Printer1 through port" gives userName "user1" and stampante
                                 ' "Printer1".
-                                userName = Regex.Match(msg, logonType).Groups(1).Value
-                                account = Regex.Match(msg, logonProcess).Groups(1).Value
+                                userName = Regex.Match(msg, patternuserid).Groups(1).Value
+                                stampante = Regex.Match(msg, patternstampante).Groups(1).Value
                             Else 'inglese
-                                logonType = "\bowned\sby\s(\S+)\s"
-                                logonProcess = "printed\son\s(.*?)\sthrough"
-                                userName = Regex.Match(msg, logonType).Groups(1).Value
-                                account = Regex.Match(msg, logonProcess).Groups(1).Value
+                                patternuserid = "\bowned\sby\s(\S+)\s"
+                                patternstampante = "printed\son\s(.*?)\sthrough"
+                                userName = Regex.Match(msg, patternuserid).Groups(1).Value
+                                stampante = Regex.Match(msg, patternstampante).Groups(1).Value
                             End If
 
                         ElseIf idEvento = "305" Then
@@ -85,15 +84,15 @@ Partial Public Class Main
                             lineeUtilita = Traduzioni.Traduci("ideventi.305", m_LinguaAttiva)
 
                             bScrivi = True
-                            If InStr(tmpProcess, "I processi nella coda di stampa") > 0 Then
-                                logonProcess = "stampante\s(.*?)\s"
-                                account = Regex.Match(msg, logonProcess).Groups(1).Value
+                            If InStr(msg, "I processi nella coda di stampa") > 0 Then
+                                patternstampante = "stampante\s(.*?)\s"
+                                stampante = Regex.Match(msg, patternstampante).Groups(1).Value
                             Else 'inglese
                                 ' The lazy group ends at the first whitespace, so only the first
                                 ' word of a printer name is kept. "printer Printer1 were deleted"
                                 ' gives "Printer1".
-                                logonProcess = "printer\s(.*?)\s"
-                                account = Regex.Match(msg, logonProcess).Groups(1).Value
+                                patternstampante = "printer\s(.*?)\s"
+                                stampante = Regex.Match(msg, patternstampante).Groups(1).Value
                             End If
                         End If
 
@@ -104,8 +103,8 @@ Partial Public Class Main
                             bScrivi = False
                         End If
                         If bScrivi Then
-                            ScriviXml(eventDetails.Id, eventDetails.TaskDisplayName, eventDetails.LevelDisplayName, account, m_PC, userName,
-                                  eventDetails.TimeCreated.Value, eventDetails.FormatDescription, lineeUtilita, depth, 0, "", eventDetails.ProviderId.ToString, processID, "", -1, nomeCompletoFile)
+                            ScriviXml(eventDetails.Id, eventDetails.TaskDisplayName, eventDetails.LevelDisplayName, stampante, m_PC, userName,
+                                  eventDetails.TimeCreated.Value, eventDetails.FormatDescription, lineeUtilita, isLogin, 0, "", eventDetails.ProviderId.ToString, eventRecordID, "", -1, nomeCompletoFile)
                         End If
 
                         ' Cancellation is checked after every record, so a cancelled scan leaves
@@ -163,23 +162,18 @@ Partial Public Class Main
                 Dim ultimaLettura As Date = Date.Now
                 Dim eventDetails As EventRecord = elog.ReadEvent
                 Dim lineeUtilita As String = String.Empty
-                Dim depth As Byte = 0
+                Dim isLogin As Byte = 0
 
                 While eventDetails IsNot Nothing
                     Using eventDetails
                         'scrittura xml
                         Dim idEvento As String = eventDetails.Id
                         Dim msg As String = eventDetails.FormatDescription
-                        Dim nomeBatch As String = String.Empty
-                        Dim logonType As String = String.Empty
-                        Dim logonProcess As String = String.Empty
                         Dim userName As String = String.Empty
-                        Dim account As String = String.Empty
-                        Dim processID As String = If(eventDetails.RecordId.HasValue, eventDetails.RecordId.Value.ToString, "0")
-                        Dim tmpProcess As String = String.Empty
+                        Dim nomeHost As String = String.Empty
+                        Dim eventRecordID As String = If(eventDetails.RecordId.HasValue, eventDetails.RecordId.Value.ToString, "0")
                         Dim commandName As String = String.Empty
                         Dim commandInvocation As String = String.Empty
-                        Dim tmpdesc As String = eventDetails.FormatDescription
                         Dim bScrivi As Boolean = False
 
                         ' Every other id leaves bScrivi False, and the date check below can only
@@ -191,7 +185,7 @@ Partial Public Class Main
 
                             ' "Contesto" appears only in the Italian rendering of the message, so
                             ' its presence selects the Italian field labels.
-                            If InStr(tmpdesc, "Contesto") > 0 Then 'se italiano
+                            If InStr(msg, "Contesto") > 0 Then 'se italiano
                                 Dim params As New Dictionary(Of String, String) From {
                                     {"Gravità", "Gravità\s=\s(.+?)\n"},
                                     {"CommandInvocation", "CommandInvocation\((.+?)\):"},
@@ -210,7 +204,7 @@ Partial Public Class Main
                                     Dim paramValue As String = Regex.Match(msg, param.Value).Groups(1).Value
                                     Console.WriteLine("{0}: {1}", param.Key, paramValue)
                                     If param.Key = "Nome host" Then
-                                        account = paramValue.TrimEnd
+                                        nomeHost = paramValue.TrimEnd
                                     ElseIf param.Key = "Utente" Then
                                         userName = paramValue.TrimEnd
                                     ElseIf param.Key = "Tipo comando" Then
@@ -224,7 +218,7 @@ Partial Public Class Main
                                     End If
                                 Next
 
-                                lineeUtilita = "PowerShell: " & account & " " & Left(commandInvocation, 50)
+                                lineeUtilita = "PowerShell: " & nomeHost & " " & Left(commandInvocation, 50)
 
                                 'La stringa CommandInvocation è solitamente un po' più specificativa e precisa
 
@@ -250,7 +244,7 @@ Partial Public Class Main
                                     Dim paramValue As String = Regex.Match(msg, param.Value).Groups(1).Value
                                     Console.WriteLine("{0}: {1}", param.Key, paramValue)
                                     If param.Key = "Host Name" Then
-                                        account = paramValue.TrimEnd
+                                        nomeHost = paramValue.TrimEnd
                                     ElseIf param.Key = "User" Then
                                         userName = paramValue.TrimEnd
                                     ElseIf param.Key = "Command Type" Then
@@ -265,7 +259,7 @@ Partial Public Class Main
                                 Next
 
 
-                                lineeUtilita = "PowerShell: " & account & " " & Left(commandInvocation, 50)
+                                lineeUtilita = "PowerShell: " & nomeHost & " " & Left(commandInvocation, 50)
                                 'La stringa CommandInvocation è solitamente un po' più specificativa e precisa
 
                             End If
@@ -275,8 +269,8 @@ Partial Public Class Main
                             bScrivi = False
                         End If
                         If bScrivi Then
-                            ScriviXml(eventDetails.Id, eventDetails.TaskDisplayName, eventDetails.LevelDisplayName, account, m_PC, userName,
-                                  eventDetails.TimeCreated.Value, eventDetails.FormatDescription, lineeUtilita, depth, 0, "", eventDetails.ProviderId.ToString, processID, "", -1, nomeCompletoFile)
+                            ScriviXml(eventDetails.Id, eventDetails.TaskDisplayName, eventDetails.LevelDisplayName, nomeHost, m_PC, userName,
+                                  eventDetails.TimeCreated.Value, eventDetails.FormatDescription, lineeUtilita, isLogin, 0, "", eventDetails.ProviderId.ToString, eventRecordID, "", -1, nomeCompletoFile)
                         End If
 
 
@@ -331,7 +325,7 @@ Partial Public Class Main
                 Dim ultimaLettura As Date = Date.Now
                 Dim eventDetails As EventRecord = elog.ReadEvent
                 Dim lineeUtilita As String = String.Empty
-                Dim depth As Byte = 0
+                Dim isLogin As Byte = 0
 
                 While eventDetails IsNot Nothing
                     Using eventDetails
@@ -361,7 +355,7 @@ Partial Public Class Main
 
                         ' Nullable.ToString gives "" when RecordId has no value, whereas the other
                         ' readers use "0" in that case.
-                        Dim processID As String = eventDetails.RecordId.ToString
+                        Dim eventRecordID As String = eventDetails.RecordId.ToString
                         If CDate(DataRiferimento) > CDate(eventDetails.TimeCreated.ToString) Or ultimaLettura < CDate(eventDetails.TimeCreated.ToString) Then
                             bScrivi = False
                         End If
@@ -369,7 +363,7 @@ Partial Public Class Main
                             ' The task name is fixed as "rdp". The machine name goes in the
                             ' account slot and the provider name in the user slot.
                             ScriviXml(eventDetails.Id, "rdp", eventDetails.LevelDisplayName, eventDetails.MachineName, m_PC, eventDetails.ProviderName,
-                                  eventDetails.TimeCreated.Value, eventDetails.FormatDescription, lineeUtilita, depth, 0, "", eventDetails.ProviderId.ToString, processID, "", -1, nomeCompletoFile)
+                                  eventDetails.TimeCreated.Value, eventDetails.FormatDescription, lineeUtilita, isLogin, 0, "", eventDetails.ProviderId.ToString, eventRecordID, "", -1, nomeCompletoFile)
                         End If
 
                         ' This is the only cancellation check in this loop, and it runs after each
@@ -425,17 +419,16 @@ Partial Public Class Main
                         userName = "Unknown"
                     End If
 
-                    Dim levelName As String = eventRecord.LevelDisplayName
-                    Dim logonName As String = eventRecord.LevelDisplayName.ToString
-                    Dim logonProcess As String = eventRecord.ProviderName
+                    Dim categ As String = eventRecord.LevelDisplayName
+                    Dim origine As String = eventRecord.ProviderName
                     Dim level As Integer = eventRecord.Level
                     Dim tStampEvento As Date = eventRecord.TimeCreated
                     Dim TimeMilli As String = String.Empty
                     Dim machineName As String = eventRecord.MachineName
-                    Dim account As String = levelName
-                    Dim userId As String
-                    Dim processID As String
-                    Dim logonType As String
+                    Dim desclog As String = eventRecord.LevelDisplayName
+                    Dim IdAccesso As String
+                    Dim guidAccesso As String
+                    Dim nomeWs As String
                     Dim bScrivi As Boolean = False
                     Dim m As String = String.Empty
                     ' VB treats Nothing as equal to "", so a message with no description
@@ -447,47 +440,47 @@ Partial Public Class Main
                         m = LCase(m)
                     End If
 
-                    userId = ""
-                    processID = ""
-                    logonType = ""
+                    IdAccesso = ""
+                    guidAccesso = ""
+                    nomeWs = ""
 
                     ' Each chain tries Italian and English labels in turn, and the first
                     ' non-empty result wins.
-                    If userId = "" Then
-                        userId = CercaInMessaggio(m, "idaccesso:", ":")
+                    If IdAccesso = "" Then
+                        IdAccesso = CercaInMessaggio(m, "idaccesso:", ":")
                     End If
-                    If userId = "" Then
-                        userId = CercaInMessaggio(m, "logonid:", ":")
+                    If IdAccesso = "" Then
+                        IdAccesso = CercaInMessaggio(m, "logonid:", ":")
                     End If
-                    If processID = "" Then
-                        processID = CercaInMessaggio(m, "guidaccesso:", ":")
+                    If guidAccesso = "" Then
+                        guidAccesso = CercaInMessaggio(m, "guidaccesso:", ":")
                     End If
-                    If processID = "" Then
-                        processID = CercaInMessaggio(m, "logonguid:", ":")
+                    If guidAccesso = "" Then
+                        guidAccesso = CercaInMessaggio(m, "logonguid:", ":")
                     End If
 
-                    If logonType = "" Then
-                        logonType = CercaInMessaggio(m, "workstationname:", ":").TrimEnd()
+                    If nomeWs = "" Then
+                        nomeWs = CercaInMessaggio(m, "workstationname:", ":").TrimEnd()
                     End If
-                    If logonType = "" Then
-                        logonType = CercaInMessaggio(m, "nomeworkstation:", ":").TrimEnd()
+                    If nomeWs = "" Then
+                        nomeWs = CercaInMessaggio(m, "nomeworkstation:", ":").TrimEnd()
                     End If
                     ' "-" stands for no workstation name, so it is cleared to let the
                     ' network-address labels be tried.
-                    If logonType = "-" Then
-                        logonType = ""
+                    If nomeWs = "-" Then
+                        nomeWs = ""
                     End If
-                    If logonType = "" Then
-                        logonType = CercaInMessaggio(m, "sourcenetworkaddress:", ":")
+                    If nomeWs = "" Then
+                        nomeWs = CercaInMessaggio(m, "sourcenetworkaddress:", ":")
                     End If
-                    If logonType = "" Then
-                        logonType = CercaInMessaggio(m, "sourcenetwork:", ":")
+                    If nomeWs = "" Then
+                        nomeWs = CercaInMessaggio(m, "sourcenetwork:", ":")
                     End If
-                    If logonType = "" Then
-                        logonType = CercaInMessaggio(m, "indirizzoretediorigine:", ":")
+                    If nomeWs = "" Then
+                        nomeWs = CercaInMessaggio(m, "indirizzoretediorigine:", ":")
                     End If
-                    If logonType = "" Then
-                        logonType = CercaInMessaggio(m, "indirizzodirete:", ":")
+                    If nomeWs = "" Then
+                        nomeWs = CercaInMessaggio(m, "indirizzodirete:", ":")
                     End If
 
 
@@ -505,15 +498,15 @@ Partial Public Class Main
                     Dim nomeFile As String = CreaNomeFile(s_PC, "RT---")
                     Dim nomeCompletoFile As String = percorsoTmp & nomeFile
 
-                    bScrivi = TransEvents.CercaNomeLog(msg, logonName, 1, idEvento.ToString, -1)
+                    bScrivi = TransEvents.CercaNomeLog(msg, categ, 1, idEvento.ToString, -1)
                     bScrivi = IsLoginEvent(idEvento)
-                    bScrivi = TransEvents.CercaEccezioni(idEvento, userName, 0, logonName, msg, bScrivi)
+                    bScrivi = TransEvents.CercaEccezioni(idEvento, userName, 0, categ, msg, bScrivi)
 
                     Dim eventdesc As String = GetEventDescription(idEvento)
 
                     ' Ids 1, 2 and 3 of the "chromoting" provider are renamed CHR1 to CHR3 so
                     ' they are not mistaken for other providers' events with the same numbers.
-                    If logonProcess.ToLower = "chromoting" Then
+                    If origine.ToLower = "chromoting" Then
                         Select Case idEvento
                             Case "1"
                                 idEvento = "CHR1"
@@ -560,7 +553,7 @@ Partial Public Class Main
                         End Select
                     End If
 
-                    If logonProcess.ToLower = "screenconnect" Then
+                    If origine.ToLower = "screenconnect" Then
                         ' Only the first line is examined. The user name is the text before
                         ' the first status word found. A status at position 0 is ignored,
                         ' which leaves no name.
@@ -581,7 +574,7 @@ Partial Public Class Main
                                 'Client Connected to Session
                                 idEvento = "SCC100"
                                 bScrivi = True
-                                account = stato
+                                desclog = stato
                                 ' When no name was found in the message, the provider name
                                 ' stands in as the user.
                                 If userName.TrimEnd = "" Then userName = "ScreenConnect"
@@ -589,20 +582,20 @@ Partial Public Class Main
                                 'Client Disconnected from Session
                                 idEvento = "SCC101"
                                 bScrivi = True
-                                account = stato
+                                desclog = stato
                                 If userName.TrimEnd = "" Then userName = "ScreenConnect"
                             Case "102"
                                 'Client Reconnected to Session
                                 idEvento = "SCC102"
                                 bScrivi = True
-                                account = stato
+                                desclog = stato
                                 If userName.TrimEnd = "" Then userName = "ScreenConnect"
 
                         End Select
                     End If
 
                     'non dichiarato da eset
-                    If idEvento = "642" And account = "Application" Then
+                    If idEvento = "642" And desclog = "Application" Then
                         bScrivi = False
                     End If
 
@@ -616,23 +609,22 @@ Partial Public Class Main
                         ' Level display names are localized, so the Italian, English and
                         ' Spanish names for informational events are all listed. This way
                         ' informational 258 events are dropped whatever the system language.
-                        If {"Informazioni", "Information", "Información"}.Contains(logonName) Then
+                        If {"Informazioni", "Information", "Información"}.Contains(categ) Then
                             bScrivi = False
                         End If
                     End If
 
                     'messaggio like bsod
                     If idEvento = "1001" AndAlso level = 4 Then
-                        logonName = "Windows Error Reporting"
+                        categ = "Windows Error Reporting"
                         eventdesc = Traduzioni.Traduci("bsod.appcrash.nomelog", m_LinguaAttiva)
 
-                        Dim valMessage As String = msg
                         Dim valore As String = InterpretaAppCrash(e.EventRecord)
 
                         If valore <> "" Then
-                            msg = valore & Environment.NewLine & "Msg = " & valMessage
+                            msg = valore & Environment.NewLine & "Msg = " & msg
                             bScrivi = True
-                            account = "Application"
+                            desclog = "Application"
                             idEvento = "AC1001"
 
                         Else
@@ -645,15 +637,14 @@ Partial Public Class Main
                     ' level 4 was already renamed above. The event is written only when
                     ' InterpretaAppCrash returns text.
                     If idEvento = "1001" AndAlso level <= 4 Then
-                        logonName = "Windows Error Reporting"
+                        categ = "Windows Error Reporting"
                         eventdesc = Traduzioni.Traduci("bsod.appcrash.nomelog", m_LinguaAttiva)
-                        Dim valMessage As String = msg
                         Dim valore As String = InterpretaAppCrash(eventRecord)
                         If Not String.IsNullOrEmpty(valore) Then
-                            msg = valore & Environment.NewLine & "Msg = " & valMessage
+                            msg = valore & Environment.NewLine & "Msg = " & msg
 
                             bScrivi = True
-                            account = "Application"
+                            desclog = "Application"
                             idEvento = "AC1001"
 
                         Else
@@ -661,13 +652,13 @@ Partial Public Class Main
                         End If
                     End If
 
-                    Dim intisSend As Byte = If(bScrivi, 1, 0)
+                    Dim isLogin As Byte = If(bScrivi, 1, 0)
 
                     If bScrivi Then
                         ' The date is passed as CDate(ToString) and its milliseconds travel in
                         ' TimeMilli.
-                        ScriviXml(idEvento, logonName, account, logonProcess, machineName, userName,
-                          CDate(tStampEvento.ToString), msg, eventdesc, intisSend, 0, "", userId, TimeMilli, "", -1, nomeCompletoFile)
+                        ScriviXml(idEvento, categ, desclog, origine, machineName, userName,
+                          CDate(tStampEvento.ToString), msg, eventdesc, isLogin, 0, "", IdAccesso, TimeMilli, "", -1, nomeCompletoFile)
 
                         If IO.File.Exists(nomeCompletoFile) Then
 

@@ -27,54 +27,51 @@ Partial Public Class Main
             If idEvtInt = 0 Then idEvtInt = CInt(e.Entry.InstanceId)
             Dim datagen As DateTime = e.Entry.TimeGenerated
             Dim computerName As String = e.Entry.MachineName
-            Dim sevirity As String = e.Entry.EntryType.ToString
-            Dim CittIsNot As Boolean = False
+            Dim severity As String = e.Entry.EntryType.ToString
+            Dim bScrivi As Boolean = False
             Dim objName As String = String.Empty
-            Dim nomeObj As String = String.Empty
-            Dim utentino As String = String.Empty
             ' This holds only the millisecond part of the time, for example "563". It is sent
             ' alongside datagen, which loses sub-second precision when it goes through ToString
             ' and CDate.
-            Dim TimeCreated As String = e.Entry.TimeGenerated.Millisecond.ToString
+            Dim milliSecond As String = e.Entry.TimeGenerated.Millisecond.ToString
             Dim compName As String = My.Computer.Name
-            Dim NomeMacchina As String = AppDomain.CurrentDomain.BaseDirectory + "\tmp\"
-            If Not IO.Directory.Exists(NomeMacchina) Then
-                IO.Directory.CreateDirectory(NomeMacchina)
+            Dim percorsoTmp As String = AppDomain.CurrentDomain.BaseDirectory + "\tmp\"
+            If Not IO.Directory.Exists(percorsoTmp) Then
+                IO.Directory.CreateDirectory(percorsoTmp)
             End If
-            Dim NomeMacchina2 As String = AppDomain.CurrentDomain.BaseDirectory + "\out\"
-            If Not IO.Directory.Exists(NomeMacchina2) Then
-                IO.Directory.CreateDirectory(NomeMacchina2)
+            Dim percorsoOut As String = AppDomain.CurrentDomain.BaseDirectory + "\out\"
+            If Not IO.Directory.Exists(percorsoOut) Then
+                IO.Directory.CreateDirectory(percorsoOut)
             End If
 
             ' The file is built in tmp and only then placed in out. This way out receives it after
             ' ScriviXml has finished writing.
-            Dim vFilename As String = CreaNomeFile(compName, "PRT--")
-            Dim pFileName As String = NomeMacchina + vFilename
+            Dim nomeFile As String = CreaNomeFile(compName, "PRT--")
+            Dim nomeCompletoFile As String = percorsoTmp + nomeFile
 
             Dim Utente As String = String.Empty
             Dim ScriviLivello As Byte = 0
-            Dim Scrivi As String = String.Empty
-            Dim mess As String = messaggio
+            Dim lineeUtilita As String = String.Empty
             Dim patternuserid As String = String.Empty
             Dim patternstampante As String = String.Empty
             Dim stampante As String
 
             If idEvtInt = "307" Then
 
-                CittIsNot = True
-                Scrivi = Blog.Localizer.Traduzioni.Traduci("ideventi.307", m_LinguaAttiva)
+                bScrivi = True
+                lineeUtilita = Blog.Localizer.Traduzioni.Traduci("ideventi.307", m_LinguaAttiva)
 
                 If InStr(messaggio, "di proprietà di ") > 0 Then
                     patternuserid = "proprietà\sdi\s(\S+)\s"
                     patternstampante = "stampato\ssu\s(.*?)\sattraverso"
                     ' The user capture is \S+, so it stops at the first space. When
                     ' nothing matches, Groups(1).Value is an empty string, not Nothing.
-                    useridrif = Regex.Match(mess, patternuserid).Groups(1).Value
+                    useridrif = Regex.Match(messaggio, patternuserid).Groups(1).Value
                 Else
                     patternuserid = "\bowned\sby\s(\S+)\s"
                     patternstampante = "printed\son\s(.*?)\sthrough"
-                    useridrif = Regex.Match(mess, patternuserid).Groups(1).Value
-                    stampante = Regex.Match(mess, patternstampante).Groups(1).Value
+                    useridrif = Regex.Match(messaggio, patternuserid).Groups(1).Value
+                    stampante = Regex.Match(messaggio, patternstampante).Groups(1).Value
                 End If
 
             End If
@@ -82,46 +79,42 @@ Partial Public Class Main
             'pulitura
             If idEvtInt = "305" Then
 
-                CittIsNot = True
+                bScrivi = True
                 ' Queue-clear events are recorded with an empty user.
                 useridrif = ""
-                Scrivi = Blog.Localizer.Traduzioni.Traduci("ideventi.305", m_LinguaAttiva)
+                lineeUtilita = Blog.Localizer.Traduzioni.Traduci("ideventi.305", m_LinguaAttiva)
                 If InStr(messaggio, "I processi nella coda di stampa") > 0 Then
                     patternstampante = "stampante\s(.*?)\s"
-                    stampante = Regex.Match(mess, patternstampante).Groups(1).Value
+                    stampante = Regex.Match(messaggio, patternstampante).Groups(1).Value
                 Else
                     patternstampante = "printer\s(.*?)\s"
-                    stampante = Regex.Match(mess, patternstampante).Groups(1).Value
+                    stampante = Regex.Match(messaggio, patternstampante).Groups(1).Value
                 End If
 
             End If
 
-            ' Only events 305 and 307 set CittIsNot. For every other event id nothing is written
+            ' Only events 305 and 307 set bScrivi. For every other event id nothing is written
             ' here.
-            If CittIsNot Then
-                ScriviXml(idEvento, tipo, sevirity, categoria, m_PC, useridrif, CDate(datagen.ToString), messaggio, Scrivi, 1, ScriviLivello, Utente, objName, TimeCreated, _
-                          "", -1, pFileName)
+            If bScrivi Then
+                ScriviXml(idEvento, tipo, severity, categoria, m_PC, useridrif, CDate(datagen.ToString), messaggio, lineeUtilita, 1, ScriviLivello, Utente, objName, milliSecond, _
+                          "", -1, nomeCompletoFile)
             End If
 
             ' SPOSTO IL FILE DA \TMP A \OUT
-            If System.IO.File.Exists(pFileName) Then
+            If System.IO.File.Exists(nomeCompletoFile) Then
                 ' In .NET Framework 4.8, File.Move throws if the target exists. An existing out
                 ' file is therefore overwritten by Copy, and the tmp copy is then deleted.
-                If Not System.IO.File.Exists(NomeMacchina2 + vFilename) Then
-                    System.IO.File.Move(pFileName, NomeMacchina2 + vFilename)
+                If Not System.IO.File.Exists(percorsoOut + nomeFile) Then
+                    System.IO.File.Move(nomeCompletoFile, percorsoOut + nomeFile)
                 Else
-                    System.IO.File.Copy(pFileName, NomeMacchina2 + vFilename, True)
-                    System.IO.File.Delete(pFileName)
+                    System.IO.File.Copy(nomeCompletoFile, percorsoOut + nomeFile, True)
+                    System.IO.File.Delete(nomeCompletoFile)
                 End If
             End If
 
         Catch ex As Exception
-            If Left(ex.Message.ToString, 15) = "Resource ID : 2" Then
-
-            End If
-
             m_run = False
-            ScriviTxt(ex.Message.ToString + " PrintServiceLog_OnEntryWritten", "RegPrint")
+            ScriviTxt(ex.Message + " PrintServiceLog_OnEntryWritten", "RegPrint")
         End Try
 
     End Sub
@@ -204,7 +197,6 @@ Partial Public Class Main
             ' New elements take the root's namespace URI. Without it they would be serialized with
             ' xmlns="" and sit outside the root's namespace.
             Dim nms As String = xmldoc.DocumentElement.NamespaceURI
-            Dim dummy As XmlNode = xmldoc.CreateElement("LogItem")
             Dim newlogitem As XmlElement = xmldoc.CreateElement("LogItem", nms)
 
             Dim xidEvent As XmlElement = xmldoc.CreateElement("IDEvent", nms)
@@ -223,7 +215,7 @@ Partial Public Class Main
             Dim xProcEXE As XmlElement = xmldoc.CreateElement("ProcessExe", nms)
             Dim xCreaID As XmlElement = xmldoc.CreateElement("CreatorID", nms)
             Dim xCreaNome As XmlElement = xmldoc.CreateElement("CreatorName", nms)
-            Dim xtokena As XmlElement = xmldoc.CreateElement("Token", nms)
+            Dim xToken As XmlElement = xmldoc.CreateElement("Token", nms)
             Dim xMessage As XmlElement = xmldoc.CreateElement("Message", nms)
             Dim xNome As XmlElement = xmldoc.CreateElement("Name", nms)
             Dim xxData As XmlElement = xmldoc.CreateElement("Date", nms)
@@ -250,7 +242,7 @@ Partial Public Class Main
             xProcEXE.InnerText = CryXml.EncryptData(ProcessoEseguibile)
             xCreaID.InnerText = CryXml.EncryptData(CreazioneId)
             xCreaNome.InnerText = CryXml.EncryptData(CreazioneNome)
-            xtokena.InnerText = CryXml.EncryptData(etoken)
+            xToken.InnerText = CryXml.EncryptData(etoken)
             xMessage.InnerText = CryXml.EncryptData(mess)
             xNome.InnerText = CryXml.EncryptData(NomeLog)
             xxData.InnerText = CryXml.EncryptData(CStr(xData))
@@ -276,7 +268,7 @@ Partial Public Class Main
             newlogitem.AppendChild(xProcEXE)
             newlogitem.AppendChild(xCreaID)
             newlogitem.AppendChild(xCreaNome)
-            newlogitem.AppendChild(xtokena)
+            newlogitem.AppendChild(xToken)
             newlogitem.AppendChild(xMessage)
             newlogitem.AppendChild(xNome)
             newlogitem.AppendChild(xxData)
@@ -403,19 +395,19 @@ Partial Public Class Main
             Dim isoDate As String = dataUT.ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ss.fff") & "Z"
 
             Dim logName As String = "Security"
-            Dim queryqry As String = String.Empty
+            Dim queryXml As String = String.Empty
 
             Dim xPathFilterQueryID As String = "0"
             Dim xPathFilterPath As String = logName
             Dim xPathFilterSystemTimeCreated As String = isoDate 'Esempio: '2015-09-21T16:57.563Z'
 
-            queryqry = "<QueryList>" &
+            queryXml = "<QueryList>" &
                "<Query Id=""" & xPathFilterQueryID & """ Path=""" & xPathFilterPath & """>" &
                "<Select Path=""" & xPathFilterPath & """>" &
                "*[System[TimeCreated[@SystemTime>'" & xPathFilterSystemTimeCreated & "']]]" &
                "</Select></Query></QueryList>"
 
-            Dim query As New EventLogQuery(logName, PathType.LogName, queryqry)
+            Dim query As New EventLogQuery(logName, PathType.LogName, queryXml)
             ' With this set, a partly invalid query still returns results for the parts that are
             ' valid. It does not throw.
             query.TolerateQueryErrors = True
