@@ -14,7 +14,7 @@ Partial Public Class Main
     Public Shared Sub IniziaXml(filename As String)
 
 
-        Dim sw As StreamWriter = File.CreateText(String.Format(filename))
+        Dim sw As StreamWriter = File.CreateText(filename)
         sw.WriteLine("<?xml version=""1.0""?><table xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" xmlns:xsd=""http://www.w3.org/2001/XMLSchema"">")
         sw.WriteLine("</table>")
         sw.Flush()
@@ -44,10 +44,8 @@ Partial Public Class Main
                 For i As Integer = 0 To InstalledPrograms.Count - 1
                     Dim NomeProgramma = PreparaStringaDB(InstalledPrograms(i).DisplayName)
                     Dim Versione = InstalledPrograms(i).Version
-                    Dim Updtae = InstalledPrograms(i).IsUpdate
                     Dim Gruppi = InstalledPrograms(i).Group
                     Dim Installato = InstalledPrograms(i).Installed
-                    Dim TodayDate As Date = Date.Now.Date
 
                     ' Only a non-empty value is converted. Text that does not parse as a date is
                     ' kept as it is, and the loop goes on with the rest of this machine's list.
@@ -84,7 +82,7 @@ Partial Public Class Main
 
             End If
         Catch ex As Exception
-            ScriviTxt(Traduzioni.Traduci("taskextra.autolog.impcaricareinfomacchine", m_LinguaAttiva) & MacchinaSelezionata & " - " & ex.Message.ToString, "RegInfo")
+            ScriviTxt(Traduzioni.Traduci("taskextra.autolog.impcaricareinfomacchine", m_LinguaAttiva) & MacchinaSelezionata & " - " & ex.Message, "RegInfo")
         End Try
 
     End Sub
@@ -107,44 +105,43 @@ Partial Public Class Main
             ' Children are created in the root's namespace so they stay in the same namespace as
             ' the root.
             Dim mynamespace As String = xmlDoc.DocumentElement.NamespaceURI
-            Dim newItem As XmlElement = xmlDoc.CreateElement("LogItem")
 
             Dim lItem As XmlElement
             lItem = xmlDoc.CreateElement("LogItem", mynamespace)
-            Dim Cartella As XmlElement
-            Cartella = xmlDoc.CreateElement("Nome", mynamespace)
+            Dim Nomeitem As XmlElement
+            Nomeitem = xmlDoc.CreateElement("Nome", mynamespace)
 
-            Dim Note As XmlElement
-            Note = xmlDoc.CreateElement("Programma", mynamespace)
+            Dim Programmaitem As XmlElement
+            Programmaitem = xmlDoc.CreateElement("Programma", mynamespace)
             Dim Versioneitem As XmlElement
             Versioneitem = xmlDoc.CreateElement("Versione", mynamespace)
 
             Dim Gruppiitem As XmlElement
             Gruppiitem = xmlDoc.CreateElement("Gruppi", mynamespace)
 
-            Dim InserimentoD As XmlElement
-            InserimentoD = xmlDoc.CreateElement("Inserimento", mynamespace)
+            Dim Inserimentoitem As XmlElement
+            Inserimentoitem = xmlDoc.CreateElement("Inserimento", mynamespace)
 
-            Dim Controlli As XmlElement
-            Controlli = xmlDoc.CreateElement("Controllo", mynamespace)
+            Dim Controlloitem As XmlElement
+            Controlloitem = xmlDoc.CreateElement("Controllo", mynamespace)
 
             Dim tipoItem As XmlElement
             tipoItem = xmlDoc.CreateElement("Tipo", mynamespace)
 
-            Cartella.InnerText = CryXml.EncryptData(nome)
-            Note.InnerText = CryXml.EncryptData(Programma)
+            Nomeitem.InnerText = CryXml.EncryptData(nome)
+            Programmaitem.InnerText = CryXml.EncryptData(Programma)
             Versioneitem.InnerText = CryXml.EncryptData(Versione)
             Gruppiitem.InnerText = CryXml.EncryptData(Gruppi)
-            InserimentoD.InnerText = CryXml.EncryptData(Inserimento)
-            Controlli.InnerText = CryXml.EncryptData(Controllo)
+            Inserimentoitem.InnerText = CryXml.EncryptData(Inserimento)
+            Controlloitem.InnerText = CryXml.EncryptData(Controllo)
             tipoItem.InnerText = CryXml.EncryptData(tipo)
 
-            lItem.AppendChild(Cartella)
-            lItem.AppendChild(Note)
+            lItem.AppendChild(Nomeitem)
+            lItem.AppendChild(Programmaitem)
             lItem.AppendChild(Versioneitem)
             lItem.AppendChild(Gruppiitem)
-            lItem.AppendChild(InserimentoD)
-            lItem.AppendChild(Controlli)
+            lItem.AppendChild(Inserimentoitem)
+            lItem.AppendChild(Controlloitem)
             lItem.AppendChild(tipoItem)
             xmlDoc.DocumentElement.AppendChild(lItem)
             xmlDoc.PreserveWhitespace = True
@@ -169,57 +166,56 @@ Partial Public Class Main
             xmlDoc.Load(filename)
 
             Dim mynamespace As String = xmlDoc.DocumentElement.NamespaceURI
-            Dim newItem As XmlElement = xmlDoc.CreateElement("LogItem")
 
             Dim lItem As XmlElement
             lItem = xmlDoc.CreateElement("LogItem", mynamespace)
-            Dim Cartella As XmlElement
-            Cartella = xmlDoc.CreateElement("Nome", mynamespace)
+            Dim Nomeitem As XmlElement
+            Nomeitem = xmlDoc.CreateElement("Nome", mynamespace)
 
-            Dim TitoloD As XmlElement
-            TitoloD = xmlDoc.CreateElement("Titolo", mynamespace)
-            Dim DescrizioneD As XmlElement
-            DescrizioneD = xmlDoc.CreateElement("Descrizione", mynamespace)
+            Dim Titoloitem As XmlElement
+            Titoloitem = xmlDoc.CreateElement("Titolo", mynamespace)
+            Dim Descrizioneitem As XmlElement
+            Descrizioneitem = xmlDoc.CreateElement("Descrizione", mynamespace)
 
-            Dim SupportUrlE As XmlElement
-            SupportUrlE = xmlDoc.CreateElement("SupportUrl", mynamespace)
+            Dim SupportUrlitem As XmlElement
+            SupportUrlitem = xmlDoc.CreateElement("SupportUrl", mynamespace)
 
-            Dim LastDateD As XmlElement
-            LastDateD = xmlDoc.CreateElement("LastDate", mynamespace)
+            Dim LastDateitem As XmlElement
+            LastDateitem = xmlDoc.CreateElement("LastDate", mynamespace)
 
-            Dim SeverityX As XmlElement
-            SeverityX = xmlDoc.CreateElement("Severity", mynamespace)
+            Dim Severityitem As XmlElement
+            Severityitem = xmlDoc.CreateElement("Severity", mynamespace)
 
-            Dim InstalledX As XmlElement
-            InstalledX = xmlDoc.CreateElement("Installed", mynamespace)
+            Dim Installeditem As XmlElement
+            Installeditem = xmlDoc.CreateElement("Installed", mynamespace)
 
-            Dim DownloadedX As XmlElement
-            DownloadedX = xmlDoc.CreateElement("Downloaded", mynamespace)
+            Dim Downloadeditem As XmlElement
+            Downloadeditem = xmlDoc.CreateElement("Downloaded", mynamespace)
 
-            Dim IdentityX As XmlElement
-            IdentityX = xmlDoc.CreateElement("Identity", mynamespace)
+            Dim Identityitem As XmlElement
+            Identityitem = xmlDoc.CreateElement("Identity", mynamespace)
 
-            Cartella.InnerText = CryXml.EncryptData(nome)
+            Nomeitem.InnerText = CryXml.EncryptData(nome)
 
 
-            TitoloD.InnerText = CryXml.EncryptData(IfNull(Titolo, ""))
-            DescrizioneD.InnerText = CryXml.EncryptData(IfNull(Descrizione, ""))
-            SupportUrlE.InnerText = CryXml.EncryptData(IfNull(SupportUrl, ""))
-            LastDateD.InnerText = CryXml.EncryptData(IfNull(LastDate, ""))
-            SeverityX.InnerText = CryXml.EncryptData(IfNull(Severity, ""))
-            InstalledX.InnerText = CryXml.EncryptData(IfNull(Installed, ""))
-            DownloadedX.InnerText = CryXml.EncryptData(IfNull(Downloaded, ""))
-            IdentityX.InnerText = CryXml.EncryptData(IfNull(Identity, ""))
+            Titoloitem.InnerText = CryXml.EncryptData(IfNull(Titolo, ""))
+            Descrizioneitem.InnerText = CryXml.EncryptData(IfNull(Descrizione, ""))
+            SupportUrlitem.InnerText = CryXml.EncryptData(IfNull(SupportUrl, ""))
+            LastDateitem.InnerText = CryXml.EncryptData(IfNull(LastDate, ""))
+            Severityitem.InnerText = CryXml.EncryptData(IfNull(Severity, ""))
+            Installeditem.InnerText = CryXml.EncryptData(IfNull(Installed, ""))
+            Downloadeditem.InnerText = CryXml.EncryptData(IfNull(Downloaded, ""))
+            Identityitem.InnerText = CryXml.EncryptData(IfNull(Identity, ""))
 
-            lItem.AppendChild(Cartella)
-            lItem.AppendChild(TitoloD)
-            lItem.AppendChild(DescrizioneD)
-            lItem.AppendChild(SupportUrlE)
-            lItem.AppendChild(LastDateD)
-            lItem.AppendChild(SeverityX)
-            lItem.AppendChild(InstalledX)
-            lItem.AppendChild(DownloadedX)
-            lItem.AppendChild(IdentityX)
+            lItem.AppendChild(Nomeitem)
+            lItem.AppendChild(Titoloitem)
+            lItem.AppendChild(Descrizioneitem)
+            lItem.AppendChild(SupportUrlitem)
+            lItem.AppendChild(LastDateitem)
+            lItem.AppendChild(Severityitem)
+            lItem.AppendChild(Installeditem)
+            lItem.AppendChild(Downloadeditem)
+            lItem.AppendChild(Identityitem)
             xmlDoc.DocumentElement.AppendChild(lItem)
             xmlDoc.PreserveWhitespace = True
 
@@ -286,54 +282,53 @@ Partial Public Class Main
             xmlDoc.Load(filename)
 
             Dim mynamespace As String = xmlDoc.DocumentElement.NamespaceURI
-            Dim newItem As XmlElement = xmlDoc.CreateElement("LogItem")
 
             Dim lItem As XmlElement
             lItem = xmlDoc.CreateElement("LogItem", mynamespace)
-            Dim Cartella As XmlElement
-            Cartella = xmlDoc.CreateElement("Nome", mynamespace)
+            Dim Nomeitem As XmlElement
+            Nomeitem = xmlDoc.CreateElement("Nome", mynamespace)
 
             Dim SistemaOperativo As XmlElement
             SistemaOperativo = xmlDoc.CreateElement("SistemaOperativo", mynamespace)
             Dim VersioneSistema As XmlElement
             VersioneSistema = xmlDoc.CreateElement("VersioneSistema", mynamespace)
 
-            Dim Cpu1 As XmlElement
-            Cpu1 = xmlDoc.CreateElement("Cpu", mynamespace)
+            Dim Cpuitem As XmlElement
+            Cpuitem = xmlDoc.CreateElement("Cpu", mynamespace)
 
             Dim MacAddress As XmlElement
             MacAddress = xmlDoc.CreateElement("MacAddress", mynamespace)
 
-            Dim Seriale1 As XmlElement
-            Seriale1 = xmlDoc.CreateElement("Seriale", mynamespace)
-            Dim Tipo1 As XmlElement
-            Tipo1 = xmlDoc.CreateElement("Tipo", mynamespace)
+            Dim Serialeitem As XmlElement
+            Serialeitem = xmlDoc.CreateElement("Seriale", mynamespace)
+            Dim Tipoitem As XmlElement
+            Tipoitem = xmlDoc.CreateElement("Tipo", mynamespace)
 
-            Dim Spazio1 As XmlElement
-            Spazio1 = xmlDoc.CreateElement("Spazio", mynamespace)
+            Dim Spazioitem As XmlElement
+            Spazioitem = xmlDoc.CreateElement("Spazio", mynamespace)
 
             Dim VersioneClient As XmlElement
             VersioneClient = xmlDoc.CreateElement("VersioneClient", mynamespace)
 
-            Cartella.InnerText = CryXml.EncryptData(nome)
+            Nomeitem.InnerText = CryXml.EncryptData(nome)
 
             SistemaOperativo.InnerText = CryXml.EncryptData(IfNull(so, ""))
             VersioneSistema.InnerText = CryXml.EncryptData(IfNull(versione, ""))
-            Cpu1.InnerText = CryXml.EncryptData(IfNull(cpu, ""))
+            Cpuitem.InnerText = CryXml.EncryptData(IfNull(cpu, ""))
             MacAddress.InnerText = CryXml.EncryptData(IfNull(mac, ""))
-            Seriale1.InnerText = CryXml.EncryptData(IfNull(seriale, ""))
-            Tipo1.InnerText = CryXml.EncryptData(IfNull(Tipo, ""))
-            Spazio1.InnerText = CryXml.EncryptData(IfNull(spazio, ""))
+            Serialeitem.InnerText = CryXml.EncryptData(IfNull(seriale, ""))
+            Tipoitem.InnerText = CryXml.EncryptData(IfNull(Tipo, ""))
+            Spazioitem.InnerText = CryXml.EncryptData(IfNull(spazio, ""))
             VersioneClient.InnerText = CryXml.EncryptData(IfNull(vclient, ""))
 
-            lItem.AppendChild(Cartella)
+            lItem.AppendChild(Nomeitem)
             lItem.AppendChild(SistemaOperativo)
             lItem.AppendChild(VersioneSistema)
-            lItem.AppendChild(Cpu1)
+            lItem.AppendChild(Cpuitem)
             lItem.AppendChild(MacAddress)
-            lItem.AppendChild(Seriale1)
-            lItem.AppendChild(Tipo1)
-            lItem.AppendChild(Spazio1)
+            lItem.AppendChild(Serialeitem)
+            lItem.AppendChild(Tipoitem)
+            lItem.AppendChild(Spazioitem)
             lItem.AppendChild(VersioneClient)
             xmlDoc.DocumentElement.AppendChild(lItem)
             xmlDoc.PreserveWhitespace = True
@@ -352,9 +347,7 @@ Partial Public Class Main
     ''' Helper, x64 " becomes "Mail''s Helper. x64".
     ''' </summary>
     Public Shared Function PreparaStringaDB(inp As String) As String
-        Dim ret As String
-        ret = inp.Replace("'", "''").Replace(",", ".").Trim
-        Return ret
+        Return inp.Replace("'", "''").Replace(",", ".").Trim
     End Function
     ''' <summary>
     ''' Name is prefix, PC, then hour, minute, second and millisecond without zero padding, then a
