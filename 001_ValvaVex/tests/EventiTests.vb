@@ -1,7 +1,7 @@
 Imports System.Diagnostics.Eventing.Reader
 
 ''' <summary>
-''' The event-log jobs, run from the agent's start on events written into the stand-in's log files.
+''' The event-log watchers and scans, run from the agent's start on events written into the stand-in's log files.
 ''' </summary>
 Public Class EventiTests
 

@@ -4,7 +4,7 @@ Imports ValvaVex
 Imports BlogEvents
 
 ''' <summary>
-''' The rules the event jobs rest on: label search in normalised messages, the Security filters,
+''' The rules the event handlers rest on: label search in normalised messages, the Security filters,
 ''' the texts, and the agent's self-update check.
 ''' </summary>
 Public Class RegoleTests
