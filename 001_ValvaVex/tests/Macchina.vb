@@ -72,7 +72,10 @@ Public Module Macchina
             New XElement("EventData", dati.Select(Function(d) New XElement("Data", d))),
             New XElement("RenderingInfo", New XElement("Message", messaggio), New XElement("Level", If(livello = 2, "Errore", "Informazioni"))))
         Directory.CreateDirectory(Path.GetDirectoryName(FileLog(log)))
-        File.AppendAllText(FileLog(log), ev.ToString() & Environment.NewLine)
+        ' Shared for reading and writing like the stand-in's reader: Mono keeps the first opener's share mode while a reader stays open.
+        Using w As New StreamWriter(New FileStream(FileLog(log), FileMode.Append, FileAccess.Write, FileShare.ReadWrite Or FileShare.Delete))
+            w.WriteLine(ev.ToString())
+        End Using
     End Sub
 
     Public Function Attendi(condizione As Func(Of Boolean), secondi As Integer) As Boolean
