@@ -379,7 +379,7 @@ Partial Public Class Main
     ' PRENDE I LOG DAL REGISTRO EVENTI SECURITY DEL PC LOCALE
     Private Shared Sub PrendiMacchina()
 
-        Dim MacchinaX As String = Environment.MachineName
+        Dim macchina As String = Environment.MachineName
 
         Try
 
@@ -388,11 +388,11 @@ Partial Public Class Main
             If String.IsNullOrEmpty(currentFilename) Then currentFilename = RicreaNomeFile()
 
             ' The moment reading begins, the next run's reference once this one has read to the end.
-            Dim dataDt As DateTime = DateTime.Now
-            Dim dataUT As DateTime = ConvertiData(DataRiferimento)
+            Dim DataInizioLettura As DateTime = DateTime.Now
+            Dim dataRif As DateTime = ConvertiData(DataRiferimento)
 
             'ISO 8601
-            Dim isoDate As String = dataUT.ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ss.fff") & "Z"
+            Dim isoDate As String = dataRif.ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ss.fff") & "Z"
 
             Dim logName As String = "Security"
             Dim queryXml As String = String.Empty
@@ -414,7 +414,7 @@ Partial Public Class Main
 
             ' Reading the Security log needs elevated rights. Without them the reader throws, and
             ' the error is logged in the Catch below.
-            Using session As New EventLogSession(MacchinaX)
+            Using session As New EventLogSession(macchina)
 
                 query.Session = session
 
@@ -438,18 +438,18 @@ Partial Public Class Main
 
             ' In a custom format, "/" is the culture's date separator, so ConvertiData must read
             ' back the same form. After a failure the reference stays, and the next run reads again.
-            DataRiferimento = dataDt.ToString("dd/MM/yyyy HH:mm:ss")
-            ScriviTxt(Blog.Localizer.Traduzioni.Traduci("taskmachine.finetask", m_LinguaAttiva) + MacchinaX, "Reg")
+            DataRiferimento = DataInizioLettura.ToString("dd/MM/yyyy HH:mm:ss")
+            ScriviTxt(Blog.Localizer.Traduzioni.Traduci("taskmachine.finetask", m_LinguaAttiva) + macchina, "Reg")
 
         Catch ex As Exception
 
-            ScriviTxt(Blog.Localizer.Traduzioni.Traduci("taskmachine.errorda", m_LinguaAttiva) + MacchinaX & ": " & ex.Message, "Reg")
+            ScriviTxt(Blog.Localizer.Traduzioni.Traduci("taskmachine.errorda", m_LinguaAttiva) + macchina & ": " & ex.Message, "Reg")
 
             IsLoading = False
 
         Finally
 
-            ScriviTxt(Blog.Localizer.Traduzioni.Traduci("taskmachine.chisuratask", m_LinguaAttiva) + MacchinaX, "Reg")
+            ScriviTxt(Blog.Localizer.Traduzioni.Traduci("taskmachine.chisuratask", m_LinguaAttiva) + macchina, "Reg")
             IsLoading = False
 
         End Try

@@ -356,11 +356,11 @@ Partial Public Class Main
     ''' </summary>
     Public Shared Function CreaNomeFile(PC As String, prefisso As String) As String
         Dim Nome As String = String.Empty
-        Dim r1 As New System.Random
-        Dim randomVal1 As Integer
-        randomVal1 = r1.Next(100, 999)
+        Dim casuale As New System.Random
+        Dim numeroCasuale As Integer
+        numeroCasuale = casuale.Next(100, 999)
 
-        Nome = prefisso & PC & Date.Now.Hour & Date.Now.Minute & Date.Now.Second & Date.Now.Millisecond & randomVal1 & "-RT.xml"
+        Nome = prefisso & PC & Date.Now.Hour & Date.Now.Minute & Date.Now.Second & Date.Now.Millisecond & numeroCasuale & "-RT.xml"
 
         Return Nome
 
