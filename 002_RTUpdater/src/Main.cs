@@ -107,8 +107,7 @@ namespace RTUpdater
                 catch (Exception ex)
                 {
                     Main.ScriviTxt("Errore durante la gestione dell'aggiornamento: " + ex.Message, "RegAppLife");
-                    // Set before ClearProjectError, so even an unexpected failure in this handler
-                    // releases the wait.
+                    // Set here too, so even an unexpected failure in this handler releases the wait.
                     resetEvent.Set();
                 }
             };
